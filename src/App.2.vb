@@ -214,7 +214,7 @@ Friend Class MenuButton : Inherits ButtonBase : Implements IDisposable
 			s__Menu = MenuCodeToString(StringToMenuCode(s__Menu), False)
 		End If
 		If TopicHasCustomProperty(m_Topic, "isUndoable") Then b__IsUndoable = BooleanToTristate(TopicGetPropertyValueAsBoolean(m_Topic, "isUndoable", False))
-		If TopicHasCustomProperty(m_Topic, "undoCaption") Then Item(True) = TopicGetConfigPropertyAsString(m_Topic, "undoCaption")
+		If TopicHasCustomProperty(m_Topic, "undoCaption") Then UndoCaption(True) = TopicGetConfigPropertyAsString(m_Topic, "undoCaption")
 		' Each child menu-button topic is imported recursively into a new child button.
 		If TopicFindConfigElements(a_Topics, m_Topic, EnumConfigElementType.cet_MenuButton, "", True, False) Then
 			For Each o_Topic As Topic In a_Topics
@@ -340,7 +340,7 @@ Friend Class MenuButton : Inherits ButtonBase : Implements IDisposable
 						Call ErrorFormShow(Reflection.MethodBase.GetCurrentMethod().Name, String.Format("Menu button is missing caption or menu"), Nothing, InfoForm.EnumInfoFormType.ift_Error, True)
 					Else
 						' set up this command
-						Dim s_Name As String = String.Format("{0}.{1}", ThisApp.MMCommand(True), ID.ToString())
+						Dim s_Name As String = String.Format("{0}.{1}", ThisApp.ID, ID.ToString())
 						If HasParentButton Then
 							' Only childless buttons get a command, and only when the parent
 							' resolves to a real menu.
@@ -392,12 +392,12 @@ Friend Class MenuButton : Inherits ButtonBase : Implements IDisposable
 			Return Me.MMCommand(ThisApp.AddToMenu = EnumAddToMenuType.atm_Immediate) IsNot Nothing
 		End Get
 	End Property
-	Private Sub MMCommand_UpdateState(ByRef b_Enabled As Boolean, ByRef b_Checked As Boolean)
+	Private Sub MMCommand_UpdateState(ByRef b_Enabled As Boolean, ByRef b_Checked As Boolean) Handles m__MMCommandLocal.UpdateState
 		Call UpdateEnabled(Nothing, Nothing, b_Enabled)
 		' The checked state is always reported as False; CheckedArgs are not consulted here.
 		b_Checked = False
 	End Sub
-	Private Sub MMCommand_Click()
+	Private Sub MMCommand_Click() Handles m__MMCommandLocal.Click
 		Call Execute(Nothing, Nothing)
 	End Sub
 	' ----------------------------------------------------------------------

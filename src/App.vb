@@ -67,7 +67,27 @@ Friend Class App
     End Property
 
 
-    Friend Property ReadSchema(ByVal b_Raw As Boolean) As Integer
+    ''' <summary>
+    ''' FLA under which the levels of the app's default (upgrade) choices are checked.
+    ''' </summary>
+    Friend ReadOnly Property Upgrade As String
+        Get
+            Return Me.FLA(True)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' First character of the FLA of a second licence that dual-level elements also need; empty
+    ''' when the app names none.
+    ''' </summary>
+    Friend ReadOnly Property DualLevelChar As String = String.Empty
+
+    ''' <summary>
+    ''' When menu-button commands are made: at export (deferred) or also on first demand.
+    ''' </summary>
+    Friend ReadOnly Property AddToMenu As Commons.EnumAddToMenuType = Commons.EnumAddToMenuType.atm_Deferred
+
+    Friend Property ReadSchema(Optional ByVal b_Raw As Boolean = False) As Integer
         Get
             Dim i_Return As Integer = Me.i__ReadSchema
             If Not b_Raw AndAlso i_Return = 0 Then i_Return = 1
@@ -77,7 +97,7 @@ Friend Class App
             If value > 0 Then Me.i__ReadSchema = value
         End Set
     End Property
-    Friend Property WriteSchema(ByVal b_Raw As Boolean) As Integer
+    Friend Property WriteSchema(Optional ByVal b_Raw As Boolean = False) As Integer
         Get
             Dim i_Return As Integer = Me.i__WriteSchema
             If Not b_Raw AndAlso i_Return = 0 Then i_Return = 2
@@ -286,7 +306,7 @@ Friend Class App
 
     Friend Sub GetMacros(ByRef s_Macros As List(Of String))
 
-        For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+        For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
             o_AppEvent.GetMacros(s_Macros)
         Next
         For Each o_Tab As RibbonTab In Me.RibbonTabs
@@ -299,7 +319,7 @@ Friend Class App
 
     Friend Sub GetEvents(ByRef s_Events As List(Of String))
 
-        For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+        For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
             s_Events.Add(String.Format("{0} ({1})", o_AppEvent.EventType.ToString, Utilities.ArgsSerialise(Me.ReadSchema(False), o_AppEvent.ActionArgsResolved)))
         Next
     End Sub
@@ -312,7 +332,7 @@ Friend Class App
 
             i_Hash = Me.ProductCode
             s_Return = i_Hash.ToString("00")
-            s_Return = Me.FLA
+            s_Return &= Me.FLA
             s_Return &= Me.PubEmail
             s_Return &= CInt(Me.PubLevel).ToString
 
@@ -345,7 +365,7 @@ Friend Class App
             Next
             If Me.HasAppEvents Then
                 s_Return &= Me.AppEventCount.ToString
-                For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+                For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
                     If Not o_AppEvent.ExcludeFromHash Then
                         s_Return &= o_AppEvent.Hash
                     End If
@@ -413,23 +433,23 @@ Friend Class App
             e_PubLevel = PubLevelNormalise(Me.PubLevel)
             Select Case e_PubLevel
                 Case Licence.enumFeatureLevel.flv_CommercialDeveloper
-                    If Commons.o__Licences.HasLicence(Me.FLA, False) AndAlso Commons.o__Licences.Licence(Me.FLA).LProductCode <> 0 AndAlso
-                            Me.ProductCode > Commons.o__Licences.Licence(Me.FLA).LProductCode Then
-                        Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_InvalidProduct, vbCrLf, Utilities.StringQuote(Me.Caption), Commons.o__Licences.Licence(Me.FLA).LProductCode.ToString, Me.ProductCode.ToString))
+                    If Commons.o__Licences.HasLicence(Me.FLA, False) AndAlso Commons.o__Licences.LicenceItems(Me.FLA).LProductCode <> 0 AndAlso
+                            Me.ProductCode > Commons.o__Licences.LicenceItems(Me.FLA).LProductCode Then
+                        Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_InvalidProduct, vbCrLf, Utilities.StringQuote(Me.Caption), Commons.o__Licences.LicenceItems(Me.FLA).LProductCode.ToString, Me.ProductCode.ToString))
                         Me.IsValid = False
                     End If
                 Case Licence.enumFeatureLevel.flv_CorporateDeveloper
                     Dim s_Domain = Utilities.StringGetDomain(Me.PubEmail)
                     If Not (Commons.o__Licences.FeatureLevelCheck("M126", Licence.enumFeatureLevel.flv_CorporateDeveloper) Or Utilities.StringGetDomain(Utilities.MindManagerUserEmail(True)).ToLower = s_Domain.ToLower) Then
-                        Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_InvalidEmail, vbCrLf, Utilities.StringQuote(Me.Caption), Commons.o__Licences.Licence("M126")(False, Licence.enumFeatureLevel.flv_CorporateDeveloper), Utilities.StringQuote(s_Domain)))
+                        Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_InvalidEmail, vbCrLf, Utilities.StringQuote(Me.Caption), Commons.o__Licences.LicenceItems("M126")(False, Licence.enumFeatureLevel.flv_CorporateDeveloper), Utilities.StringQuote(s_Domain)))
                         Me.IsValid = False
                     End If
                 Case Licence.enumFeatureLevel.flv_PersonalDeveloper
                     If Not Commons.o__Licences.FeatureLevelCheck("M126", Licence.enumFeatureLevel.flv_PersonalDeveloper) Then
-                        Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_InvalidLevel, vbCrLf, Utilities.StringQuote(Me.Caption), Commons.o__Licences.Licence("M126")(False, Licence.enumFeatureLevel.flv_PersonalDeveloper)))
+                        Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_InvalidLevel, vbCrLf, Utilities.StringQuote(Me.Caption), Commons.o__Licences.LicenceItems("M126")(False, Licence.enumFeatureLevel.flv_PersonalDeveloper)))
                         Me.IsValid = False
                     ElseIf Me.PubLevel = Licence.enumFeatureLevel.flv_PersonalDeveloper AndAlso
-                                String.Compare(Me.PubEmail, Commons.o__Licences.Licence("M126").LMail, True) <> 0 Then
+                                String.Compare(Me.PubEmail, Commons.o__Licences.LicenceItems("M126").LMail, True) <> 0 Then
                         Utilities.StringAppendLine(s_Warnings, String.Format(My.Resources.AppStudio.T_Loader_WrongLicence, vbCrLf, Utilities.StringQuote(Me.Caption)))
                         Me.IsValid = False
                     End If
@@ -456,7 +476,7 @@ Friend Class App
             o_MenuButton.Validate(s_Errors, s_Warnings)
         Next
 
-        For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+        For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
             o_AppEvent.Validate(s_Errors, s_Warnings)
         Next
 
@@ -646,7 +666,7 @@ Friend Class App
         Dim b_Return As Boolean = False
 
         '*** Load custom info about the given App
-        Me.AppInfo = Nothing
+        Me.AppInfo = o_AppInfo
 
         Try
             '*** Read the XML file
@@ -838,8 +858,8 @@ Friend Class App
                                                                "writeSchema", 0), 0, 9999)
             End If
 
-            Me.PubLevel = Me.PubLevelNormalise(Commons.o__Licences.Licence("M126").LFeatureLevel)
-            Me.PubEmail = Commons.o__Licences.Licence("M126").LMail
+            Me.PubLevel = Me.PubLevelNormalise(Commons.o__Licences.LicenceItems("M126").LFeatureLevel)
+            Me.PubEmail = Commons.o__Licences.LicenceItems("M126").LMail
 
             '*** Import TextTokens
             If Not Me.TextTokens.Import(m_StartTopic) Then b_Return = False
@@ -905,7 +925,7 @@ Friend Class App
         '*** Export the AppEvents
         If Me.HasAppEvents Then
             '*** Set App to be default context until changed by the configuration being applied
-            For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+            For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
                 If Not o_AppEvent.Export() Then b_Return = False
             Next
         End If
@@ -963,7 +983,7 @@ Friend Class App
         End If
 
         If Me.HasAppEvents Then
-            For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+            For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
                 o_AppEvent.Unexport()
             Next
         End If
@@ -995,7 +1015,7 @@ Friend Class App
         '*** Export first any AppEvents in order of EventType and append output
         '*** Set App to be default context until changed by the configuration being applied
         If Me.HasAppEvents Then
-            For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+            For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
                 If Not o_AppEvent.Export(s_StringBuilder) Then b_Return = False
             Next
         End If
@@ -1088,7 +1108,7 @@ Friend Class App
 
             If Me.HasAppEvents Then
                 '*** Set App to be default context until changed by the configuration being applied
-                For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+                For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
 
                     If Not o_AppEvent.Export(m_TargetTopic, m_SubTopic, False, False, False) Then b_Return = False
                 Next
@@ -1177,7 +1197,7 @@ Friend Class App
 
                 '*** Retrieve Appevents
                 If Me.HasAppEvents Then
-                    For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+                    For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
                         o_AppEvent.Export(o_XMLTextWriter)
                     Next
                 End If
@@ -1263,7 +1283,7 @@ Friend Class App
         Get
             '*** Changed logic to prevent loop-back to the getter from the AppEvents getter invoked by testing AppEvents.Count
             Dim i_Return As Integer = 0
-            If Me.o__AppEvents IsNot Nothing Then i_Return = Me.o__AppEvents.ItemArray.Count
+            If Me.o__AppEvents IsNot Nothing Then i_Return = Me.o__AppEvents.AppEvents.Count
             Return i_Return
         End Get
     End Property
@@ -1279,7 +1299,7 @@ Friend Class App
 
         Get
             Dim b_Return As Boolean = False
-            If Me.HasAppEvents Then b_Return = Me.AppEvents.HasAppEvent(e_EventType)
+            If Me.HasAppEvents Then b_Return = Me.AppEvents.HasEvent(e_EventType)
             Return b_Return
         End Get
     End Property
@@ -1455,7 +1475,7 @@ Friend Class App
             Next
         End If
         If Me.HasAppEvents Then
-            For Each o_AppEvent As AppEvent In Me.AppEvents.ItemArray
+            For Each o_AppEvent As AppEvent In Me.AppEvents.AppEvents
                 o_AppEvent.ResetCachedArgs()
             Next
         End If

@@ -63,9 +63,9 @@ Friend Class AppChooserForm
                 End Select
                 Select Case b_IsReadWrite
                     Case TriState.True
-                        b_HasItem = b_HasItem And o_Appinfo.IsReadWrite(b_IncludeBaseApp)
+                        b_HasItem = b_HasItem And o_Appinfo.IsFolderReadWrite(b_IncludeBaseApp)
                     Case TriState.False
-                        b_HasItem = b_HasItem And Not o_Appinfo.IsReadWrite(b_IncludeBaseApp)
+                        b_HasItem = b_HasItem And Not o_Appinfo.IsFolderReadWrite(b_IncludeBaseApp)
                     Case TriState.UseDefault
                         ' Do nothing.
                 End Select

@@ -216,7 +216,7 @@ Friend Class AppInfo
     End Property
 
 
-    Friend ReadOnly Property IsFolderReadWrite(b_IncludeBaseApp As Boolean) As Boolean
+    Friend Default ReadOnly Property IsFolderReadWrite(b_IncludeBaseApp As Boolean) As Boolean
         Get
             ' Checked once per Folder value. Setting Folder resets it.
             If Me.b__IsFolderReadWrite = TriState.UseDefault Then

@@ -173,7 +173,7 @@ Friend Class AppInfos : Implements IDisposable
                         Me.b__HasReadWriteApps = TriState.True
                         Exit For
                     Else
-                        If o_Appinfo.IsReadWrite(False) Then
+                        If o_Appinfo.IsFolderReadWrite(False) Then
                             Me.b__HasReadWriteApps = TriState.True
                             Exit For
                         End If
@@ -190,7 +190,7 @@ Friend Class AppInfos : Implements IDisposable
                 Me.b__HasReadOnlyApps = TriState.False
                 For Each o_Appinfo In Me.Items
                     If Not o_Appinfo.IsBaseApp Then
-                        If Not o_Appinfo.IsReadWrite(False) Then
+                        If Not o_Appinfo.IsFolderReadWrite(False) Then
                             Me.b__HasReadOnlyApps = TriState.True
                             Exit For
                         End If
@@ -214,9 +214,9 @@ Friend Class AppInfos : Implements IDisposable
             Else
                 Select Case b_GetReadWriteApps
                     Case TriState.True
-                        If o_Id.IsReadWrite(False) Then b_HasItem = True
+                        If o_Id.IsFolderReadWrite(False) Then b_HasItem = True
                     Case TriState.False
-                        If Not o_Id.IsReadWrite(False) Then b_HasItem = True
+                        If Not o_Id.IsFolderReadWrite(False) Then b_HasItem = True
                     Case TriState.UseDefault
                         b_HasItem = True
                 End Select

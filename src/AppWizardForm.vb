@@ -10,6 +10,7 @@ Friend Class AppWizardForm
         apw_Install = 2
         apw_Update = 3
         apw_Refresh = 4
+        apw_InstallCopy = 5
     End Enum
 
     Private s__AppName As String = String.Empty

@@ -1626,7 +1626,7 @@ Friend Module BasicActions
         ' The old key is read before the form opens, because LicenceForm can change the stored
         ' licence.
         If o__Licences.HasLicence(o_App.Fla(True), False) Then
-            s_OldLicence = o__Licences.ag(o_App.Fla(True)).LValue
+            s_OldLicence = o__Licences.LicenceItems(o_App.Fla(True)).LValue
         End If
 
         Using m_LicenceForm _
@@ -1636,7 +1636,7 @@ Friend Module BasicActions
                     ' A reload of the base app is queued only after OK and only when the key
                     ' value changed. A licence that no longer exists after the form queues
                     ' nothing. The function always returns True.
-                    If s_OldLicence <> o__Licences.ag(o_App.Fla(True)).LValue Then
+                    If s_OldLicence <> o__Licences.LicenceItems(o_App.Fla(True)).LValue Then
                         'Reload app with new licence entry
                         o__AdminActionQueue.Enqueue(Nothing, Nothing, EnumEventType.evt_None, o__BaseApp, EnumActionTypes.act_AdminReload, s_Caption, {"admin.Reload"})
                     End If
@@ -1660,14 +1660,14 @@ Friend Module BasicActions
 
         Dim s_OldLicence As String = String.Empty
         If o__Licences.HasLicence(s_FLA, False) Then
-            s_OldLicence = o__Licences.ag(s_FLA).LValue
+            s_OldLicence = o__Licences.LicenceItems(s_FLA).LValue
         End If
 
         Using m_LicenceForm _
                 = New LicenceForm(s_AppName, s_FLA, i_ProductCode, s_Caption)
             If Utilities.FormShowDialog(m_LicenceForm) = DialogResult.OK Then
                 If o__Licences.HasLicence(s_FLA, False) Then
-                    If s_OldLicence <> o__Licences.ag(s_FLA).LValue Then
+                    If s_OldLicence <> o__Licences.LicenceItems(s_FLA).LValue Then
                         'Reload app with new licence entry
                         o__AdminActionQueue.Enqueue(Nothing, Nothing, EnumEventType.evt_None, o__BaseApp, EnumActionTypes.act_AdminReload, s_Caption, {"admin.Reload"})
                     End If
@@ -1728,11 +1728,11 @@ Friend Module BasicActions
             s_Text = s_Text & String.Format("{0}{0}Installed product: {1} ({2}), Product Code {3}, Version ""{4}"", Built {5}",
                   ControlChars.CrLf, o__BaseApp.Caption, o__BaseApp.Fla(True), o__BaseApp.ProductCode.ToString, o__BaseApp.TextTokens.TokenResolveThis("this.app.version", False), o__BaseApp.TextTokens.TokenResolveThis("this.app.date", False))
             s_Text = s_Text & String.Format("{0}{1} Licence key(s)",
-                 ControlChars.CrLf, o__Licences.ag.Count.ToString)
+                 ControlChars.CrLf, o__Licences.LicenceItems.Count.ToString)
 
             ' With UseSystemPasswordChar on, keys are masked with one "*" per character, so a
             ' seven-character key shows as seven stars. Invalid keys are always shown in full.
-            For Each m_Attribute In o__Licences.ag
+            For Each m_Attribute In o__Licences.LicenceItems
                 If Not My.Settings.UseSystemPasswordChar Or
                         m_Attribute.Value.Status = Licence.EnumLStatus.lst_Invalid Then
                     s_Value = m_Attribute.Value.LValue

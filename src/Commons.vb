@@ -912,6 +912,11 @@ Friend Module Commons
         act_AdminRaiseEvent = 75
         act_AdminFactoryReset = 76
         act_AdminDeleteFile = 77
+        'never produced by StringToActionType
+        act_GetUniqueValue = 78
+        act_SetArgsConditional = 79
+        act_ConditionalRun = 80
+        act_ConditionalRunApp = 81
         '---
     End Enum
 
@@ -973,6 +978,11 @@ Friend Module Commons
     ''' This lets several element types be combined in one value. ConfigElementTypeToString names
     ''' single members only, so a combined value is reported as "Unknown".
     ''' </summary>
+    Friend Enum EnumAddToMenuType
+        atm_Deferred
+        atm_Immediate
+    End Enum
+
     Friend Enum EnumConfigElementType
         cet_Unknown = 0
         cet_None = 1
@@ -987,6 +997,7 @@ Friend Module Commons
         cet_FolderInstallNode = 8192
         cet_FileInstallNode = 16384
         cet_FileUninstallNode = 32768
+        cet_NotUsed = 65536
     End Enum
 
     ''' <summary>

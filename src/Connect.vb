@@ -71,10 +71,10 @@
         as_Params(3) = "0" ' Days left
         If Commons.s__CurrentFLA.Length > 0 Then
             If Commons.o__Licences.HasLicence(Commons.s__CurrentFLA, False) Then
-                as_Params(1) = Commons.o__Licences.Licence(Commons.s__CurrentFLA).LProductCode.ToString
+                as_Params(1) = Commons.o__Licences.LicenceItems(Commons.s__CurrentFLA).LProductCode.ToString
                 ' Cast to Integer so the field carries the level as a number.
-                as_Params(2) = CType(Commons.o__Licences.Licence(Commons.s__CurrentFLA).LFeatureLevel, Integer).ToString
-                as_Params(3) = Commons.o__Licences.Licence(Commons.s__CurrentFLA).LDaysLeft.ToString
+                as_Params(2) = CType(Commons.o__Licences.LicenceItems(Commons.s__CurrentFLA).LFeatureLevel, Integer).ToString
+                as_Params(3) = Commons.o__Licences.LicenceItems(Commons.s__CurrentFLA).LDaysLeft.ToString
             End If
         End If
         as_Params(4) = Commons.s__CurrentCaption

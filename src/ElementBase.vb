@@ -317,7 +317,7 @@ Friend MustInherit Class ElementBase
 		Get
 			Dim b_Ok As Boolean = True
 			If He.Has(EnableLevel, Licence.enumFeatureLevel.flv_DualLevel) Then
-				b_Ok = Commons.o__Licences.FeatureLevelCheck(ThisApp.DualLevelChar, ThisApp(True), EnableLevel)
+				b_Ok = Commons.o__Licences.FeatureLevelCheck(ThisApp.DualLevelChar, ThisApp.FLA(True), EnableLevel)
 			End If
 
 			Return b_Ok
@@ -340,7 +340,7 @@ Friend MustInherit Class ElementBase
 			' Any DisplayLevel above zero requires a licence check. Zero or below displays without
 			' one.
 			If DisplayLevel > 0 Then
-				b_Ok = Commons.o__Licences.FeatureLevelCheck(ThisApp.DualLevelChar, ThisApp(True), DisplayLevel)
+				b_Ok = Commons.o__Licences.FeatureLevelCheck(ThisApp.DualLevelChar, ThisApp.FLA(True), DisplayLevel)
 			End If
 
 			Return b_Ok

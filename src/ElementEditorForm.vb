@@ -1034,7 +1034,7 @@ Friend Class ElementEditorForm
 
                     ' Higher levels
                     For i_Level = 0 To 15
-                        s_ValueTip = String.Format("Display at or above {0}", Commons.o__Licences.ItemByCode("M126")(True, CType(i_Level, Licence.enumFeatureLevel)))
+                        s_ValueTip = String.Format("Display at or above {0}", Commons.o__Licences.LicenceItems("M126")(True, CType(i_Level, Licence.enumFeatureLevel)))
                         o__cboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Level.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Level)
                         o__cboItem.FormatString = "00"
                         .Add(o__cboItem)
@@ -1049,7 +1049,7 @@ Friend Class ElementEditorForm
 
                     ' Higher Levels
                     For i_Level = 0 To 15
-                        s_ValueTip = String.Format("Enable at or above {0}", Commons.o__Licences.ItemByCode("M126")(True, CType(i_Level, Licence.enumFeatureLevel)))
+                        s_ValueTip = String.Format("Enable at or above {0}", Commons.o__Licences.LicenceItems("M126")(True, CType(i_Level, Licence.enumFeatureLevel)))
                         o__cboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Level.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Level)
                         o__cboItem.FormatString = "00"
                         .Add(o__cboItem)

@@ -9,6 +9,12 @@ Friend Class InstallerClass
     '
     '======================================================================================================
 
+    Friend Enum enumInstallerState
+        ics_Empty
+        ics_Ready
+        ics_Error
+    End Enum
+
     Private o__InfoForm As InfoForm = Nothing
 
     ''' <summary>

@@ -39,7 +39,7 @@ Module InstallerUtilities
     '''</remarks>
     Friend Function TopicInsertInstallerNode(ByVal m_ParentTopic As MindManager.Interop.Topic, _
                                              ByVal e_ConfigElementType As EnumConfigElementType, _
-                                             ByVal s_Text As String) As MindManager.Interop.Topic
+                                             Optional ByVal s_Text As String = "") As MindManager.Interop.Topic
 
         ' Stays Nothing, and Nothing is returned, when an AppInstallNode is requested under a
         ' topic that is not the central topic.

@@ -198,6 +198,8 @@ Friend Class Licence
     flv_CommercialDeveloper = 11
     flv_PlatformDeveloper = 13
     flv_Superuser = 15
+    'flag bit: the level is checked against the app's dual-level licence too
+    flv_DualLevel = 16
   End Enum
 
   ''' <summary>
@@ -215,7 +217,7 @@ Friend Class Licence
   ''' <summary>
   ''' Feature (access) level of this licence, exposed as a string
   ''' </summary>
-  Friend ReadOnly Property LFeatureLevelAsString(ByVal b_IncludeValue As Boolean, Optional ByVal e_Override As enumFeatureLevel = enumFeatureLevel.flv_None) As String
+  Friend Default ReadOnly Property LFeatureLevelAsString(ByVal b_IncludeValue As Boolean, Optional ByVal e_Override As enumFeatureLevel = enumFeatureLevel.flv_None) As String
     Get
       Dim e_Level As enumFeatureLevel
       Dim b_Parsed As Boolean = False
@@ -498,3 +500,12 @@ Friend Class Licence
 #End Region
 
 End Class
+
+''' <summary>
+''' Flag tests on feature levels.
+''' </summary>
+Friend Module He
+  Friend Function Has(e_Level As Licence.enumFeatureLevel, e_Flag As Licence.enumFeatureLevel) As Boolean
+    Return (CInt(e_Level) And CInt(e_Flag)) = CInt(e_Flag)
+  End Function
+End Module

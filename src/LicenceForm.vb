@@ -84,7 +84,7 @@ Friend Class LicenceForm
 		' The locally held licence value is always the current value.
 		' An external reference to the licence must store the current value somewhere.
 		If Commons.o__Licences.HasLicence(Me.o__App.FLA, False) Then
-			Me.txtLicence.Text = Commons.o__Licences.Items(Me.o__App.FLA).LValue
+			Me.txtLicence.Text = Commons.o__Licences.LicenceItems(Me.o__App.FLA).LValue
 		Else
 			Me.txtLicence.Text = String.Empty
 		End If
@@ -169,7 +169,7 @@ Friend Class LicenceForm
 		InputsAreModified = False
 
 		If Commons.o__Licences.HasLicence(Me.o__App.FLA, False) Then
-			s_LicenceValue = Commons.o__Licences.Items(Me.o__App.FLA).LValue
+			s_LicenceValue = Commons.o__Licences.LicenceItems(Me.o__App.FLA).LValue
 		End If
 
 		' Text is compared untrimmed while the stored value was trimmed, so leading or trailing
@@ -188,9 +188,9 @@ Friend Class LicenceForm
 
 		Try
 			If Not (Commons.o__Licences.HasLicence(Me.o__App.FLA, False)) Then
-				Commons.o__Licences.Items.Add(Me.o__App.FLA, New Licence(Me.o__App.FLA, Utilities.MindManagerUserEmail(True), 0, 0))
+				Commons.o__Licences.LicenceItems.Add(Me.o__App.FLA, New Licence(Me.o__App.FLA, Utilities.MindManagerUserEmail(True), 0, 0))
 			End If
-			Commons.o__Licences.Items(Me.o__App.FLA).LValue = Me.txtLicence.Text.Trim
+			Commons.o__Licences.LicenceItems(Me.o__App.FLA).LValue = Me.txtLicence.Text.Trim
 
 			Commons.o__Licences.SaveToSettings()
 

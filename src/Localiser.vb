@@ -92,7 +92,7 @@ Friend Class Localiser
 
 #Region "Resolve Values"
 
-    Friend Sub ResolveValue(ByRef s_TokenValue As String, ByVal b_Multiline As TriState)
+    Friend Sub ResolveValue(ByRef s_TokenValue As String, Optional ByVal b_Multiline As TriState = TriState.UseDefault)
         If Not String.IsNullOrEmpty(s_TokenValue) AndAlso CanResolveValues() Then
             ' A value without the delimiter is language-neutral and is returned unchanged, line
             ' breaks included.

@@ -530,11 +530,11 @@ Friend Class OptionsForm
                     ' s holds the licence value before the dialog and stays empty if there was
                     ' none. A reload is requested only when a licence exists afterwards and its
                     ' value differs.
-                    If Commons.o__Licences.HasLicence(Commons.o__BaseApp(True), False) Then s = Commons.o__Licences.LicenceOf(Commons.o__BaseApp(True)).LValue
+                    If Commons.o__Licences.HasLicence(Commons.o__BaseApp.FLA(True), False) Then s = Commons.o__Licences.LicenceItems(Commons.o__BaseApp.FLA(True)).LValue
 
                     Using f As New LicenceForm(Commons.o__BaseApp, My.Resources.AppStudio.T_LicenceForm_Caption)
-                        If Utilities.FormShowDialog(f) = DialogResult.OK AndAlso Commons.o__Licences.HasLicence(Commons.o__BaseApp(True), False) Then
-                            t = Commons.o__Licences.LicenceOf(Commons.o__BaseApp(True)).LValue
+                        If Utilities.FormShowDialog(f) = DialogResult.OK AndAlso Commons.o__Licences.HasLicence(Commons.o__BaseApp.FLA(True), False) Then
+                            t = Commons.o__Licences.LicenceItems(Commons.o__BaseApp.FLA(True)).LValue
                             If s <> t Then ' If the base app licence changed, then reload menu
                                 e__ExtendedReturnStatus = enumExtendedReturnStatus.ers_ReloadApps
                                 DialogResult = DialogResult.OK

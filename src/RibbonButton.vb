@@ -546,7 +546,7 @@ Friend Class RibbonButton
                 TopicGetPropertyValueAsBoolean(m_Topic, "isUndoable", False))
         End If
         If (TopicHasCustomProperty(m_Topic, "undoCaption")) Then
-            Me.UndoCaptionResolved = TopicGetConfigPropertyAsString(m_Topic, "undoCaption")
+            Me.UndoCaption(True) = TopicGetConfigPropertyAsString(m_Topic, "undoCaption")
         End If
 
         If (Utilities.TopicFindConfigElements(o_Topics, m_Topic, _
@@ -822,7 +822,7 @@ Friend Class RibbonButton
                     If (MMControl Is Nothing) Then
 
                         ' maybe someone else owns a button with the same Me.CaptionResolved
-                        m_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab, Me.ParentGroup.ParentTab)
+                        m_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab(False), Me.ParentGroup.ParentTab)
                         If (m_RibbonTab IsNot Nothing) Then
                             ' someone else owns the control - there must be only one
                             If (m_RibbonTab.HasRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me)) Then
@@ -959,7 +959,7 @@ Friend Class RibbonButton
                 If (MMCommand Is Nothing) Then
 
                     ' or maybe some one else owns a button with the same Me.CaptionResolved
-                    m_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab, Me.ParentGroup.ParentTab)
+                    m_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab(False), Me.ParentGroup.ParentTab)
                     If (m_RibbonTab IsNot Nothing) Then
                         If (m_RibbonTab.HasRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me)) Then
                             ' yes, we should pick up a reference and return it
@@ -989,7 +989,7 @@ Friend Class RibbonButton
                             ' set Me.IsUndoable if True, set Me.UndoCaption
                             .IsUndoable = Me.IsUndoable
                             If (Me.IsUndoable) Then
-                                .UndoCaption = Me.UndoCaptionResolved
+                                .UndoCaption = Me.UndoCaptionResolved(False)
                             End If
 
                             ' tool tip is Me.TipResolved and Me.CaptionResolved

@@ -1,5 +1,10 @@
 Imports System.IO
 
+''' <summary>Levels passed to SessionLog.Push by procedure tracing.</summary>
+Friend Enum EnumDebugLevels
+    dbg_ProcedureCall = 4
+End Enum
+
 ''' <summary>
 ''' Indented begin/end log over My.Application.Log. Nothing is written unless the logging level from
 ''' settings is above zero.

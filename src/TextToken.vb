@@ -136,7 +136,7 @@ Friend Class TextToken
     ''' override if present, else the template value. Example: template "A" and stored "B" give
     ''' A, B and B. With nothing stored they give A, "" and A.
     ''' </summary>
-    Friend Property Value(ByVal e_Source As enumTokenDataSource) As String
+    Friend Default Property Value(ByVal e_Source As enumTokenDataSource) As String
         Get
             Dim s_NVValue As String = String.Empty
             Select Case e_Source

@@ -3192,7 +3192,7 @@ Module Utilities
     ''' b_Force is True. Basic is the opposite of b_Hidden. A topic whose data container holds
     ''' something other than custom properties is left unchanged.
     ''' </summary>
-    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, s_Value$, b_Hidden As Boolean, b_ReadOnly As Boolean, b_Force As Boolean)
+    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, s_Value$, Optional b_Hidden As Boolean = False, Optional b_ReadOnly As Boolean = False, Optional b_Force As Boolean = True)
 
         'Add custom property to selected topic so that it can be updated or written to the project file.
         'An existing property will be overwritten if b_Force is set True
@@ -3225,7 +3225,7 @@ Module Utilities
     ''' <summary>
     ''' Same rules as the text overload, with an integer-typed property.
     ''' </summary>
-    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, i_Value%, b_Hidden As Boolean, b_ReadOnly As Boolean, b_Force As Boolean)
+    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, i_Value%, Optional b_Hidden As Boolean = False, Optional b_ReadOnly As Boolean = False, Optional b_Force As Boolean = True)
 
         'Add custom property to selected topic so that it can be updated or written to the project file.
         'An existing property will be overwritten if b_Force is set True
@@ -3257,7 +3257,7 @@ Module Utilities
     ''' <summary>
     ''' Same rules as the text overload, with a boolean-typed property.
     ''' </summary>
-    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, b_Value As Boolean, b_Hidden As Boolean, b_ReadOnly As Boolean, b_Force As Boolean)
+    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, b_Value As Boolean, Optional b_Hidden As Boolean = False, Optional b_ReadOnly As Boolean = False, Optional b_Force As Boolean = True)
 
         'Add custom property to selected topic so that it can be updated or written to the project file.
         'An existing property will be overwritten if b_Force is set True
@@ -3289,7 +3289,7 @@ Module Utilities
     ''' <summary>
     ''' Same rules as the text overload, with a date-and-time property.
     ''' </summary>
-    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, d_Value As DateTime, b_Hidden As Boolean, b_ReadOnly As Boolean, b_Force As Boolean)
+    Friend Sub TopicAssertCustomProperty(m_Topic As Topic, s_PropertyName$, d_Value As DateTime, Optional b_Hidden As Boolean = False, Optional b_ReadOnly As Boolean = False, Optional b_Force As Boolean = True)
 
         'Add custom property to selected topic so that it can be updated or written to the project file.
         'An existing property will be overwritten if b_Force is set True
@@ -3917,7 +3917,7 @@ Module Utilities
 
         RibbonGetTabList = New List(Of String)
         ' Hidden tabs are skipped. The exclusion compares display names case-sensitively.
-        For Each o_Tab As ribbonTab In ConnectFunctions.m__MindManager.Ribbon.Tabs
+        For Each o_Tab As Mindjet.MindManager.Interop.ribbonTab In ConnectFunctions.m__MindManager.Ribbon.Tabs
             If o_Tab.Visible Then
                 If String.IsNullOrEmpty(s_ExcludeThis) Or (String.Compare(o_Tab.DisplayName, s_ExcludeThis, False) <> 0) Then
                     RibbonGetTabList.Add(o_Tab.DisplayName)
@@ -4103,9 +4103,9 @@ Module Utilities
 
 #Region "--- Ribbon -----------------------------------------------------------------------------------------------------"
 
-    Friend Function MMGetTabByURI(s_URI$) As ribbonTab
+    Friend Function MMGetTabByURI(s_URI$) As Mindjet.MindManager.Interop.ribbonTab
 
-        Dim m_MMTab As ribbonTab
+        Dim m_MMTab As Mindjet.MindManager.Interop.ribbonTab
 
         m_MMTab = ConnectFunctions.m__MindManager.Ribbon.Tabs.FindRibbonTabByUri(s_URI)
         Return m_MMTab
@@ -4115,11 +4115,11 @@ Module Utilities
     ''' <summary>
     ''' Trimmed, case-insensitive match. The first tab wins.
     ''' </summary>
-    Friend Function MMGetTabByCaption(s_Caption$) As ribbonTab
+    Friend Function MMGetTabByCaption(s_Caption$) As Mindjet.MindManager.Interop.ribbonTab
 
         MMGetTabByCaption = Nothing
         s_Caption = s_Caption.Trim.ToLower
-        For Each m_Tab As ribbonTab In ConnectFunctions.m__MindManager.Ribbon.Tabs
+        For Each m_Tab As Mindjet.MindManager.Interop.ribbonTab In ConnectFunctions.m__MindManager.Ribbon.Tabs
             If String.Compare(m_Tab.DisplayName.Trim.ToLower, s_Caption) = 0 Then
                 MMGetTabByCaption = m_Tab
                 Exit For
@@ -4128,7 +4128,7 @@ Module Utilities
 
     End Function
 
-    Friend Function MMGetGroupByURI(m_Tab As ribbonTab, s_URI As String) As RibbonGroup
+    Friend Function MMGetGroupByURI(m_Tab As Mindjet.MindManager.Interop.ribbonTab, s_URI As String) As Mindjet.MindManager.Interop.RibbonGroup
 
         MMGetGroupByURI = Nothing
         If m_Tab Is Nothing = False Then
@@ -4140,12 +4140,12 @@ Module Utilities
     ''' <summary>
     ''' Trimmed, case-insensitive match. A Nothing tab gives Nothing.
     ''' </summary>
-    Friend Function MMGetGroupByCaption(m_Tab As ribbonTab, s_Caption As String) As RibbonGroup
+    Friend Function MMGetGroupByCaption(m_Tab As Mindjet.MindManager.Interop.ribbonTab, s_Caption As String) As Mindjet.MindManager.Interop.RibbonGroup
 
         MMGetGroupByCaption = Nothing
         If m_Tab Is Nothing = False Then
             s_Caption = s_Caption.Trim.ToLower
-            For Each m_Group As RibbonGroup In m_Tab.Groups
+            For Each m_Group As Mindjet.MindManager.Interop.RibbonGroup In m_Tab.Groups
                 If String.Compare(m_Group.DisplayName.Trim.ToLower, s_Caption) = 0 Then
                     MMGetGroupByCaption = m_Group
                     Exit For
