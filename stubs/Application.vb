@@ -34,7 +34,7 @@ Namespace Mindjet.MindManager.Interop
 
     ''' <summary>Named attribute values of one namespace.</summary>
     Public Class AttributeSet
-        Friend ReadOnly Values As New Dictionary(Of String, String)
+        Public ReadOnly Values As New Dictionary(Of String, String)
         Private ReadOnly Owner As AttributeOwner
         Friend Sub New(owner As AttributeOwner)
             Me.Owner = owner
@@ -56,7 +56,7 @@ Namespace Mindjet.MindManager.Interop
 
     ''' <summary>Anything carrying attributes by namespace (application, document, topic).</summary>
     Public Class AttributeOwner
-        Friend ReadOnly AttributeSets As New Dictionary(Of String, AttributeSet)
+        Public ReadOnly AttributeSets As New Dictionary(Of String, AttributeSet)
         Friend Overridable Sub Touch()
         End Sub
         Public Function HasAttributesNamespace(ns As String) As Boolean

@@ -11,7 +11,7 @@
 '     <topic guid="G" text="Central topic">       the central topic (required, exactly one)
 '       <notes>plain text</notes>
 '       <attributes ns="URI"><attribute name="N" value="V"/></attributes>
-'       <property uri="U" name="N" format="Text|Integer|Boolean|DateAndTime|Date|Time|Currency|Percentage|Real"
+'       <property uri="U (default: N)" name="N" format="Text|Integer|Boolean|DateAndTime|Date|Time|Currency|Percentage|Real"
 '                 value="V" basic="True" readonly="False"/>        custom properties (values invariant, dates yyyy-MM-ddTHH:mm:ss)
 '       <hyperlink address="A" title="T"/>
 '       <attachment name="file.ext" guid="G" created="DATE" modified="DATE">BASE64 OF THE FILE'S BYTES</attachment>
@@ -81,7 +81,7 @@ Namespace Mindjet.MindManager.Interop
             Me.App = app
             app.MapCounter += 1
             NewName = "Map" & app.MapCounter.ToString(CultureInfo.InvariantCulture)
-            CentralTopic = New Topic(Me, Nothing, NewName)
+            CentralTopic = New Topic(Me, Nothing, "Central Topic")
         End Sub
 
         Public ReadOnly Property Guid As String = System.Guid.NewGuid().ToString()
@@ -191,7 +191,7 @@ Namespace Mindjet.MindManager.Interop
                 For Each g As MapMarkerGroup In MapMarkerGroups
                     w.WriteStartElement("markers")
                     w.WriteAttributeString("name", g.Name)
-                    w.WriteAttributeString("type", g.Type.ToString().Substring(22))
+                    w.WriteAttributeString("type", g.Type.ToString().Substring(20))
                     For Each m As MapMarker In g
                         w.WriteStartElement("marker")
                         w.WriteAttributeString("label", m.Label)
@@ -235,7 +235,7 @@ Namespace Mindjet.MindManager.Interop
                     w.WriteStartElement("property")
                     w.WriteAttributeString("uri", p.Uri)
                     w.WriteAttributeString("name", p.CustomPropertyName)
-                    w.WriteAttributeString("format", p.CustomPropertyFormat.FormatType.ToString().Substring(28))
+                    w.WriteAttributeString("format", p.CustomPropertyFormat.FormatType.ToString().Substring(26))
                     w.WriteAttributeString("value", If(TypeOf p.Value Is Date, CDate(p.Value).ToString(DateFormat, Inv), Convert.ToString(p.Value, Inv)))
                     w.WriteAttributeString("basic", p.Basic.ToString())
                     w.WriteAttributeString("readonly", p.ReadOnly.ToString())
@@ -334,7 +334,7 @@ Namespace Mindjet.MindManager.Interop
                     Case "property"
                         If t.DataContainer.DataContainerType = MmDataContainerType.mmDataContainerTypeNone Then t.DataContainer.InsertCustomProperties()
                         Dim f = CType([Enum].Parse(GetType(MmCustomPropertyFormatType), "mmCustomPropertyFormatType" & c.GetAttribute("format"), True), MmCustomPropertyFormatType)
-                        Dim p As CustomProperty = t.DataContainer.CustomProperties.CustomPropertyCollection.AddCustomProperty(c.GetAttribute("uri"), c.GetAttribute("name"), f)
+                        Dim p As CustomProperty = t.DataContainer.CustomProperties.CustomPropertyCollection.AddCustomProperty(If(c.GetAttribute("uri") = "", c.GetAttribute("name"), c.GetAttribute("uri")), c.GetAttribute("name"), f)
                         Dim v As String = c.GetAttribute("value")
                         Select Case f
                             Case MmCustomPropertyFormatType.mmCustomPropertyFormatTypeText : p.Value = v

@@ -290,8 +290,8 @@ Namespace Mindjet.MindManager.Interop
 
     Public Class Icons
         Private ReadOnly Owner As Topic
-        Friend ReadOnly Stock As New List(Of MmStockIcon)
-        Friend ReadOnly Custom As New List(Of String)
+        Public ReadOnly Stock As New List(Of MmStockIcon)
+        Public ReadOnly Custom As New List(Of String)
         Friend Sub New(owner As Topic)
             Me.Owner = owner
         End Sub
@@ -314,7 +314,7 @@ Namespace Mindjet.MindManager.Interop
 
     Public Class TextLabels
         Private ReadOnly Owner As Topic
-        Friend ReadOnly Labels As New List(Of String)
+        Public ReadOnly Labels As New List(Of String)
         Friend Sub New(owner As Topic)
             Me.Owner = owner
         End Sub

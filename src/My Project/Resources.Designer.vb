@@ -308,27 +308,28 @@ Namespace My.Resources
             End Get
         End Property
 
+        ' Images are PNG streams, so this resource file needs no deserializing reader.
         Friend ReadOnly Property signature_unsigned() As Global.System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("signature_unsigned", resourceCulture), Global.System.Drawing.Bitmap)
+                Return New Global.System.Drawing.Bitmap(ResourceManager.GetStream("signature_unsigned", resourceCulture))
             End Get
         End Property
 
         Friend ReadOnly Property signature_signed() As Global.System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("signature_signed", resourceCulture), Global.System.Drawing.Bitmap)
+                Return New Global.System.Drawing.Bitmap(ResourceManager.GetStream("signature_signed", resourceCulture))
             End Get
         End Property
 
         Friend ReadOnly Property signature_invalid() As Global.System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("signature_invalid", resourceCulture), Global.System.Drawing.Bitmap)
+                Return New Global.System.Drawing.Bitmap(ResourceManager.GetStream("signature_invalid", resourceCulture))
             End Get
         End Property
 
         Friend ReadOnly Property _16_reveal() As Global.System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("_16_reveal", resourceCulture), Global.System.Drawing.Bitmap)
+                Return New Global.System.Drawing.Bitmap(ResourceManager.GetStream("_16_reveal", resourceCulture))
             End Get
         End Property
     End Module
