@@ -49,10 +49,24 @@ Module HostExample
             Dim psi As New ProcessStartInfo(Process.GetCurrentProcess().MainModule.FileName,
                 String.Join(" ", {Reflection.Assembly.GetEntryAssembly().Location}.Concat(args).Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}
             psi.EnvironmentVariables("HOME") = home
+            psi.EnvironmentVariables("HOSTEXAMPLE_PARENT") = Process.GetCurrentProcess().Id.ToString()
             Using p As Process = Process.Start(psi)
                 p.WaitForExit()
                 Return p.ExitCode
             End Using
+        End If
+        Dim parent As String = Environment.GetEnvironmentVariable("HOSTEXAMPLE_PARENT")
+        If parent IsNot Nothing Then   ' end with the first process (e.g. when it is killed)
+            Dim watch As New Threading.Thread(Sub()
+                                                  Try
+                                                      While Not Process.GetProcessById(CInt(parent)).HasExited
+                                                          Threading.Thread.Sleep(500)
+                                                      End While
+                                                  Catch
+                                                  End Try
+                                                  Environment.Exit(3)
+                                              End Sub) With {.IsBackground = True}
+            watch.Start()
         End If
         For Each v In {("HOME", ""), ("XDG_DATA_HOME", ".local/share"), ("XDG_CONFIG_HOME", ".config"), ("TMPDIR", "tmp")}
             Directory.CreateDirectory(Path.Combine(home, v.Item2))

@@ -174,8 +174,8 @@ Partial Friend Module AdminActions
                     b_Success = e_EventType <> EnumEventType.evt_None
                     If b_Success AndAlso s_AppName.Length = 0 Then
                         Using o_Form As New AppChooserForm(o__CommonAppInfos, True, TriState.UseDefault, TriState.UseDefault, TriState.True, TriState.UseDefault, s_Caption, "")
-                            If Utilities.FormShowDialog(o_Form) <> Windows.Forms.DialogResult.OK Then Return True
-                            s_AppName = o_Form.AppName
+                            If Utilities.FormShowDialog(o_Form) = Windows.Forms.DialogResult.OK Then s_AppName = Utilities.StringAssert(o_Form.AppName)
+                            If s_AppName.Length = 0 Then Return True
                         End Using
                     End If
                     If b_Success Then
@@ -301,8 +301,11 @@ Partial Friend Module AdminActions
             b_Result = False
         End Try
 
-        If s_Errors.Length > 0 Then Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, s_Errors, Nothing, InfoForm.EnumInfoFormType.ift_Error, True)
-        If s_Warnings.Length > 0 Then Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, s_Warnings, Nothing, InfoForm.EnumInfoFormType.ift_Info, True)
+        '*** One report of the load errors and warnings
+        If s_Errors.Length + s_Warnings.Length > 0 Then
+            Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, (s_Errors & vbCrLf & s_Warnings).Trim, Nothing,
+                                    If(s_Errors.Length > 0, InfoForm.EnumInfoFormType.ift_Error, InfoForm.EnumInfoFormType.ift_Info), True)
+        End If
         o__SessionLog.Pop()
 
         Return b_Result

@@ -799,8 +799,9 @@ Partial Friend Module AdminActions
 
     ''' <summary>
     ''' Inserts a new element, or installer node, of the type under the nearest topic, from the
-    ''' selection up (the central topic when nothing is selected), that may hold it. The new topic
-    ''' is selected through the queue and, with My.Settings.EditElementsOnInsert, edited at once.
+    ''' selection up (the central topic when nothing is selected), that may hold it. A new element
+    ''' starts from its SetDefaults values. The new topic is selected through the queue and, with
+    ''' My.Settings.EditElementsOnInsert, edited at once.
     ''' </summary>
     Private Function AdminElementInsert(o_App As App, m_Document As Document, m_Object As DocumentObject, e_Type As EnumConfigElementType) As Boolean
         Dim e_ParentTypes As EnumConfigElementType
@@ -838,6 +839,7 @@ Partial Friend Module AdminActions
             Select Case e_Type
                 Case EnumConfigElementType.cet_AppEvent
                     Using o_Element As New AppEvent(o_App)
+                        o_Element.SetDefaults()
                         o_Element.Name = s_Text
                         o_Element.Export(m_Parent, m_Topic, True, False, True)
                     End Using
@@ -848,21 +850,25 @@ Partial Friend Module AdminActions
                     End Using
                 Case EnumConfigElementType.cet_RibbonTab
                     Using o_Element As New RibbonTab(o_App)
+                        o_Element.SetDefaults()
                         o_Element.Caption = s_Text
                         o_Element.Export(m_Parent, m_Topic, True, False, True)
                     End Using
                 Case EnumConfigElementType.cet_RibbonGroup
                     Using o_Element As New RibbonGroup(o_App, Nothing)
+                        o_Element.SetDefaults()
                         o_Element.Caption = s_Text
                         o_Element.Export(m_Parent, m_Topic, True, False, True)
                     End Using
                 Case EnumConfigElementType.cet_RibbonButton
                     Using o_Element As New RibbonButton(o_App, Nothing, Nothing)
+                        o_Element.SetDefaults()
                         o_Element.Caption = s_Text
                         o_Element.Export(m_Parent, m_Topic, True, False, True)
                     End Using
                 Case EnumConfigElementType.cet_MenuButton
                     Using o_Element As New MenuButton(o_App, Nothing)
+                        o_Element.SetDefaults()
                         o_Element.Caption = s_Text
                         o_Element.Export(m_Parent, m_Topic, True, False, True)
                     End Using

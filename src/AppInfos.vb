@@ -40,7 +40,7 @@ Friend Class AppInfos : Implements IDisposable
                     b_DefaultAppsFolder = True
                     s_AppsFolder = StringWrapToken("AppsMenu_AppsFolder", False)
                     o__BaseApp.TextTokens.StringResolve(s_AppsFolder, True, False)
-                    If String.IsNullOrEmpty(s_AppsFolder) Then
+                    If String.IsNullOrEmpty(s_AppsFolder) OrElse StringContainsToken(s_AppsFolder) Then
                         s_AppsFolder = DefaultAppsFolder()
                     End If
                 End If

@@ -3716,6 +3716,7 @@ Module Utilities
     Friend Function NVTokenNames() As String()
 
         NVTokenNames = New String() {}
+        NVTokensAssert()
         If My.Settings.NVTokenNames.Count > 0 Then
             ReDim NVTokenNames(My.Settings.NVTokenNames.Count - 1)
             My.Settings.NVTokenNames.CopyTo(NVTokenNames, 0)
