@@ -1,15 +1,20 @@
 ' Example host program: it plays the host's part for the AppStudio add-in, on top of the host
 ' stand-in (../stubs), and no more. It creates the host application, connects the add-in as the host
 ' does at startup, then reads one command per line from standard input, does what the host does for
-' it, lets the host go idle once (so queued work runs) and prints the result (or "error: ...").
+' it, lets the host go idle once (so queued work runs) and prints the result (or "error: ..."):
+' one line, except ribbon / map / macros / menu MENU, which print one line per item. Like the host,
+' it shows the built-in tabs Home, Insert, Design, Review and View; add-in dialogs are modal on the X
+' display (run under xvfb-run). The run's base folders come from the add-in's own code: with backslash
+' paths it needs MONO_IOMAP=all.
 '
 '   mono HostExample.exe --home DIR [--version 26.0.140] [--language en-US]
 '
 ' Everything a run writes stays under DIR: host folders (DIR/Local, DIR/MyMaps, ...), and, because
 ' HOME, XDG_DATA_HOME, XDG_CONFIG_HOME and TMPDIR are pointed into DIR before the add-in loads, also
-' Mono's emulated registry (HOME/.mono/registry), the add-in's user settings (user.config under
-' Mono's local application data = XDG_DATA_HOME) and temporary files. LOCALAPPDATA/APPDATA are set
-' to the matching folders for the add-in's %VARIABLE% expansions.
+' Mono's emulated registry (HOME/.mono/registry), the add-in's user settings (My.Settings:
+' XDG_DATA_HOME/HostExample/HostExample.exe_Url_*/user.config) and temporary files. Mono reads HOME
+' once at start-up, so under Mono the program runs itself again with HOME=DIR (the second process
+' ends when the first one does). LOCALAPPDATA/APPDATA are set for the add-in's %VARIABLE% expansions.
 '
 ' Commands (captions are the displayed ones: first line, without "&"):
 '   ribbon                          every tab / group / button / child: "Tab/Group/Button [enabled|disabled, checked]"

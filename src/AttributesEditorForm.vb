@@ -52,7 +52,7 @@ Partial Friend Class AttributesEditorForm
             lblObject.Text = String.Format("TOPIC: ""{0}""", Utilities.TopicGetText(Me.Topic))
         End If
 
-        lblNamespace.Text = String.Format("Default namespace: ""{0}""", "https://www.vendor.example/attributes")
+        lblNamespace.Text = String.Format("Default namespace: ""{0}""", Commons.T_AttrNameSpace)
         lblAttr.Text = "[Namespace, ] Attribute:"
 
         Dim s_AttrManifest As String = String.Empty
@@ -164,7 +164,7 @@ Partial Friend Class AttributesEditorForm
         If HasDocument Then
             b_Return = Utilities.DocumentGetAttribute(Me.Document, s_Namespace, s_AttrName, s_AttrValue, "")
         ElseIf HasTopic Then
-            b_Return = Utilities.TopicGetAttribute(Me.Topic, "", s_AttrName, s_AttrValue)
+            b_Return = Utilities.TopicGetAttribute(Me.Topic, s_Namespace, s_AttrName, s_AttrValue)
         End If
 
         Return b_Return
