@@ -5,7 +5,7 @@ Public Class StartTests
     Public Sub J1_StartBuildsTheBaseAppAndStopRemovesIt()
         Dim h As New Host()
         Assert.NotNull(h.Tab("AppStudio"))
-        Assert.True(h.Run(Function() h.Button("AppStudio/AppStudio/Options").RaiseUpdateState().Enabled))
+        Assert.True(Host.Run(Function() h.Button("AppStudio/AppStudio/Options").RaiseUpdateState().Enabled))
         h.Dispose()
         Assert.Null(h.Tab("AppStudio"))
         Assert.Null(AppStudio.Commons.o__BaseApp)
