@@ -39,7 +39,8 @@ Friend Class AppInfos : Implements IDisposable
                     ' Needed to initialise the settings with a value.
                     b_DefaultAppsFolder = True
                     s_AppsFolder = StringWrapToken("AppsMenu_AppsFolder", False)
-                    o__BaseApp.TextTokens.StringResolve(s_AppsFolder, True, False)
+                    ' Before the base app is loaded (session log sign-on) the token is left unresolved.
+                    If o__BaseApp IsNot Nothing Then o__BaseApp.TextTokens.StringResolve(s_AppsFolder, True, False)
                     If String.IsNullOrEmpty(s_AppsFolder) OrElse StringContainsToken(s_AppsFolder) Then
                         s_AppsFolder = DefaultAppsFolder()
                     End If

@@ -56,8 +56,7 @@ Public Class AppLanguageForm
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
 
         ' OK is returned only when a different language was chosen and set. The current language
-        ' or no selection gives Cancel.
-        Me.DialogResult = Windows.Forms.DialogResult.Cancel
+        ' or no selection gives Cancel. Set last: under Mono setting it closes the form at once.
         If Me.listLanguages.SelectedIndex >= 0 Then
             Dim s_Language As String = Split(CStr(Me.listLanguages.SelectedItem), " ")(0).Trim()
             If s_Language <> Me.s__AppLang Then
@@ -66,6 +65,7 @@ Public Class AppLanguageForm
                 Me.DialogResult = Windows.Forms.DialogResult.OK
             End If
         End If
+        If Me.DialogResult <> Windows.Forms.DialogResult.OK Then Me.DialogResult = Windows.Forms.DialogResult.Cancel
 
         Me.Close()
 

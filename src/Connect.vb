@@ -474,6 +474,7 @@
                 , Commons.EnumEventType.evt_InstallerMapOpen _
                 , Commons.EnumEventType.evt_30Seconds _
                 , Commons.EnumEventType.evt_1Minute _
+                , Commons.EnumEventType.evt_2Minutes _
                 , Commons.EnumEventType.evt_5Minutes _
                 , Commons.EnumEventType.evt_10Minutes
                 Commons.o__CommonEventInfos.AddIgnoredType(e_EventType)

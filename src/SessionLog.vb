@@ -66,6 +66,8 @@ Class SessionLog
                     .AutoFlush = True
                     .Location = Logging.LogFileLocation.Custom
                     .CustomLocation = o__CommonAppInfos.AppsFolder
+                    ' A new user's default apps folder does not exist yet; the log is written into it.
+                    o__CommonAppInfos.AssertAppsFolder()
 
                     ' The start time, down to the second, in the name gives each configured log
                     ' its own file.
