@@ -6,8 +6,8 @@ Friend Enum EnumDebugLevels
 End Enum
 
 ''' <summary>
-''' Indented begin/end log over My.Application.Log. Nothing is written unless the logging level from
-''' settings is above zero.
+''' Indented begin/end log over a Logging.Log of its own. Nothing is written unless the logging
+''' level from settings is above zero.
 ''' </summary>
 Class SessionLog
     Implements IDisposable
@@ -41,13 +41,14 @@ Class SessionLog
     End Sub   ' Reset Session Log
 
     Friend Sub SignOn()
-        ' Level is cached, so the saved 0 takes effect only when Level is read again after Reset.
-        ' The line written here still reaches the log.
+        ' Level is cached; Reset drops it, so the saved 0 turns logging off at once. The line
+        ' written here still reaches the log.
         If Me.Level > 0 Then
             If MessageBox($"WARNING{vbNewLine}{vbNewLine}Level {CStr(Me.Level)} session logging is active at:{vbNewLine}{vbNewLine}{Me.Filename}{vbNewLine}{vbNewLine}Click OK to continue or click Cancel to turn off session logging", MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, "") = MsgBoxResult.Cancel Then
                 Me.Write(1, "Logging turned off at MindManager start-up")
                 My.Settings.LoggingLevel = 0
                 My.Settings.Save()
+                Me.Reset()
             End If
         End If
     End Sub
@@ -59,7 +60,9 @@ Class SessionLog
             If o__ApplicationLog Is Nothing Then
                 ' This must stay before the Write below. That Write reads ApplicationLog again and
                 ' gets this instance back instead of configuring it a second time.
-                o__ApplicationLog = My.Application.Log
+                ' A log of its own: under Mono the shared My.Application.Log keeps writing its first
+                ' file, so a reset (or a new connection) would not start the new one.
+                o__ApplicationLog = New Logging.Log
                 With o__ApplicationLog.DefaultFileLogWriter
                     .Append = True      ' Want to keep adding to the one file
                     ' Each entry reaches the file as soon as it is written.
