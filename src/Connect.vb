@@ -142,6 +142,7 @@
                 o_App.TextTokens.TokenAdd(s_Name, s_Caption, s_Tip, s_Value, b_IsNonVolatile, _
                     Commons.StringToTokenEditFormat(s_Format), False, "", 0, 0)
             End If
+            RegisterToken = True
         Catch ex As Exception
             ' Errors are shown in a dialog and not rethrown, so the caller only sees the default
             ' return value.
@@ -291,6 +292,7 @@
     ''' Works on the stored non-volatile tokens only. A token that does not exist is ignored.
     ''' </summary>
     Public Shadows Sub RemoveToken(ByVal s_TokenName As String, ByVal s_AppName As String) ' Remove a non-volatile token
+        s_TokenName = Utilities.StringCleanTokenName(s_TokenName) ' stored under the token's key, as TextToken writes it
         If Utilities.NVTokenExists(s_AppName, s_TokenName) Then
             Utilities.NVTokenRemove(s_AppName, s_TokenName)
         End If
@@ -424,6 +426,8 @@
         Select Case i_InfoFormType
             Case 1 : e_InfoFormType = InfoForm.EnumInfoFormType.ift_Error
         End Select
+        ' Tokens of the base app are resolved in the plain text, as ViewFile does for a text file.
+        If b_ResolveTokens Then Commons.o__BaseApp.TextTokens.StringResolve(s_InfoText, False, False)
         Using o_Form As New InfoForm(e_InfoFormType, s_Caption, b_CopyButton, False, False)
             ' Plain text wins over RTF. When both are empty the form shows no text.
             If s_InfoText.Length > 0 Then

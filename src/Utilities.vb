@@ -210,7 +210,7 @@ Module Utilities
             If s_Folder.EndsWith(Path.DirectorySeparatorChar) = False Then
                 s_Folder &= Path.DirectorySeparatorChar
             End If
-            If String.Compare(s_FilePath.Substring(0, s_Folder.Length), s_Folder) = 0 Then
+            If s_FilePath.StartsWith(s_Folder) Then
                 s_FilePath = s_FilePath.Substring(s_Folder.Length)
             End If
             FileUnresolve = True
