@@ -1884,7 +1884,7 @@ Friend Module BasicActions
 #Region "AppWizard support"
 
     ''' <summary>
-    ''' Installs, copies or refreshes an app from an installer map, asking the user to open one
+    ''' Installs, updates, copies or refreshes an app from an installer map, asking the user to open one
     ''' when the active map is not suitable. Returns the install or refresh result, and True
     ''' when nothing was run.
     ''' </summary>
@@ -2029,7 +2029,7 @@ Friend Module BasicActions
 
             Select Case e_AppWizardAction
 
-                Case AppWizardForm.enumAppWizardAction.apw_Install, AppWizardForm.enumAppWizardAction.apw_InstallCopy
+                Case AppWizardForm.enumAppWizardAction.apw_Install, AppWizardForm.enumAppWizardAction.apw_InstallCopy, AppWizardForm.enumAppWizardAction.apw_Update
                     ' The prompt is shown only when the wizard form did not already confirm
                     ' the choice.
                     If Not b_Confirmed Then

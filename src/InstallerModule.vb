@@ -260,6 +260,10 @@ Friend Module InstallerModule
 
         Select Case i_ElementType
           Case EnumConfigElementType.cet_AppInstallNode, EnumConfigElementType.cet_FolderInstallNode
+            If i_ElementType = EnumConfigElementType.cet_FolderInstallNode Then
+              Call TopicUpdateInstallPath(m_Topic, s_Path)
+            End If
+
             ' Try the processing again after any alteration to the instance collection
             b_TopicAlteredPass = True
             While b_TopicAlteredPass
@@ -709,6 +713,7 @@ SkipMatch:
 
     Catch ex As Exception
       ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod().Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
+      DocumentInstall = False
 
     Finally
       m_App = Nothing
@@ -791,7 +796,7 @@ SkipMatch:
                 b_AttachmentModified = d_AttachmentModified > d_NewestFile1
                 SessionLogLineAppend(s_Log, String.Format("d_AttachmentModified:{0} b_AttachmentModified:{1}", d_AttachmentModified.ToString("s"), b_AttachmentModified.ToString), False)
 
-                d_DiskFileCreated = IO.File.GetCreationTime(s_ExtractPath).ToUniversalTime
+                d_DiskFileCreated = FileInstalledTime(s_ExtractPath, d_LastInstall)
                 SessionLogLineAppend(s_Log, String.Format("d_DiskFileCreated:{0}", d_DiskFileCreated.ToString("s")), False)
                 d_DiskFileModified = IO.File.GetLastWriteTime(s_ExtractPath).ToUniversalTime
                 b_DiskFileModified = DateDiff(DateInterval.Second, d_DiskFileCreated, d_DiskFileModified) >= 5
@@ -886,7 +891,7 @@ SkipMatch:
               b_WriteFileExists = IO.File.Exists(s_ExtractPath)
 
               If b_WriteFileExists Then
-                d_DiskFileCreated = IO.File.GetCreationTime(s_ExtractPath).ToUniversalTime
+                d_DiskFileCreated = FileInstalledTime(s_ExtractPath, d_LastInstall)
                 SessionLogLineAppend(s_Log, String.Format("d_DiskFileCreated:{0}", d_DiskFileCreated.ToString("s")), False)
                 d_DiskFileModified = IO.File.GetLastWriteTime(s_ExtractPath).ToUniversalTime
                 b_DiskFileModified = DateDiff(DateInterval.Second, d_DiskFileCreated, d_DiskFileModified) >= 5
@@ -1125,7 +1130,7 @@ SkipMatch:
     Dim i_FoundFiles As Integer = 0
     Dim i_UninstalledFiles As Integer = 0
     Dim b_ReloadImmediately As Boolean = False
-    Dim d_LastInstall As Date = Now
+    Dim d_LastInstall As Date = Now.ToUniversalTime
     Dim d_NewestFile As Date = Now
     Dim s_Document As String
 
@@ -1290,7 +1295,7 @@ SkipMatch:
             ' It retained the folder
             CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Uninstaller_FolderRetained, vbCrLf, StringQuote(s_AppFolderPath)), InfoForm.EnumInfoFormType.ift_Info)
 
-            o__CommonAppInfos.DisabledApps.Update(s_AppFolderPath, True)
+            o__CommonAppInfos.DisabledApps.Update(s_AppName, True)
             o__CommonAppInfos.DisabledApps.Save()
 
           End If
@@ -1305,7 +1310,7 @@ SkipMatch:
             ' Do the common load file routine
             CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Uninstaller_Reloading), InfoForm.EnumInfoFormType.ift_Info)
 
-            o__CommonAppInfos.DisabledApps.Update(s_AppName, False)
+            o__CommonAppInfos.DisabledApps.Update(s_AppName, Not b_FolderAllowed)
             o__CommonAppInfos.DisabledApps.Save()
 
             o__CommonAppInfos.Reload("", False)
@@ -1417,7 +1422,7 @@ SkipMatch:
                     If System.IO.File.Exists(s_ExtractPath) Then
                       b_AllowDelete = True
                       d_DiskFileModified = System.IO.File.GetLastWriteTime(s_ExtractPath).ToUniversalTime
-                      b_DiskFileModified = DateDiff(DateInterval.Second, System.IO.File.GetCreationTime(s_ExtractPath).ToUniversalTime, d_DiskFileModified) >= 5
+                      b_DiskFileModified = DateDiff(DateInterval.Second, FileInstalledTime(s_ExtractPath, d_LastInstall), d_DiskFileModified) >= 5
                       SessionLogLineAppend(s_Log, String.Format("d_DiskFileModified: {0} UTC ({1})", d_DiskFileModified.ToString, IIf(b_DiskFileModified, "Modified", "Not modified")), False)
 
                       If b_DiskFileModified Then
@@ -1507,7 +1512,7 @@ SkipMatch:
                   If System.IO.File.Exists(s_ExtractPath) Then
                     b_AllowDelete = True
                     d_DiskFileModified = System.IO.File.GetLastWriteTime(s_ExtractPath).ToUniversalTime
-                    b_DiskFileModified = DateDiff(DateInterval.Second, System.IO.File.GetCreationTime(s_ExtractPath).ToUniversalTime, d_DiskFileModified) >= 5
+                    b_DiskFileModified = DateDiff(DateInterval.Second, FileInstalledTime(s_ExtractPath, d_LastInstall), d_DiskFileModified) >= 5
                     SessionLogLineAppend(s_Log, String.Format("d_DiskFileModified: {0} UTC ({1})", d_DiskFileModified.ToString, IIf(b_DiskFileModified, "Modified", "Not modified")), False)
 
                     If b_DiskFileModified Then

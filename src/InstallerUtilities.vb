@@ -393,6 +393,18 @@ Module InstallerUtilities
     End Function
 
     ''' <summary>
+    ''' When a file was installed, for the edited-since-install tests: its creation time (set on
+    ''' install), or the last install of the timestamp file when that is earlier, since a file
+    ''' system without a settable creation time reports the last write time instead.
+    ''' </summary>
+    Friend Function FileInstalledTime(ByVal s_Filename As String, ByVal d_LastInstall As System.DateTime) As System.DateTime
+
+        FileInstalledTime = System.IO.File.GetCreationTime(s_Filename).ToUniversalTime
+        If d_LastInstall > System.DateTime.MinValue AndAlso d_LastInstall < FileInstalledTime Then FileInstalledTime = d_LastInstall
+
+    End Function
+
+    ''' <summary>
     ''' Write (or over-write) a TimestampFile
     ''' </summary>
     ''' <param name="s_AppFolder"></param>

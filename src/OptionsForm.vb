@@ -488,8 +488,6 @@ Friend Class OptionsForm
     End Sub
 
     Private Sub BtnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnOK.Click
-        DialogResult = DialogResult.OK
-
         ' The status is cleared first; each Save call below may then raise it to ers_ReloadApps.
         e__ExtendedReturnStatus = enumExtendedReturnStatus.ers_None
         ' The folder is saved before the app list, and the app list was already reloaded from the
@@ -504,17 +502,21 @@ Friend Class OptionsForm
 
         My.Settings.AppLoadEvents = chkAppLoadEvents.Checked
         My.Settings.Save()
+        ' Set last: under Mono it closes the form at once, and closing disposes the app list.
+        DialogResult = DialogResult.OK
         Me.Close()
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnCancel.Click
-        DialogResult = DialogResult.Cancel
+        ' The button's own DialogResult (Cancel, as the form's CancelButton) closes the form; under
+        ' Mono setting it here again would close, and ask to discard, a second time.
     End Sub
 
     Private Sub OptionsForm_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyUp
         If e.Alt Then
             ' KeyPreview is on, so these Alt shortcuts reach the form whichever control has focus.
-            Select Case e.KeyValue
+            ' KeyCode: under Mono, KeyValue keeps the Alt bit.
+            Select Case e.KeyCode
                 Case Keys.F 'factory reset
                     e__ExtendedReturnStatus = enumExtendedReturnStatus.ers_FactoryReset
                     ' Setting DialogResult makes closing skip the discard prompt, and the caller
