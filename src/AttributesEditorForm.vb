@@ -320,15 +320,19 @@ Partial Friend Class AttributesEditorForm
 
         If AttributePromptForName(Me.cboAttrName.Text, s_AttrNameNew, True) Then
             If Me.i__LastSelectedIndex >= 0 Then
-                o__WorkingAttrNames(Me.i__LastSelectedIndex) = s_AttrNameNew
+                Dim i_Index As Integer = Me.i__LastSelectedIndex
+                o__WorkingAttrNames(i_Index) = s_AttrNameNew
                 With Me.cboAttrName
-                    .Items.RemoveAt(Me.i__LastSelectedIndex)
-                    .Items.Insert(Me.i__LastSelectedIndex, s_AttrNameNew)
+                    ' Cleared first: under Mono, removing the selected item raises
+                    ' SelectedIndexChanged, and TextChanged would write its empty text into the row.
+                    Me.i__LastSelectedIndex = -1
+                    .Items.RemoveAt(i_Index)
+                    .Items.Insert(i_Index, s_AttrNameNew)
 
                     ' Setting -1 first makes the reassignment at 475 raise SelectedIndexChanged
                     ' even though the index is unchanged, so the renamed row is reloaded.
                     .SelectedIndex = -1
-                    .SelectedIndex = Me.i__LastSelectedIndex
+                    .SelectedIndex = i_Index
 
                     ' When the object already stores an attribute under the new name, that stored
                     ' value replaces the value being edited; otherwise the edited value is kept.
@@ -443,12 +447,11 @@ Partial Friend Class AttributesEditorForm
             Dim b_Last As Boolean = i_Index = o__WorkingAttrNames.Count - 1
             o__WorkingAttrNames.RemoveAt(i_Index)
             o__WorkingAttrValues.RemoveAt(i_Index)
-            Me.cboAttrName.Items.RemoveAt(i_Index)
-
-            ' Cleared before the selection changes. The new selection sets the text and raises
-            ' TextChanged, which would otherwise write into an index that now belongs to another
-            ' row.
+            ' Cleared before the selection changes (under Mono, removing the selected item
+            ' already does). The new selection sets the text and raises TextChanged, which would
+            ' otherwise write into an index that now belongs to another row.
             Me.i__LastSelectedIndex = -1
+            Me.cboAttrName.Items.RemoveAt(i_Index)
 
             If o__WorkingAttrNames.Count = 0 Then
                 Me.cboAttrName.SelectedIndex = -1
@@ -539,7 +542,8 @@ Partial Friend Class AttributesEditorForm
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
-        Me.DialogResult = DialogResult.Cancel
+        ' The button's own DialogResult (Cancel) closes the form; setting it again here would,
+        ' under Mono, ask a declined "Discard your changes?" a second time.
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSave.Click

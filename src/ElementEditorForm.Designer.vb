@@ -180,12 +180,10 @@ Partial Class ElementEditorForm
         Me.LinkPaste.TabIndex = 14
         Me.LinkPaste.TabStop = True
         Me.LinkPaste.Text = "Paste"
-        Me.LinkPaste.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
         'btnSave
         '
         Me.btnSave.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.btnSave.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.btnSave.Location = New System.Drawing.Point(420, 517)
         Me.btnSave.Name = "btnSave"
         Me.btnSave.Size = New System.Drawing.Size(75, 23)
@@ -196,7 +194,6 @@ Partial Class ElementEditorForm
         'btnBrowse
         '
         Me.btnBrowse.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
-        Me.btnBrowse.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.btnBrowse.Location = New System.Drawing.Point(12, 518)
         Me.btnBrowse.Name = "btnBrowse"
         Me.btnBrowse.Size = New System.Drawing.Size(75, 23)

@@ -64,7 +64,6 @@ Friend Class ElementEditorForm
 
         ' Set the form data from the active topic
         Me.TopicInfoUpdate()
-        Me.LinkPaste.Visible = False
         Me.lblElement.Text = "Element type"
         Me.lblElementTip.Text = String.Empty
 
@@ -210,16 +209,20 @@ Friend Class ElementEditorForm
 
     Private Sub btnBrowseTokens_Click(sender As System.Object, e As System.EventArgs) Handles btnBrowseTokens.Click
         Call AdminActionBrowseTokens(Me.ActiveApp)
+        ' The browsers copy the chosen item: the Paste link follows the clipboard.
+        Me.ButtonsUpdate()
     End Sub
 
     Private Sub btnBrowseMacros_Click(sender As System.Object, e As System.EventArgs) Handles btnBrowseMacros.Click
         If Utilities.MindManagerHasMacros() Then
             Call AdminActionBrowseMacros(ActiveAppInfo)
         End If
+        Me.ButtonsUpdate()
     End Sub
 
     Private Sub btnBrowseFiles_Click(sender As System.Object, e As System.EventArgs) Handles btnBrowseFiles.Click
         Call AdminActionBrowseFiles(ActiveAppInfo)
+        Me.ButtonsUpdate()
     End Sub
 
 
@@ -651,9 +654,9 @@ Friend Class ElementEditorForm
             If e_CboType = EnumCboType.cbo_Property Then
                 b_HasTopicValue = Me.TopicReadPropertyValue(s_Key, s_Value)
             Else
-                ' For Boolean format items with no value given, the key becomes the value. For
-                ' example, the value item "isDefault1" gets the value text "isDefault1".
-                If e_Format = MmCustomPropertyFormatType.mmCustomPropertyFormatTypeBoolean AndAlso String.IsNullOrEmpty(s_Value) Then s_Value = s_Key
+                ' For text items with no value given, the key becomes the value. For example, the
+                ' value item "About" gets the value text "About"; "isDefault1" shows True.
+                If e_Format = MmCustomPropertyFormatType.mmCustomPropertyFormatTypeText AndAlso String.IsNullOrEmpty(s_Value) Then s_Value = s_Key
                 ' The placeholder s_Key in a value is replaced by the key. For example, key
                 ' "TopicAttribute" with value "s_Key [""Namespace"" ...]" becomes "TopicAttribute
                 ' [""Namespace"" ...]".
@@ -1536,11 +1539,13 @@ Friend Class ElementEditorForm
     End Sub
 
     ''' <summary>
-    ''' The topic is written here; the close that follows is accepted because of b__CloseRequested.
+    ''' The topic is written here, then the form closes; the close is accepted because of
+    ''' b__CloseRequested.
     ''' </summary>
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
         If Me.HasActiveTopic Then Me.TopicWritePropertyValues()
         Me.b__CloseRequested = True
+        Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
     End Sub
 
 
