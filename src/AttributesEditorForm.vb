@@ -447,9 +447,9 @@ Partial Friend Class AttributesEditorForm
             Dim b_Last As Boolean = i_Index = o__WorkingAttrNames.Count - 1
             o__WorkingAttrNames.RemoveAt(i_Index)
             o__WorkingAttrValues.RemoveAt(i_Index)
-            ' Cleared before the selection changes (under Mono, removing the selected item
-            ' already does). The new selection sets the text and raises TextChanged, which would
-            ' otherwise write into an index that now belongs to another row.
+            ' Cleared before the selection changes, which under Mono the removal of the selected
+            ' item already does. The new selection sets the text and raises TextChanged, which
+            ' would otherwise write into an index that now belongs to another row.
             Me.i__LastSelectedIndex = -1
             Me.cboAttrName.Items.RemoveAt(i_Index)
 
