@@ -178,7 +178,7 @@ Friend Class Localiser
                         ' Determine the required Delimiter
                         c__Delimiter = " "c
                         ' Find the first Delimiter character
-                        For i As Integer = 1 To s_Langs.Length
+                        For i As Integer = 1 To s_Langs.Length - 1
                             ' The delimiter is the first character, starting from the second
                             ' position, that is not a letter or hyphen. For example, "en-US|de-DE"
                             ' yields "|".
