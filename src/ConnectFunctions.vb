@@ -78,6 +78,8 @@ Friend Module ConnectFunctions
                 ' Version of MindManager AND Operating System are supported
 
                 CommonsLoad()
+                ' The host calls OnStartupComplete only for an add-in connected at its startup.
+                If connectMode <> Extensibility.ext_ConnectMode.ext_cm_Startup Then AddInOnStartupComplete(custom)
 
             End If
 

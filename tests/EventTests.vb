@@ -92,12 +92,12 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub J5_PeriodicEventRunsOnIdleOnceItsPeriodHasPassed()
-        Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", Evt("30Seconds")))
+    Public Sub J5_PeriodicEventRunsOnIdleOnceItsPeriodHasPassed_AlsoAfterALateConnect()
+        Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", Evt("30Seconds") & Evt("FirstStartupComplete")), mode:=Extensibility.ext_ConnectMode.ext_cm_AfterStartup)
             Drain(h)
             HalfMinutesPass(1)
             Drain(h)
-            Assert.Contains("30Seconds", Shown())
+            Assert.Equal({"FirstStartupComplete", "30Seconds"}, Shown().Distinct())
         End Using
     End Sub
 

@@ -28,7 +28,8 @@ Public Class Host
     ''' Connects the add-in to a new host of the given version, with the apps written into its apps
     ''' folder first; a new home is a new user, the same home a restart.
     ''' </summary>
-    Public Sub New(Optional version As String = "26.0.140", Optional prepare As Action(Of String) = Nothing, Optional home As String = Nothing)
+    Public Sub New(Optional version As String = "26.0.140", Optional prepare As Action(Of String) = Nothing, Optional home As String = Nothing,
+                   Optional mode As ext_ConnectMode = ext_ConnectMode.ext_cm_Startup)
         Me.Home = If(home, Path.Combine(Root, Guid.NewGuid.ToString("N")))
         Directory.CreateDirectory(Me.Home)
         Dialogs.Clear()
@@ -38,8 +39,8 @@ Public Class Host
         Run(Sub()
                 App = New Mindjet.MindManager.Interop.Application(version, "en-US", Me.Home)
                 AddIn = DirectCast(CreateObject("AppStudio.26.Connect"), IDTExtensibility2)
-                AddIn.OnConnection(App, ext_ConnectMode.ext_cm_Startup, Nothing, New Object() {})
-                AddIn.OnStartupComplete(New Object() {})
+                AddIn.OnConnection(App, mode, Nothing, New Object() {})
+                If mode = ext_ConnectMode.ext_cm_Startup Then AddIn.OnStartupComplete(New Object() {})   ' only then, as the host does
                 App.FireIdle()
             End Sub)
     End Sub
