@@ -111,7 +111,7 @@ Public Class EventTests
 
     <Fact>
     Public Sub J5_LinkEventsRunAtOnceAndCancelOnlyWhenTheLinkTokenIsCleared()
-        Dim body As String = Evt("BeforeURL") & Evt("BeforeHyperlink", enabled:="enabled=""Token|linkmanager.event|Docs""")
+        Dim body As String = Evt("BeforeURL") & Evt("BeforeAttachment") & Evt("BeforeHyperlink", enabled:="enabled=""Token|linkmanager.event|Docs""")
         Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", body))
             Assert.False(Host.Run(Function() h.App.LinkManager.RaiseBeforeURL("http://a.example/")))
             ' The action's macro clears the link token through the macro API (the dialog's answer plays it).
@@ -119,15 +119,17 @@ Public Class EventTests
             Assert.True(Host.Run(Function() h.App.LinkManager.RaiseBeforeURL("http://b.example/")))
             Host.Answer = Nothing
             ' A hyperlink event carries the link's title, which the event's condition reads.
-            For Each title As String In {"Other", "Docs"}
-                Host.Run(Sub()
-                             Dim d As Document = h.App.Documents.Add(True)
+            File.WriteAllText(Path.Combine(h.Home, "a.txt"), "a")
+            Host.Run(Sub()
+                         Dim d As Document = h.App.Documents.Add(True)
+                         For Each title As String In {"Other", "Docs"}
                              Dim link As Hyperlink = d.CentralTopic.Hyperlinks.AddHyperlink("http://c.example/")
                              link.Title = title
                              h.App.LinkManager.RaiseBeforeHyperlink(d, d.CentralTopic, link)
-                         End Sub)
-            Next
-            Assert.Equal({"BeforeURL", "BeforeURL", "BeforeHyperlink"}, Shown())
+                         Next
+                         h.App.LinkManager.RaiseBeforeAttachment(d, d.CentralTopic, d.CentralTopic.Attachments.Add(Path.Combine(h.Home, "a.txt")))
+                     End Sub)
+            Assert.Equal({"BeforeURL", "BeforeURL", "BeforeHyperlink", "BeforeAttachment"}, Shown())
         End Using
     End Sub
 
