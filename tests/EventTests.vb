@@ -5,9 +5,9 @@ Imports AppStudio
 ''' <summary>J4-J5: context-menu buttons and app events.</summary>
 Public Class EventTests
 
-    ''' <summary>An appEvent whose action shows "m:TYPE" (or runs the given action).</summary>
-    Friend Shared Function Evt(type As String, Optional action As String = Nothing, Optional enabled As String = "") As String
-        Return $"<appEvent name=""{type}"" eventType=""{type}"" {enabled} action=""{If(action, "MessageBox|m:" & type)}""/>"
+    ''' <summary>An appEvent whose action shows "m:TYPE".</summary>
+    Friend Shared Function Evt(type As String, Optional enabled As String = "") As String
+        Return $"<appEvent name=""{type}"" eventType=""{type}"" {enabled} action=""MessageBox|m:{type}""/>"
     End Function
 
     ''' <summary>The "m:TYPE" messages shown so far, in order.</summary>
@@ -15,7 +15,7 @@ Public Class EventTests
         Return Host.Dialogs.Select(Function(d) Regex.Match(d, "m:(\w+)").Groups(1).Value).Where(Function(s) s <> "").ToArray()
     End Function
 
-    ''' <summary>Lets the host go idle until the queue is empty (one queued item runs per tick).</summary>
+    ''' <summary>Lets the host go idle, enough times to empty the queue (one item runs per tick).</summary>
     Friend Shared Sub Drain(h As Host, Optional ticks As Integer = 12)
         For i As Integer = 1 To ticks : h.Idle() : Next
     End Sub
