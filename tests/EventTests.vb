@@ -5,9 +5,9 @@ Imports AppStudio
 ''' <summary>J4-J5: context-menu buttons and app events.</summary>
 Public Class EventTests
 
-    ''' <summary>An appEvent whose action shows "m:TYPE" (or runs the given action).</summary>
-    Friend Shared Function Evt(type As String, Optional action As String = Nothing, Optional enabled As String = "") As String
-        Return $"<appEvent name=""{type}"" eventType=""{type}"" {enabled} action=""{If(action, "MessageBox|m:" & type)}""/>"
+    ''' <summary>An appEvent whose action shows "m:TYPE".</summary>
+    Friend Shared Function Evt(type As String, Optional enabled As String = "") As String
+        Return $"<appEvent name=""{type}"" eventType=""{type}"" {enabled} action=""MessageBox|m:{type}""/>"
     End Function
 
     ''' <summary>The "m:TYPE" messages shown so far, in order.</summary>
@@ -15,7 +15,7 @@ Public Class EventTests
         Return Host.Dialogs.Select(Function(d) Regex.Match(d, "m:(\w+)").Groups(1).Value).Where(Function(s) s <> "").ToArray()
     End Function
 
-    ''' <summary>Lets the host go idle until the queue is empty (one queued item runs per tick).</summary>
+    ''' <summary>Lets the host go idle, enough times to empty the queue (one item runs per tick).</summary>
     Friend Shared Sub Drain(h As Host, Optional ticks As Integer = 12)
         For i As Integer = 1 To ticks : h.Idle() : Next
     End Sub
@@ -92,12 +92,12 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub J5_PeriodicEventRunsOnIdleOnceItsPeriodHasPassed()
-        Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", Evt("30Seconds")))
+    Public Sub J5_PeriodicEventRunsOnIdleOnceItsPeriodHasPassed_AlsoAfterALateConnect()
+        Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", Evt("30Seconds") & Evt("FirstStartupComplete")), mode:=Extensibility.ext_ConnectMode.ext_cm_AfterStartup)
             Drain(h)
             HalfMinutesPass(1)
             Drain(h)
-            Assert.Contains("30Seconds", Shown())
+            Assert.Equal({"FirstStartupComplete", "30Seconds"}, Shown().Distinct())
         End Using
     End Sub
 
@@ -111,7 +111,7 @@ Public Class EventTests
 
     <Fact>
     Public Sub J5_LinkEventsRunAtOnceAndCancelOnlyWhenTheLinkTokenIsCleared()
-        Dim body As String = Evt("BeforeURL") & Evt("BeforeHyperlink", enabled:="enabled=""Token|linkmanager.event|Docs""")
+        Dim body As String = Evt("BeforeURL") & Evt("BeforeAttachment") & Evt("BeforeHyperlink", enabled:="enabled=""Token|linkmanager.event|Docs""")
         Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", body))
             Assert.False(Host.Run(Function() h.App.LinkManager.RaiseBeforeURL("http://a.example/")))
             ' The action's macro clears the link token through the macro API (the dialog's answer plays it).
@@ -119,15 +119,17 @@ Public Class EventTests
             Assert.True(Host.Run(Function() h.App.LinkManager.RaiseBeforeURL("http://b.example/")))
             Host.Answer = Nothing
             ' A hyperlink event carries the link's title, which the event's condition reads.
-            For Each title As String In {"Other", "Docs"}
-                Host.Run(Sub()
-                             Dim d As Document = h.App.Documents.Add(True)
+            File.WriteAllText(Path.Combine(h.Home, "a.txt"), "a")
+            Host.Run(Sub()
+                         Dim d As Document = h.App.Documents.Add(True)
+                         For Each title As String In {"Other", "Docs"}
                              Dim link As Hyperlink = d.CentralTopic.Hyperlinks.AddHyperlink("http://c.example/")
                              link.Title = title
                              h.App.LinkManager.RaiseBeforeHyperlink(d, d.CentralTopic, link)
-                         End Sub)
-            Next
-            Assert.Equal({"BeforeURL", "BeforeURL", "BeforeHyperlink"}, Shown())
+                         Next
+                         h.App.LinkManager.RaiseBeforeAttachment(d, d.CentralTopic, d.CentralTopic.Attachments.Add(Path.Combine(h.Home, "a.txt")))
+                     End Sub)
+            Assert.Equal({"BeforeURL", "BeforeURL", "BeforeHyperlink", "BeforeAttachment"}, Shown())
         End Using
     End Sub
 
