@@ -47,7 +47,7 @@ Public Class Host
 
     ''' <summary>
     ''' Each host is a new host process: the add-in's Static locals (values it reads from the host
-    ''' once per process) start again, and so do its host events (suspended at the last disconnect).
+    ''' once per process) start again.
     ''' </summary>
     Private Shared Sub FreshProcess()
         For Each t As Type In GetType(AppStudio.Connect).Assembly.GetTypes()
@@ -56,7 +56,6 @@ Public Class Host
                 fi.SetValue(Nothing, If(fi.FieldType Is GetType(CompilerServices.StaticLocalInitFlag), New CompilerServices.StaticLocalInitFlag(), Nothing))
             Next
         Next
-        AppStudio.Events.EventsRestore()
     End Sub
 
     ''' <summary>The default apps folder of this host (host local folder, resource T_Apps).</summary>
