@@ -26,6 +26,9 @@
 '   link TARGET                     click a hyperlink (address) or attachment (file name) of the active map,
 '                                   else a plain URL; prints whether the add-in cancelled it
 '   idle [N] | wait SECONDS | map | macros | quit          (quotes "..." allowed around PATH/PASSWORD)
+'   email ADDRESS                   set the host user's e-mail address (host options)
+'   reply ok|fail [STATUS]          what each macro run from now on does: it reads the add-in's
+'                                   GetMacroParameters and answers SetMacroResponse(ok, STATUS)
 Imports System.Diagnostics
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -36,6 +39,8 @@ Module HostExample
     Private App As Application
     Private AddIn As IDTExtensibility2
     Private Custom As Array = New Object() {}
+    Private Reply As String() = Nothing
+    Private ReadOnly MacroParameters As New List(Of String)
 
     <STAThread>
     Function Main(args As String()) As Integer
@@ -81,6 +86,7 @@ Module HostExample
         Environment.SetEnvironmentVariable("APPDATA", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
 
         App = New Application(version, language, home)
+        AddHandler App.MacroRunning, AddressOf MacroRunning
         For Each t As String In {"Home", "Insert", "Design", "Review", "View"}   ' the host's own tabs
             App.Ribbon.Tabs.Add(0, t, "host:" & t.ToLowerInvariant())
         Next
@@ -147,6 +153,12 @@ Module HostExample
                 Dim cmd As Command = cmds.FirstOrDefault(Function(x) Shown(x.Caption) = caption)
                 Return If(cmd Is Nothing, "error: no command """ & caption & """ in " & m.ToString(), Click(cmd, m.ToString() & "/" & caption))
             Case "new" : Return "new " & App.Documents.Add(True).Name
+            Case "reply"
+                Reply = {words(0), rest.Substring(words(0).Length).Trim()}
+                Return "reply " & rest
+            Case "email"
+                App.Options.UserEmail = rest
+                Return "email " & rest
             Case "open" : Return "opened " & App.Documents.Open(words(0), If(words.Count > 1, words(1), ""), True).FullName
             Case "save"
                 If rest = "" Then doc.Save() Else doc.SaveAs(rest.Trim(""""c), False)
@@ -207,6 +219,7 @@ Module HostExample
             Case "macros"
                 Dim sb As New List(Of String)
                 sb.AddRange(App.MacrosRun.Select(Function(x) "macro " & x))
+                sb.AddRange(MacroParameters.Select(Function(x) "parameters " & x))
                 sb.AddRange(BrowserAddIn.Viewed.Select(Function(x) "browser " & x))
                 sb.Add("browser pane " & If(BrowserAddIn.PaneOpen, "open", "closed"))
                 If App.BrowserDialog.Url <> "" Then sb.Add($"dialog ""{App.BrowserDialog.Title}"" {App.BrowserDialog.Url} visible={App.BrowserDialog.IsVisible}")
@@ -214,6 +227,13 @@ Module HostExample
         End Select
         Return "error: unknown command " & verb
     End Function
+
+    ''' <summary>A macro's part: it reads its parameters and, after a reply command, answers.</summary>
+    Private Sub MacroRunning(fileName As String)
+        Dim parameters As String = CStr(CallByName(AddIn, "GetMacroParameters", CallType.Method))
+        MacroParameters.Add(parameters)
+        If Reply IsNot Nothing Then CallByName(AddIn, "SetMacroResponse", CallType.Method, parameters.Split("|"c)(0), Reply(0) = "ok", Reply(1))
+    End Sub
 
     ''' <summary>The caption as displayed: first line, "&amp;" mnemonics removed.</summary>
     Private Function Shown(caption As String) As String

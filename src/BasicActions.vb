@@ -960,7 +960,7 @@ Friend Module BasicActions
                                 If s_ActionArgs.Length > 4 Then
                                     s_Param4 = s_ActionArgs(4).Trim
                                 End If
-                                o_App.TextTokens.StringResolveThis(s_Param4, False, False)
+                                s_Param4 = o_App.TextTokens.StringResolveThis(s_Param4, False, False)
                                 ' "All files" is always appended last, so it is never the
                                 ' first choice when a typed filter exists.
                                 Utilities.FileBuildFilter(s_Filter, My.Resources.AppStudio.T_Common_AllFiles, "*")
@@ -1181,8 +1181,8 @@ Friend Module BasicActions
                         b_Success = BasicActionEditLicence(o_App, s_Caption)
                     ElseIf s_ActionArgs.Length = 4 Then
                         Dim i_ProductCode As Integer = 0
-                        If Integer.TryParse(s_ActionArgs(4).Trim, i_ProductCode) Then
-                            b_Success = BasicActionEditLicence(s_ActionArgs(2), s_ActionArgs(3), i_ProductCode, s_Caption)
+                        If Integer.TryParse(s_ActionArgs(3).Trim, i_ProductCode) Then
+                            b_Success = BasicActionEditLicence(s_ActionArgs(1), s_ActionArgs(2), i_ProductCode, s_Caption)
                         End If
                     End If
 
@@ -1827,7 +1827,7 @@ Friend Module BasicActions
                 For Each s_fullmacrofile As String In as_mmgroup
                     s_Value = "not found"
                     ' Macros that do not resolve are listed as "not found".
-                    If FileResolve(s_fullmacrofile, o__BaseApp.AppInfo) Then
+                    If FileResolve(s_fullmacrofile, o_App.AppInfo) Then
                         s_Value = "T_MacroTip not found"
                         ' Every line is scanned without stopping, so the last line with a
                         ' complete quoted tip wins.

@@ -316,7 +316,8 @@ Friend MustInherit Class ElementBase
 	Friend Overridable ReadOnly Property CanEnableByLevel As Boolean
 		Get
 			Dim b_Ok As Boolean = True
-			If He.Has(EnableLevel, Licence.enumFeatureLevel.flv_DualLevel) Then
+			' Any EnableLevel above zero requires a licence check, as DisplayLevel does.
+			If EnableLevel > 0 Then
 				b_Ok = Commons.o__Licences.FeatureLevelCheck(ThisApp.DualLevelChar, ThisApp.FLA(True), EnableLevel)
 			End If
 

@@ -271,9 +271,8 @@ Friend Class LicenceForm
 		' The retry count lives in the settings, so it carries across sessions. With a limit of
 		' 10, the eleventh failed OK disables the button.
 		My.Settings.LicenceRetries += i_Increment
-		' Every bump, including the zero one at start-up, saves the text box, so opening the form
-		' adds an empty entry for this FLA if none exists.
-		Me.InputsSave()
+		' Only the count is saved: a refused key is never stored.
+		My.Settings.Save()
 		If My.Settings.LicenceRetries > N_MaxLicenceRetries Then
 			Utilities.MessageBox(String.Format(My.Resources.AppStudio.T_LicenceForm_Retries, vbCrLf, N_MaxLicenceRetries.ToString), MsgBoxStyle.Exclamation, "")
 			Me.btnOK.Enabled = False

@@ -130,8 +130,11 @@ Namespace Mindjet.MindManager.Interop
                 Return p
             End Get
         End Property
+        ''' <summary>Host's part: a macro's own code, which may call the add-in back, runs when this is raised.</summary>
+        Public Event MacroRunning(fileName As String)
         Public Sub RunMacro(fileName As String)
             MacrosRun.Add(fileName)
+            RaiseEvent MacroRunning(fileName)
         End Sub
 
         ''' <summary>Host's part: the host goes idle (fires every enabled user-interface event of mask 1).</summary>
