@@ -198,8 +198,6 @@ Friend Class Licence
     flv_CommercialDeveloper = 11
     flv_PlatformDeveloper = 13
     flv_Superuser = 15
-    'flag bit: the level is checked against the app's dual-level licence too
-    flv_DualLevel = 16
   End Enum
 
   ''' <summary>
@@ -501,11 +499,3 @@ Friend Class Licence
 
 End Class
 
-''' <summary>
-''' Flag tests on feature levels.
-''' </summary>
-Friend Module He
-  Friend Function Has(e_Level As Licence.enumFeatureLevel, e_Flag As Licence.enumFeatureLevel) As Boolean
-    Return (CInt(e_Level) And CInt(e_Flag)) = CInt(e_Flag)
-  End Function
-End Module

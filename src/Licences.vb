@@ -60,15 +60,13 @@ Friend Class Licences
 	End Function
 
 	''' <summary>
-	''' Level check of an element whose level may carry the flv_DualLevel flag: the flag is dropped
-	''' and the level is checked under s_FLA and, when s_DualLevelChar is given, also under the FLA
-	''' it names in place of the first character.
+	''' Level check of an element: the level is checked under s_FLA and, when s_DualLevelChar is
+	''' given, also under the FLA it names in place of the first character.
 	''' </summary>
 	Friend Function FeatureLevelCheck(s_DualLevelChar As String, s_FLA As String, e_TargetFeatureLevel As Licence.enumFeatureLevel) As Boolean
 
-		Dim e_Level As Licence.enumFeatureLevel = CType(CInt(e_TargetFeatureLevel) And Not CInt(Licence.enumFeatureLevel.flv_DualLevel), Licence.enumFeatureLevel)
-		If Not FeatureLevelCheck(s_FLA, e_Level) Then Return False
-		Return String.IsNullOrEmpty(s_DualLevelChar) OrElse FeatureLevelCheck(Utilities.StringCleanFLA(s_DualLevelChar & s_FLA.Substring(1)), e_Level)
+		If Not FeatureLevelCheck(s_FLA, e_TargetFeatureLevel) Then Return False
+		Return String.IsNullOrEmpty(s_DualLevelChar) OrElse FeatureLevelCheck(Utilities.StringCleanFLA(s_DualLevelChar & s_FLA.Substring(1)), e_TargetFeatureLevel)
 
 	End Function
 
