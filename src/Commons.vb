@@ -623,8 +623,9 @@ Friend Module Commons
         'new up base periodic timers
         o__PeriodicTimers = New PeriodicTimers()
 
-        'add events
+        'add events (suspended by an earlier CommonsDispose of this process)
         Events.EventsCreate()
+        Events.EventsRestore()
         '- we reached startup complete before commands were loaded
         'note that reloads initiated by handlers can result in screenupdates for 1st run after startup
 

@@ -625,6 +625,8 @@ SkipMatch:
       If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".rtf", "", m_App) Then
         b_Update = True
       End If
+      ' A temporary app read from the map ends here: its registered events would hold back the installed app's
+      If m_App IsNot Nothing AndAlso Not o__CommonAppInfos.HasItemByCaption(s_AppName) Then m_App.Dispose()
 
       If b_Update Then
         CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Installer_Cancelled, vbCrLf, StringQuote(s_AppName)), InfoForm.EnumInfoFormType.ift_Info)

@@ -60,6 +60,7 @@ Namespace Mindjet.MindManager.Interop
         End Function
         Private Function Added(d As Document, eventBit As Integer, visible As Boolean) As Document
             d.SetModified(False)
+            d.Visible = visible   ' a shown map is among the visible documents when its open event fires
             App.Docs.Add(d)
             App.FireEvents(True, eventBit, MmEventTime.mmEventTimeAfter, d)
             If visible Then d.Activate()
