@@ -15,10 +15,15 @@ Public Class InstallTests
                                                              End Using
                                                          End Function)
 
-    ''' <summary>Writes app Demo (a tab and an InstallerMapOpen event) with the given hash, else its real one.</summary>
-    Friend Shared Sub WriteDemo(folder As String, Optional hash As String = Nothing)
-        Host.WriteApp(folder, "Demo", Host.OneButton("Demo", "MessageBox|Hi", Body), If(hash, InstallTests.Hash.Value))
+    ''' <summary>Writes app Demo (a tab and an InstallerMapOpen event) with the given hash.</summary>
+    Friend Shared Sub WriteDemo(folder As String, hash As String)
+        Host.WriteApp(folder, "Demo", Host.OneButton("Demo", "MessageBox|Hi", Body), hash)
     End Sub
+
+    ''' <summary>The real hash of Demo, found by a host of its own: ask before starting another host.</summary>
+    Friend Shared Function DemoHash() As String
+        Return Hash.Value
+    End Function
 
     ''' <summary>
     ''' Writes an App Sharing Map of app Demo (as notes/jobs-installer.md §1.5): the app folder
@@ -27,7 +32,7 @@ Public Class InstallTests
     Private Shared Function WriteMap(Optional stamp As String = "2026-01-01T10:00:00", Optional a As String = "first", Optional b As String = "second",
                                      Optional canUninstall As Boolean = True, Optional aProps As String = "", Optional mapAttr As String = "") As String
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "as-maps-" & Guid.NewGuid.ToString("N"))).FullName
-        WriteDemo(dir)
+        WriteDemo(dir, DemoHash())
         Dim config As String = File.ReadAllText(Path.Combine(dir, "Demo", "Demo configuration.xml"))
         Dim docs As String = Node("docs", 8192, Prop("location", "docs") & Prop("canUninstall", "True", "Boolean"), FileNode("a.txt", a, stamp, aProps) & FileNode("b.txt", b, stamp))
         Dim app As String = Node("Demo", 8192, Prop("location", "Demo") & Prop("canUninstall", canUninstall.ToString, "Boolean"), FileNode("Demo configuration.xml", config, stamp) & docs)

@@ -25,8 +25,8 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub J18_OptionsSavesWhatTheNextStartReadsAndResetRestoresTheDefaults()
-        Dim home As String, seen As String = Nothing
-        Using h As New Host(prepare:=Sub(f) InstallTests.WriteDemo(f))
+        Dim home As String, seen As String = Nothing, hash As String = InstallTests.DemoHash()
+        Using h As New Host(prepare:=Sub(f) InstallTests.WriteDemo(f, hash))
             home = h.Home
             Assert.NotNull(h.Tab("Demo"))
             OnOptions(Sub(o)
@@ -50,10 +50,12 @@ Public Class OptionsTests
                           AltX(o)
                           seen = $"{o.chkInstallUnsignedApps.Checked} {o.chkPeriodicEvents.Checked}"
                           o.btnReset.PerformClick()
+                          o.linkMyAppsFolder.Text = Path.Combine(home, "Other apps")
                           o.BtnOK.PerformClick()
                       End Sub)
             h.Click("AppStudio/AppStudio/Options")
             Assert.Equal("True False", seen)
+            Assert.Equal(Path.Combine(home, "Other apps"), AppStudio.My.MySettings.Default.UserAppsFolder)
             Assert.False(AppStudio.My.MySettings.Default.InstallUnsignedApps)
             Assert.True(AppStudio.My.MySettings.Default.PeriodicEvents)
         End Using
