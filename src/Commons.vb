@@ -625,6 +625,7 @@ Friend Module Commons
 
         'add events
         Events.EventsCreate()
+        Events.EventsRestore() 'a disconnect before this connect left them suspended
         '- we reached startup complete before commands were loaded
         'note that reloads initiated by handlers can result in screenupdates for 1st run after startup
 

@@ -307,9 +307,9 @@ Friend Class RibbonButton
 
         ListURIs = True
 
-        ' A line is written only for a button that has both children and a non-empty URI. Children
-        ' are not listed, and the result is always True.
-        If (Me.HasRibbonButtons AndAlso Me.URI.Length > 0) Then
+        ' A line is written for a button with a non-empty URI, then its children are listed. The
+        ' result is always True.
+        If (Me.URI.Length > 0) Then
             s_StringBuilder.AppendLine( _
                 String.Format("{0} ""{1}"", {2} ""{3}"", {4} ""{5}"", {6} ""{7}"" URI: ""{8}""", _
                     Commons.ConfigElementTypeToString(Commons.EnumConfigElementType.cet_Application), Me.ThisApp.Caption, _
@@ -317,6 +317,11 @@ Friend Class RibbonButton
                     Commons.ConfigElementTypeToString(Commons.EnumConfigElementType.cet_RibbonGroup), Me.ParentGroup.CaptionResolved, _
                     Commons.ConfigElementTypeToString(Commons.EnumConfigElementType.cet_RibbonButton), Me.CaptionResolved, _
                     Me.URI))
+        End If
+        If (Me.HasRibbonButtons) Then
+            For Each o_RibbonButton As RibbonButton In Me.RibbonButtons
+                o_RibbonButton.ListURIs(s_StringBuilder)
+            Next
         End If
 
     End Function
