@@ -626,7 +626,6 @@ Friend Module Commons
         'add events
         Events.EventsRestore() ' CommonsDispose suspends them; a new connection in the same process needs them again
         Events.EventsCreate()
-        Events.EventsRestore() 'a disconnect before this connect left them suspended
         '- we reached startup complete before commands were loaded
         'note that reloads initiated by handlers can result in screenupdates for 1st run after startup
 
