@@ -363,6 +363,9 @@ Friend Module AppSigning
         i_Hash = StringGetHash(String.Join(".", s_CSItems.ToArray)) + 1972
 
         If o__SessionLog.IsActive Then
+            For Each m_Topic As Mindjet.MindManager.Interop.Topic In m_Document.Range(MmRange.mmRangeAllTopics, True)
+                i_Items += m_Topic.Attachments.Count
+            Next
             Dim s_Message As String = String.Format("{1} hash values{0}{2}{0}{3}", _
                             vbNewLine, "App Sharing Map", String.Join(vbNewLine, s_CSItems.ToArray), _
                             String.Format("Signing checksum for {0}: {1} element(s), {2} Attachment(s), Hash {3}", _

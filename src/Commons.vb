@@ -624,6 +624,7 @@ Friend Module Commons
         o__PeriodicTimers = New PeriodicTimers()
 
         'add events
+        Events.EventsRestore() ' CommonsDispose suspends them; a new connection in the same process needs them again
         Events.EventsCreate()
         '- we reached startup complete before commands were loaded
         'note that reloads initiated by handlers can result in screenupdates for 1st run after startup

@@ -260,6 +260,10 @@ Friend Module InstallerModule
 
         Select Case i_ElementType
           Case EnumConfigElementType.cet_AppInstallNode, EnumConfigElementType.cet_FolderInstallNode
+            If i_ElementType = EnumConfigElementType.cet_FolderInstallNode Then
+              Call TopicUpdateInstallPath(m_Topic, s_Path)
+            End If
+
             ' Try the processing again after any alteration to the instance collection
             b_TopicAlteredPass = True
             While b_TopicAlteredPass
