@@ -445,6 +445,10 @@ Partial Friend Module AdminActions
             If File.Exists(o_AppInfo.InstallerMap) Then
                 If Utilities.MessageBox(String.Format("Replace the {0} of App ""{1}""?{2}The present one is archived.", T_InstallerMap, o_AppInfo.Caption, vbCrLf), MsgBoxStyle.OkCancel Or MsgBoxStyle.Question) <> MsgBoxResult.Ok Then Return False
                 If Not FileArchive(o_AppInfo.InstallerMap) Then Return False
+                ' Archives take the block prefix, so that the new map does not carry them.
+                For Each s_Archive As String In Directory.GetFiles(o_AppInfo.Folder, Path.GetFileNameWithoutExtension(o_AppInfo.InstallerMap) & " (*" & T_MapFileExt)
+                    File.Move(s_Archive, Path.Combine(o_AppInfo.Folder, StringAssertBlockPrefix(Path.GetFileName(s_Archive))))
+                Next
             End If
             Return AdminInstallerMapAdd(o_App, o_AppInfo, AdminArg(as_Args, 2), s_Caption)
         Catch ex As Exception

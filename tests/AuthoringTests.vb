@@ -2,14 +2,14 @@ Imports System.Windows.Forms
 Imports AppStudio
 
 ''' <summary>Helpers of the authoring tests: answers to the add-in's dialogs, maps and apps.</summary>
-Friend Module Authoring
+Public MustInherit Class AuthoringSteps
 
     ''' <summary>
     ''' Answers the add-in's dialogs in turn. A step is {text the dialog shows, [value,] button}: the value
     ''' is typed into the input box or file dialog, or picked in the list. Answered dialogs are read into
     ''' Host.Dialogs too; the others are closed by Host.
     ''' </summary>
-    Function Steps(ParamArray s As String()()) As Func(Of Form, Boolean)
+    Protected Shared Function Steps(ParamArray s As String()()) As Func(Of Form, Boolean)
         Dim q As New Queue(Of String())(s)
         Return Function(f)
                    Dim text As String = Host.FormText(f)
@@ -28,7 +28,7 @@ Friend Module Authoring
                End Function
     End Function
 
-    Private Function Controls(c As Control) As List(Of Control)
+    Private Shared Function Controls(c As Control) As List(Of Control)
         Dim all As New List(Of Control)
         For Each x As Control In c.Controls
             all.Add(x)
@@ -38,7 +38,7 @@ Friend Module Authoring
     End Function
 
     ''' <summary>Clicks a button with the answers given, then lets the host go idle until queued work (reloads) is done.</summary>
-    Sub Press(h As Host, button As String, ParamArray s As String()())
+    Protected Shared Sub Press(h As Host, button As String, ParamArray s As String()())
         Host.Answer = Steps(s)
         Assert.True(h.Click(button), button)
         For i As Integer = 1 To 40
@@ -47,39 +47,39 @@ Friend Module Authoring
         Next
     End Sub
 
-    Function Said(part As String) As Boolean
+    Protected Shared Function Said(part As String) As Boolean
         Return Host.Dialogs.Any(Function(d) d.Contains(part))
     End Function
 
-    Function Active(h As Host) As Document
+    Protected Shared Function Active(h As Host) As Document
         Return Host.Run(Function() h.App.ActiveDocument)
     End Function
 
-    Function Node(d As Document, text As String) As Topic
+    Protected Shared Function Node(d As Document, text As String) As Topic
         Return Host.Run(Function() d.Range(MmRange.mmRangeAllTopics, True).Cast(Of Topic).FirstOrDefault(Function(t) t.Text = text))
     End Function
 
-    Function Prop(d As Document, text As String, name As String) As String
+    Protected Shared Function Prop(d As Document, text As String, name As String) As String
         Dim t As Topic = Node(d, text)
         Return Host.Run(Function() Utilities.TopicGetConfigPropertyAsString(t, name))
     End Function
 
-    Function Under(t As Topic) As String
+    Protected Shared Function Under(t As Topic) As String
         Return Host.Run(Function() String.Join(",", t.AllSubTopics.Cast(Of Topic).Select(Function(x) x.Text)))
     End Function
 
-    Sub SelectNode(d As Document, text As String)
+    Protected Shared Sub SelectNode(d As Document, text As String)
         Dim t As Topic = Node(d, text)
         Host.Run(Sub() d.Selection.SetTo(New DocumentObject() {t}))
     End Sub
 
     ''' <summary>A map file in the host's format whose central topic reads text.</summary>
-    Sub WriteMap(file As String, text As String)
+    Protected Shared Sub WriteMap(file As String, text As String)
         IO.File.WriteAllText(file, $"<map><topic text=""{text}""/></map>")
     End Sub
 
     ''' <summary>The app "Inst" as an install leaves it (no block file), with a file in a subfolder.</summary>
-    Sub WriteInst(apps As String)
+    Protected Shared Sub WriteInst(apps As String)
         Host.WriteApp(apps, "Inst", Host.OneButton("Inst", "MessageBox|hi"))
         Directory.CreateDirectory(Path.Combine(apps, "Inst", "sub"))
         File.WriteAllText(Path.Combine(apps, "Inst", "sub", "a.txt"), "a")
@@ -87,14 +87,14 @@ Friend Module Authoring
     End Sub
 
     ''' <summary>A host with the app "Inst" and its App Sharing Map, built by Add Installer and left active.</summary>
-    Function InstWithSharingMap() As Host
+    Protected Shared Function InstWithSharingMap() As Host
         Dim h As New Host(prepare:=AddressOf WriteInst)
         Press(h, "AppStudio/Installer/Add Installer", {"Choose", "Inst", "OK"})
         Return h
     End Function
 
     ''' <summary>A host whose apps folder holds the app with its right hash (the app is loaded once to learn it).</summary>
-    Function HostWithValidApp(name As String, body As String, files As Action(Of String)) As Host
+    Protected Shared Function HostWithValidApp(name As String, body As String, files As Action(Of String)) As Host
         Dim home As String
         Using h As New Host(prepare:=Sub(f)
                                          Host.WriteApp(f, name, body)
@@ -110,7 +110,7 @@ Friend Module Authoring
     ''' The state behind the signing licence check, as a commercial developer's valid licence leaves it
     ''' (no key is made): the tests of what signing does begin here.
     ''' </summary>
-    Sub BehindTheLicenceCheck(h As Host, m_Map As Document)
+    Protected Shared Sub BehindTheLicenceCheck(h As Host, m_Map As Document)
         Host.Run(Sub()
                      Dim o_Licence As New Licence(Commons.T_BaseAppFLA, "")
                      o_Licence.LFeatureLevel = Licence.enumFeatureLevel.flv_CommercialDeveloper
@@ -121,10 +121,11 @@ Friend Module Authoring
                      m_Map.Save()
                  End Sub)
     End Sub
-End Module
+End Class
 
 ''' <summary>J23: app maintenance from the base app's Apps group (and an app's own buttons).</summary>
 Public Class AppAuthoringTests
+    Inherits AuthoringSteps
 
     <Fact>
     Public Sub J23_AddAppMakesAnAppThatLoadsAfterReload()
@@ -273,6 +274,7 @@ End Class
 
 ''' <summary>J24: App Sharing Maps from the base app's Installer group; signing behind its licence check.</summary>
 Public Class InstallerAuthoringTests
+    Inherits AuthoringSteps
 
     <Fact>
     Public Sub J24_AddInstallerBuildsTheSharingMapWithTheFolderTree()
@@ -284,6 +286,16 @@ Public Class InstallerAuthoringTests
             Assert.Equal("sub,b.txt,Inst configuration.xml", Under(Node(map, "Inst")))
             Assert.Equal("a.txt", Under(Node(map, "sub")))
             Assert.True(Said("Files removed: 0"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J24_AddInstallerArchivesThePresentMapOutOfTheNewOne()
+        Using h As Host = InstWithSharingMap()
+            Host.Run(Sub() h.App.ActiveDocument.Close())
+            Press(h, "AppStudio/Installer/Add Installer", {"Choose", "Inst", "OK"}, {"Replace the App Sharing Map", "OK"})
+            Assert.Single(Directory.GetFiles(Path.Combine(h.AppsFolder, "Inst"), "-Inst App Sharing Map (*).mmap"))
+            Assert.Equal("sub,b.txt,Inst configuration.xml", Under(Node(Active(h), "Inst")))
         End Using
     End Sub
 
@@ -300,7 +312,7 @@ Public Class InstallerAuthoringTests
 
     <Fact>
     Public Sub J24_ExportOfANewAppWritesAnUnsignedMapThatInstallsItsFilesInAFreshHome()
-        Dim copied As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".mmap")
+        Dim copied As String
         Using h As New Host()
             Press(h, "AppStudio/Apps/Add App", {"Name of the App", "Demo", "OK"})
             Directory.CreateDirectory(Path.Combine(h.AppsFolder, "Demo", "sub"))
@@ -312,6 +324,7 @@ Public Class InstallerAuthoringTests
             Assert.Equal("a.txt", Under(Node(map, "sub")))
             Press(h, "AppStudio/Installer/Check Installer")
             Assert.True(Said("Installer Map is not signed"))
+            copied = Path.Combine(h.Home, "shared.mmap")
             File.Copy(map.FullName, copied)
         End Using
         Using h As New Host()
