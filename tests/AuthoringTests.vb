@@ -196,9 +196,10 @@ Public Class AppAuthoringTests
         End Using
     End Sub
 
-    Private Const ToolsBody As String = "<ribbonTab caption=""Tools"" guid=""t-t""><ribbonGroup caption=""G"" guid=""t-g"" image=""g.png"">" &
+    ' The macro template comes from the app's file.macrotemplate token.
+    Private Const ToolsBody As String = "<textToken name=""file.macrotemplate"" value=""tmpl.mmbas""/><ribbonTab caption=""Tools"" guid=""t-t""><ribbonGroup caption=""G"" guid=""t-g"" image=""g.png"">" &
         "<ribbonButton caption=""File"" guid=""t-f"" image=""b.png"" enabled=""Always"" action=""admin.AddAppFile|page.mmap|Maps""/>" &
-        "<ribbonButton caption=""Macro"" guid=""t-m"" image=""b.png"" enabled=""Always"" action=""admin.AddAppMacro|Tools|tmpl.mmbas""/></ribbonGroup></ribbonTab>"
+        "<ribbonButton caption=""Macro"" guid=""t-m"" image=""b.png"" enabled=""Always"" action=""admin.AddAppMacro|Tools""/></ribbonGroup></ribbonTab>"
 
     <Fact>
     Public Sub J23_AddAppFileCopiesTheTemplateIntoTheChosenAppAndOpensIt()
