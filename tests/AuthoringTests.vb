@@ -219,8 +219,9 @@ Public Class AppAuthoringTests
             Assert.Equal("Sub Main" & vbLf & "End Sub", File.ReadAllText(Path.Combine(h.AppsFolder, "Tools", "Tools Macro.mmbas")))
         End Using
         Using h As New Host(prepare:=AddressOf WriteInst)
+            ' From the base app's button the base app's own template is used.
             Press(h, "AppStudio/Apps/Add App Macro", {"Choose", "Inst", "OK"})
-            Assert.True(Said("Macro template ""{file.macrotemplate}"" not found."))
+            Assert.True(File.Exists(Path.Combine(h.AppsFolder, "Inst", "Inst Macro.mmbas")))
         End Using
     End Sub
 
