@@ -86,42 +86,6 @@ Partial Friend Module AdminActions
         Return Utilities.DocumentNavigateToMarker(AdminDocument(m_Document), Nothing, "", "", AdminArg(as_Args, 1))
     End Function
 
-    Friend Function AdminActionInsertEvent(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_AppEvent)
-    End Function
-
-    Friend Function AdminActionInsertToken(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_TextToken)
-    End Function
-
-    Friend Function AdminActionInsertRibbonTab(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_RibbonTab)
-    End Function
-
-    Friend Function AdminActionInsertRibbonGroup(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_RibbonGroup)
-    End Function
-
-    Friend Function AdminActionInsertRibbonButton(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_RibbonButton)
-    End Function
-
-    Friend Function AdminActionInsertMenuButton(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_MenuButton)
-    End Function
-
-    Friend Function AdminActionInsertFolderInstallNode(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_FolderInstallNode)
-    End Function
-
-    Friend Function AdminActionInsertFileInstallNode(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_FileInstallNode)
-    End Function
-
-    Friend Function AdminActionInsertFileUninstallNode(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
-        Return AdminElementInsert(o_App, AdminDocument(m_Document), m_Object, EnumConfigElementType.cet_FileUninstallNode)
-    End Function
-
     ''' <summary>
     ''' admin.EditProperties: the Property Editor on the given or selected topic.
     ''' </summary>
