@@ -100,6 +100,10 @@ Partial Friend Module AdminActions
                             Select Case o_Form.ExtendedReturnStatus
                                 Case OptionsForm.enumExtendedReturnStatus.ers_ReloadApps
                                     b_Success = AdminActionExecute(o_App, EnumActionTypes.act_AdminReload, s_Caption, {T_AdminActionReload}, b_CanEnqueue, m_Document, m_Object)
+                                    ' queued after the reload, so that each app enabled again is loaded when its AppEnabled runs
+                                    For Each s_AppName As String In o_Form.EnabledApps
+                                        o__AdminActionQueue.Enqueue(Nothing, Nothing, EnumEventType.evt_None, o_App, EnumActionTypes.act_AdminRaiseEvent, s_Caption, {T_AdminActionRaiseEvent, T_Event_AppEnable, s_AppName})
+                                    Next
                                 Case OptionsForm.enumExtendedReturnStatus.ers_FactoryReset
                                     b_Success = AdminActionExecute(o_App, EnumActionTypes.act_AdminFactoryReset, s_Caption, {T_AdminActionFactoryReset}, b_CanEnqueue, m_Document, m_Object)
                             End Select
@@ -350,10 +354,10 @@ Partial Friend Module AdminActions
     ''' folder is used, reloads the apps and reports each step. Runs in an InfoForm
     ''' (ifem_FactoryReset).
     ''' </summary>
-    ''' <returns>True if the reset was confirmed and the apps reloaded.</returns>
+    ''' <returns>False if the confirmed reset failed or did not reload the apps; a cancel counts as run.</returns>
     Friend Function AdminActionFactoryReset() As Boolean
 
-        Dim b_Result As Boolean = False
+        Dim b_Result As Boolean = True
 
         Try
             If Utilities.MessageBox(My.Resources.AppStudio.T_FactoryResetWarning, MsgBoxStyle.OkCancel Or MsgBoxStyle.Exclamation, My.Resources.AppStudio.T_FactoryResetCaption) = MsgBoxResult.Ok Then

@@ -9,7 +9,8 @@ Imports System.Reflection
 ''' Authoring half of the admin actions: configuration XML and configuration maps, element and
 ''' installer node insertion, editors and browsers, app folders and their files, App Sharing Maps
 ''' and their signatures. Each action takes (app, caption, args, document, object) and returns
-''' True when done; as in BasicActions, args(0) is the keyword and parameters start at index 1.
+''' True when done, refused with its own message or cancelled, False when it failed; as in
+''' BasicActions, args(0) is the keyword and parameters start at index 1.
 ''' </summary>
 Partial Friend Module AdminActions
 
@@ -22,7 +23,7 @@ Partial Friend Module AdminActions
     Friend Function AdminActionImportXMLFile(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
         Try
             Dim o_AppInfo As AppInfo = AdminAppInfoChoose(s_Caption, as_Args, 1, TriState.UseDefault, AdminDocument(m_Document))
-            If o_AppInfo Is Nothing Then Return False
+            If o_AppInfo Is Nothing Then Return True
             Using o_XMLApp As App = AdminAppLoad(o_AppInfo)
                 Return o_XMLApp IsNot Nothing AndAlso AdminConfigMapWrite(o_XMLApp, AdminConfigMapTarget(AdminDocument(m_Document), o_AppInfo.Caption))
             End Using
@@ -38,11 +39,11 @@ Partial Friend Module AdminActions
     Friend Function AdminActionImportCurrent(o_App As App, s_Caption As String, as_Args As String(), m_Document As Document, m_Object As DocumentObject) As Boolean
         Try
             Dim o_AppInfo As AppInfo = AdminAppInfoChoose(s_Caption, as_Args, 1, TriState.UseDefault, AdminDocument(m_Document))
-            If o_AppInfo Is Nothing Then Return False
+            If o_AppInfo Is Nothing Then Return True
             Dim o_LoadedApp As App = If(o_AppInfo.IsBaseApp, o__BaseApp, o_AppInfo.App)
             If o_LoadedApp Is Nothing Then
                 Utilities.MessageBox(String.Format("App ""{0}"" is not loaded.", o_AppInfo.Caption), MsgBoxStyle.Exclamation)
-                Return False
+                Return True
             End If
             Return AdminConfigMapWrite(o_LoadedApp, AdminConfigMapTarget(AdminDocument(m_Document), o_AppInfo.Caption))
         Catch ex As Exception
@@ -60,7 +61,7 @@ Partial Friend Module AdminActions
             m_Document = AdminDocument(m_Document)
             If Not DocumentIsConfigurationMap(m_Document) Then
                 Utilities.MessageBox("The active map is not a configuration map.", MsgBoxStyle.Exclamation)
-                Return False
+                Return True
             End If
             Dim s_File As String = AdminConfigFileWrite(m_Document, Nothing)
             ' A job running in the common form (admin.Rebuild) reloads by itself.
@@ -151,14 +152,14 @@ Partial Friend Module AdminActions
     Friend Function AdminActionPwEncode() As Boolean
         If Not o__Licences.FeatureLevelCheck(T_BaseAppFLA, Licence.enumFeatureLevel.flv_CorporateDeveloper) Then
             Utilities.MessageBox(String.Format("Invalid {0} licence key for this action", My.Resources.T_BaseAppNameShort), MsgBoxStyle.Exclamation)
-            Return False
+            Return True
         End If
         Dim s_Password As String = InputBox(String.Format("Map password to encode ({0} letters or digits):", Licences.N_PwEncode), T_AdminActionPwEncode).Trim
-        If s_Password.Length = 0 Then Return False
+        If s_Password.Length = 0 Then Return True
         Dim s_Encoded As String = o__Licences.PwEncode(s_Password)
         If s_Encoded.Length = 0 Then
             Utilities.MessageBox(String.Format("The password must have exactly {0} letters or digits.", Licences.N_PwEncode), MsgBoxStyle.Exclamation)
-            Return False
+            Return True
         End If
         AdminInfoShow(T_AdminActionPwEncode, s_Encoded, InfoForm.EnumInfoFormType.ift_Info)
         Return True
@@ -797,7 +798,7 @@ Partial Friend Module AdminActions
             Loop
             If m_Parent Is Nothing Then
                 Utilities.MessageBox(String.Format("Select the topic under which to insert the {0}.", ConfigElementTypeToString(e_Type)), MsgBoxStyle.Exclamation)
-                Return False
+                Return True
             End If
             ' The app whose folder holds the map writes the element (schema, IDs), else the caller's.
             If DocumentIsSaved(m_Document) AndAlso o__BaseApp.Apps.HasItemByFolder(Path.GetDirectoryName(m_Document.FullName)) Then
@@ -843,14 +844,14 @@ Partial Friend Module AdminActions
                 Case EnumConfigElementType.cet_FileInstallNode
                     ' A file node carries its file as an attachment, stamped with its write time.
                     Dim s_File As String = String.Empty
-                    If Not FileBrowseToOpen(s_Text, s_File, "") Then Return False
+                    If Not FileBrowseToOpen(s_Text, s_File, "") Then Return True
                     m_Topic = InstallerUtilities.TopicInsertInstallerNode(m_Parent, e_Type, Path.GetFileName(s_File))
                     m_Topic.Attachments.Add(s_File)
                     InstallerUtilities.AttachmentTimestampWrite(m_Topic, Path.GetFileName(s_File), File.GetLastWriteTimeUtc(s_File))
                 Case Else
                     ' Folder node: its location; uninstall node: the name of the file to remove.
                     Dim s_Name As String = InputBox(If(e_Type = EnumConfigElementType.cet_FolderInstallNode, "Folder name:", "Name of the file to uninstall:"), s_Text).Trim
-                    If s_Name.Length = 0 Then Return False
+                    If s_Name.Length = 0 Then Return True
                     m_Topic = InstallerUtilities.TopicInsertInstallerNode(m_Parent, e_Type, s_Name)
                     TopicSetConfigPropertyAsString(m_Topic, If(e_Type = EnumConfigElementType.cet_FolderInstallNode, "location", "name"), s_Name)
             End Select
@@ -858,7 +859,8 @@ Partial Friend Module AdminActions
             If CInt(e_Type) >= CInt(EnumConfigElementType.cet_AppInstallNode) Then
                 o__AdminActionQueue.Enqueue(Nothing, Nothing, EnumEventType.evt_None, o_App, EnumActionTypes.act_AdminSelectTopic, "", New String() {"", m_Topic.Guid})
             End If
-            If My.Settings.EditElementsOnInsert Then
+            If My.Settings.EditElementsOnInsert AndAlso (CInt(e_Type) < CInt(EnumConfigElementType.cet_AppInstallNode) OrElse
+                    o__Licences.FeatureLevelCheck(T_BaseAppFLA, Licence.enumFeatureLevel.flv_CorporateDeveloper)) Then
                 Using o_Form As New ElementEditorForm(m_Topic)
                     Utilities.FormShowDialog(o_Form)
                 End Using

@@ -14,6 +14,8 @@ Friend Class OptionsForm
     Private b__ExtendedMode As Boolean = False
     Private e__ExtendedReturnStatus As enumExtendedReturnStatus = enumExtendedReturnStatus.ers_None
     Private o__AppInfos As AppInfos = New AppInfos
+    ''' <summary>The apps enabled again on OK.</summary>
+    Friend ReadOnly EnabledApps As New List(Of String)
 
     Friend Sub New()
         ' This call is required by the designer.
@@ -159,6 +161,13 @@ Friend Class OptionsForm
             With o_AppInfo
                 If Not .IsBaseApp Then
                     If .IsDisabled(True) <> .IsDisabled(False) Then
+                        ' A disabled app hears AppDisabled while it is still loaded; an enabled one
+                        ' hears AppEnabled once the reload has loaded it (the caller raises it).
+                        If Not .IsDisabled(True) Then
+                            EnabledApps.Add(.Caption)
+                        ElseIf .App IsNot Nothing Then
+                            .App.EventHandle(EnumEventType.evt_AppDisable, Nothing, Nothing, False, enumEventHandling.evh_Now)
+                        End If
                         .IsDisabled(False) = .IsDisabled(True)
                         e__ExtendedReturnStatus = enumExtendedReturnStatus.ers_ReloadApps
                     End If

@@ -453,6 +453,7 @@ Friend Class TextTokens
                 Else
                     Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
                 End If
+                Call Me.ResetCachedArgs()
             End If
         End If
 
@@ -491,6 +492,7 @@ Friend Class TextTokens
         If Me.Dictionary.ContainsKey(s_UCName) Then
             If Me.Dictionary(s_UCName).IsNonVolatile Then
                 Me.Dictionary(s_UCName).Reset()
+                Call Me.ResetCachedArgs()
                 TokenReset = True
             End If
         End If
@@ -544,6 +546,16 @@ Friend Class TextTokens
 
     End Sub
 
+    ''' <summary>
+    ''' A changed value reaches the actions that cached it: those of this app and of the apps under it,
+    ''' which read its tokens too (every app, for a base app token).
+    ''' </summary>
+    Private Sub ResetCachedArgs()
+        For Each o_App As App In Me.ThisApp.Apps.AllItems
+            o_App.ResetCachedArgs()
+        Next
+    End Sub
+
 #End Region 'Token methods
 
 #Region "Boolean token methods"
@@ -575,6 +587,7 @@ Friend Class TextTokens
                 Else
                     Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
                 End If
+                Call Me.ResetCachedArgs()
 
                 ToggleToken = True
             End If
@@ -599,6 +612,7 @@ Friend Class TextTokens
                 Else
                     Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
                 End If
+                Call Me.ResetCachedArgs()
 
                 SetToken = True
             End If
@@ -622,7 +636,7 @@ Friend Class TextTokens
     ''' <summary>
     ''' Expands every {name} in s_Text in place. The token name is the text between the first "{"
     ''' and the next "}", so any inner "{" becomes part of that name. Unresolved tokens stay in the
-    ''' text as written, and an opening brace with no closing one leaves the rest of the text
+    ''' text as written (empty with b_DefaultToEmpty), and an opening brace with no closing one leaves the rest of the text
     ''' unchanged. Environment variables are expanded only after all tokens.
     ''' </summary>
     Friend Sub StringResolve(ByRef s_Text As String, Optional ByVal b_DefaultToEmpty As Boolean = False, Optional ByVal b_ToRTF As Boolean = False)
@@ -657,7 +671,8 @@ Friend Class TextTokens
                         'Found the end of the token
                         s_Token = Utilities.StringCleanKeyword(s_TokenName)
 
-                        If Me.TokenResolve(s_Token, b_DefaultToEmpty, b_ToRTF) Then
+                        ' An unknown token is inserted too where b_DefaultToEmpty has made it empty.
+                        If Me.TokenResolve(s_Token, b_DefaultToEmpty, b_ToRTF) OrElse b_DefaultToEmpty Then
 
                             ' Worked example: in "A{x}B" with x = "1", the brace is at 1 and the
                             ' "}" at 3. The text becomes "A" & "1" & "B", and scanning resumes at

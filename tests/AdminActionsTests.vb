@@ -152,6 +152,7 @@ Public Class AdminActionsTests
             Host.Answer = Function(f) Reply(f, "factory reset restores", "Cancel")
             h.Click("AppStudio/Maintenance/Factory Reset")
             Assert.Equal(3, Settings.Default.LoadRate)
+            Assert.DoesNotContain(Host.Dialogs, Function(d) d.Contains("Cannot find or execute"))
             Host.Answer = Function(f) Reply(f, "factory reset restores", "OK")
             h.Click("AppStudio/Maintenance/Factory Reset")
             Assert.Contains("The factory reset is complete.", Report("Factory reset"))

@@ -392,6 +392,7 @@ Public Class InstallerAuthoringTests
             Dim inserted As Topic = Node(map, "old.txt")
             Assert.Equal(EnumConfigElementType.cet_FileUninstallNode, Host.Run(Function() Utilities.TopicGetConfigElementType(inserted)))
             Assert.Equal("old.txt", Prop(map, "old.txt", "name"))
+            Assert.False(Said("ElementEditorForm"))   ' the editor offers installer nodes only to a corporate developer
         End Using
     End Sub
 

@@ -210,10 +210,16 @@ Public Class ConfigMapTests
     End Sub
 
     <Fact>
-    Public Sub J22_EncodePasswordStaysBehindTheDeveloperLicence()
+    Public Sub J21_J22_RefusalsTellTheirOwnReasonOnly_EncodePasswordStaysBehindTheDeveloperLicence()
         Using h As New Host()
-            h.Click("AppStudio/Configuration/Encode Password")
-            Assert.Contains(Host.Dialogs, Function(d) d.Contains("Invalid AppStudio licence key"))
+            Host.Run(Sub() h.App.Documents.Add(True))
+            For Each b As String In {"Encode Password", "Export XML", "Insert Group"}
+                h.Click("AppStudio/Configuration/" & b)
+            Next
+            For Each said As String In {"Invalid AppStudio licence key", "not a configuration map", "Select the topic under which to insert"}
+                Assert.Contains(Host.Dialogs, Function(d) d.Contains(said))
+            Next
+            Assert.DoesNotContain(Host.Dialogs, Function(d) d.Contains("Cannot find or execute"))
         End Using
     End Sub
 End Class

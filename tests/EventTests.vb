@@ -82,12 +82,21 @@ Public Class EventTests
 
     <Fact>
     Public Sub J5_ImmediateEventsRunAtOnce()
-        Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", Evt("AppLoad") & Evt("Manual")))
+        Using h As New Host(prepare:=Sub(f) Host.WriteApp(f, "Ev", Evt("AppLoad") & Evt("Manual") & Evt("AppDisabled") & Evt("AppEnabled")))
             Assert.Equal({"AppLoad"}, Shown())
             Assert.True(Host.Run(Function() New Connect().RaiseManualEvent("Ev")))
             Assert.True(Host.Run(Function() New Connect().RaiseManualEvent("Ev", "MessageBox|m:Given")))
             Assert.False(Host.Run(Function() New Connect().RaiseManualEvent("NoSuchApp")))
-            Assert.Equal({"AppLoad", "Manual", "Given"}, Shown())
+            ' Disabled in the options, then enabled again: AppDisabled before the reload, AppEnabled once it has loaded the app.
+            For Each enable As Boolean In {False, True}
+                OptionsTests.OnOptions(Sub(o)
+                                           o.lstApps.SetItemChecked(0, enable)
+                                           o.BtnOK.PerformClick()
+                                       End Sub)
+                h.Click("AppStudio/AppStudio/Options")
+                Drain(h)
+            Next
+            Assert.Equal({"AppLoad", "Manual", "Given", "AppDisabled", "AppLoad", "AppEnabled"}, Shown())
         End Using
     End Sub
 

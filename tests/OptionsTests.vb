@@ -11,7 +11,7 @@ Public Class OptionsTests
     End Sub
 
     ''' <summary>Answers the options form once with <paramref name="act"/>, which ends with OK.</summary>
-    Private Shared Sub OnOptions(act As Action(Of OptionsForm))
+    Friend Shared Sub OnOptions(act As Action(Of OptionsForm))
         Dim done As Boolean = False
         Host.Answer = Function(f)
                           Dim o = TryCast(f, OptionsForm)

@@ -6,6 +6,8 @@ Public Class StartTests
         Dim h As New Host()
         Assert.NotNull(h.Tab("AppStudio"))
         Assert.True(Host.Run(Function() h.Button("AppStudio/AppStudio/Options").RaiseUpdateState().Enabled))
+        ' Actions that take their file or languages from the app whose button runs them are no base app buttons.
+        Assert.All({"AppStudio/App Language", "Maintenance/Delete File", "Apps/Add App File"}, Sub(b) Assert.Null(h.Button("AppStudio/" & b)))
         h.Dispose()
         Assert.Null(h.Tab("AppStudio"))
         Assert.Null(AppStudio.Commons.o__BaseApp)

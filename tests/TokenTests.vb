@@ -16,18 +16,26 @@ Public Class TokenTests
     End Function
 
     <Fact>
-    Public Sub J6_TokensInActionsAndConditions_ToggledTokenIsKeptAcrossARestart()
-        Dim body As String = Tokens & "<ribbonTab caption=""Tok"" guid=""t""><ribbonGroup caption=""G"" guid=""g"" image=""g.png"">" &
-            "<ribbonButton caption=""Greet"" guid=""b1"" image=""b.png"" enabled=""AppToken|Tok|flag|1"" action=""MessageBox|Hello {nest}""/>" &
+    Public Sub J6_TokensInActionsAndConditions_FollowTheirCurrentValue_ToggledTokenIsKeptAcrossARestart()
+        Dim body As String = Tokens & "<appEvent eventType=""Manual"" action=""MessageBox|Event {flag} {shade}""/>" &
+            "<ribbonTab caption=""Tok"" guid=""t""><ribbonGroup caption=""G"" guid=""g"" image=""g.png"">" &
+            "<ribbonButton caption=""Greet"" guid=""b1"" image=""b.png"" enabled=""AppToken|Tok|flag|1"" action=""MessageBox|Hello {nest} {flag} {shade} {nope}""/>" &
             "<ribbonButton caption=""Flip"" guid=""b2"" image=""b.png"" enabled=""Always"" action=""ToggleToken|flag""/></ribbonGroup></ribbonTab>"
         Dim home As String = EventTests.HomeWith("Tok", body)
         Using h As New Host(home:=home)
+            Dim c As New Connect()
+            Host.Run(Function() c.RegisterToken("shade", "", "", "dark", True, "text") AndAlso c.RaiseManualEvent("Tok"))   ' a base app token
             Assert.False(h.Click("Tok/G/Greet"))
             Assert.True(h.Click("Tok/G/Flip"))
+            Host.Run(Function() c.SetToken("shade", "light") AndAlso c.RaiseManualEvent("Tok"))
+            Assert.True(h.Click("Tok/G/Greet"))
+            For Each said As String In {"Event 0 dark", "Event 1 light", "Hello World! 1 light {nope}"}
+                Assert.Contains(Host.Dialogs, Function(d) d.Contains(said))
+            Next
         End Using
         Using h As New Host(home:=home)
             Assert.True(h.Click("Tok/G/Greet"))
-            Assert.Contains(Host.Dialogs, Function(d) d.Contains("Hello World!"))
+            Assert.Contains(Host.Dialogs, Function(d) d.Contains("Hello World! 1"))
         End Using
     End Sub
 
@@ -36,7 +44,7 @@ Public Class TokenTests
         Using h As Host = TokHost()
             Dim folder As String = Path.Combine(h.AppsFolder, "Tok")
             Dim given As String() = {"{who}", "{ WHO }", "{nest}", "{nope}", "{who", "{addin.name}", "{this.app.name} {this.app.publisher} {this.app.version}", "{this.app.folder}", "%HOME%"}
-            Dim expected As String() = {"World", "World", "World!", "{nope}", "{who", "AppStudio", "Tok Tests 1.0.0", folder, Environment.GetEnvironmentVariable("HOME")}
+            Dim expected As String() = {"World", "World", "World!", "", "{who", "AppStudio", "Tok Tests 1.0.0", folder, Environment.GetEnvironmentVariable("HOME")}
             Assert.Equal(expected, Host.Run(Function() given.Select(Function(s) New Connect().ResolveTokens(s, "Tok")).ToArray()))
         End Using
     End Sub
