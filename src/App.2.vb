@@ -115,12 +115,12 @@ Friend Class MenuButton : Inherits ButtonBase : Implements IDisposable
 	Friend Sub Unexport()
 		Call o__SessionLog.Push(2, String.Format("Unload Menu Button {0} ""{1}""", ID.ToString(), CaptionResolved))
 		Try
+			If HasMenuButtons Then
+				For Each o_MenuButton In MenuButtons
+					Call o_MenuButton.Unexport()
+				Next o_MenuButton
+			End If
 			If HasMMCommand Then
-				If HasMenuButtons Then
-					For Each o_MenuButton In MenuButtons
-						Call o_MenuButton.Unexport()
-					Next o_MenuButton
-				End If
 				' The setter ignores the assigned value. Any assignment detaches the existing
 				' command from its dynamic menu and removes it from the host.
 				MMCommand(False) = Nothing

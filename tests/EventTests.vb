@@ -42,6 +42,11 @@ Public Class EventTests
             Assert.True(Host.Run(Function() c.RaiseUpdateState().Enabled))
             Host.Run(Sub() c.RaiseClick())
             Assert.Equal("1", Token("hit", "Menu"))
+            ' disabled and reloaded, the app takes its nested command out of the menu
+            File.WriteAllText(Path.Combine(h.AppsFolder, "Disabled Apps.txt"), "Menu")
+            h.Click("AppStudio/Maintenance/Reload")
+            Drain(h, 5)
+            Assert.Empty(c.DynamicMenus)
         End Using
     End Sub
 
