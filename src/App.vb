@@ -1409,7 +1409,7 @@ Friend Class App
             If Me.HasRibbonTabs Then
                 For Each o_Tab As RibbonTab In Me.RibbonTabs
                     '*** Accommodate for possible editable Ribbon tabs
-                    If o_Tab.HasMMTab AndAlso (m_TargetTab Is Nothing Or m_TargetTab Is o_Tab) Then
+                    If o_Tab.HasMMTab AndAlso (m_TargetTab Is Nothing OrElse m_TargetTab Is o_Tab(False)) Then
                         o_Return = o_Tab.GetRibbonButtonByURI(s_URI, m_TargetGroup, o_IgnoreButton)
                         If o_Return IsNot Nothing Then Exit For
                     End If
@@ -1441,7 +1441,7 @@ Friend Class App
             If Me.HasRibbonTabs Then
                 For Each o_Tab As RibbonTab In Me.RibbonTabs
                     '*** Accommodate for possible editable Ribbon tabs
-                    If o_Tab.HasMMTab AndAlso (m_TargetTab Is Nothing Or m_TargetTab Is o_Tab) Then
+                    If o_Tab.HasMMTab AndAlso (m_TargetTab Is Nothing OrElse m_TargetTab Is o_Tab(False)) Then
                         o_Return = o_Tab.GetRibbonButtonByCaption(s_Caption, m_TargetGroup, o_IgnoreButton)
                         If o_Return IsNot Nothing Then Exit For
                     End If
