@@ -14,6 +14,7 @@ Friend Class AppInfo
     Private o__AppInfos As AppInfos = Nothing         ' Reference to the parent AppInfos object.
     Private b__IsBaseApp As Boolean = False
     Private b__HasGatewayFile As TriState = TriState.UseDefault
+    Private b__HasDisableGatewayFile As TriState = TriState.UseDefault
     Private s__Caption As String = String.Empty
     Private s__FLA As String = Utilities.s__EmptyFLA
     Private s__Folder As String = String.Empty
@@ -59,25 +60,28 @@ Friend Class AppInfo
     Friend Function HasGatewayFile(ByVal b_Enable As Boolean) As Boolean
         ' Returns whether the app folder has a gateway file that enables or disables the application.
         Dim s_GatewayFilePathname As String = String.Empty
+        Dim b_HasGatewayFile As TriState = If(b_Enable, Me.b__HasGatewayFile, Me.b__HasDisableGatewayFile)
 
-        ' The first call decides the cached result. Later calls return it whatever b_Enable
-        ' is.
-        If Me.b__HasGatewayFile = TriState.UseDefault Then
+        ' The enable and the disable lookup each keep their own cached result, decided by
+        ' the first call for that value of b_Enable.
+        If b_HasGatewayFile = TriState.UseDefault Then
             s_GatewayFilePathname = String.Empty
-            Me.b__HasGatewayFile = TriState.False
+            b_HasGatewayFile = TriState.False
 
             ' Or evaluates both lookups, so the .txt lookup runs even when the .mmbas file was
             ' found.
             If b_Enable Then
                 ' Caller is looking for the enable gateway file.
-                If AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Enable.mmbas", s_GatewayFilePathname) Or AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Enable.txt", s_GatewayFilePathname) Then Me.b__HasGatewayFile = TriState.True
+                If AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Enable.mmbas", s_GatewayFilePathname) Or AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Enable.txt", s_GatewayFilePathname) Then b_HasGatewayFile = TriState.True
+                Me.b__HasGatewayFile = b_HasGatewayFile
             Else
                 ' Caller is looking for the disable gateway file.
-                If AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Disable.mmbas", s_GatewayFilePathname) Or AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Disable.txt", s_GatewayFilePathname) Then Me.b__HasGatewayFile = TriState.True
+                If AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Disable.mmbas", s_GatewayFilePathname) Or AppsMenuFunctions.GetGatewayFile(Me.Folder, "AppsMenu_Disable.txt", s_GatewayFilePathname) Then b_HasGatewayFile = TriState.True
+                Me.b__HasDisableGatewayFile = b_HasGatewayFile
             End If
         End If
 
-        Return Utilities.TriStateToBoolean(Me.b__HasGatewayFile)
+        Return Utilities.TriStateToBoolean(b_HasGatewayFile)
     End Function
 
 
@@ -120,12 +124,18 @@ Friend Class AppInfo
             Return Me.s__Folder
         End Get
         Set(s_Folder As String)
-            ' Clears only caption, config file and the read-write check. ConfigMap,
-            ' InstallerMap and the HasConfigMap, HasConfigFile and HasInstallerMap flags keep
-            ' any value already computed.
+            ' Clears caption, config file, ConfigMap, InstallerMap, the read-write check and
+            ' the HasConfigMap, HasConfigFile, HasInstallerMap and gateway file flags.
             Me.s__Folder = s_Folder
             Me.s__Caption = String.Empty
             Me.s__ConfigFile = String.Empty
+            Me.s__ConfigMap = String.Empty
+            Me.s__InstallerMap = String.Empty
+            Me.b__HasConfigMap = TriState.UseDefault
+            Me.b__HasConfigFile = TriState.UseDefault
+            Me.b__HasInstallerMap = TriState.UseDefault
+            Me.b__HasGatewayFile = TriState.UseDefault
+            Me.b__HasDisableGatewayFile = TriState.UseDefault
             Me.b__IsFolderReadWrite = TriState.UseDefault
         End Set
     End Property
@@ -184,8 +194,8 @@ Friend Class AppInfo
             Return Me.s__ConfigFile
         End Get
         Set(s_ConfigFile As String)
-            Me.s__ConfigFile = s_ConfigFile
             Me.Folder = System.IO.Path.GetDirectoryName(s_ConfigFile)
+            Me.s__ConfigFile = s_ConfigFile
         End Set
     End Property
 
