@@ -441,8 +441,9 @@ Friend Class AppInfos : Implements IDisposable
     Protected Overridable Sub Dispose(ByVal b_Disposing As Boolean)
         If Not Me.b_DisposedValue Then
             If b_Disposing Then
-                ' Items(0) is the base app, so it is disposed in this loop. Its field and the
-                ' disabled list are cleared only when a list was built.
+                ' Items(0) is the base app, so it is disposed in this loop. Without a list, a base
+                ' entry built on demand is disposed on its own. The disabled list is cleared only
+                ' when a list was built.
                 If Not o__Items Is Nothing Then
                     For i_Index As Integer = 0 To o__Items.Count - 1
                         o__Items(i_Index).Dispose()
@@ -453,6 +454,9 @@ Friend Class AppInfos : Implements IDisposable
                     ' *** Explicitly clear the reference to the singleton object.
                     Me.o__BaseAppInfo = Nothing
                     Me.o__DisabledApps = Nothing
+                ElseIf Not Me.o__BaseAppInfo Is Nothing Then
+                    Me.o__BaseAppInfo.Dispose()
+                    Me.o__BaseAppInfo = Nothing
                 End If
             End If
         End If
