@@ -176,12 +176,12 @@ Friend Class AppWizardForm
                 Me.btnOK.Enabled = True
             End If
         End If
-        ' Picks the default selection without checking which buttons were enabled above.
+        ' Picks the default selection; only the installed case checks whether Update was enabled above.
         If b__IsValid Then
             If b_CanUseAppSharing Then
                 If b__IsInstalled Then
-                    ' A blocked folder rules out Update, so Refresh is preselected instead.
-                    If b__FolderIsBlocked Then
+                    ' When Update is not enabled (for example a blocked folder), Refresh is preselected instead.
+                    If b__FolderIsBlocked Or Not Me.radUpdate.Enabled Then
                         Me.radRefresh.Checked = True
                     Else
                         Me.radUpdate.Checked = True
