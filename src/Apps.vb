@@ -207,7 +207,7 @@ Friend Class Apps : Implements IDisposable
                         a_New.o_RibbonButton = o_MenuButton
                         a_New.o_MenuButton = Nothing
                         a_New.s_Descriptor = String.Format("App ""{0}"" / Tab ""{1}"" / Group ""{2}"" / RibbonButton ""{3}""",
-                                                            o_App.Caption, o_RibbonTab.CaptionResolved, o_RibbonGroup.CaptionResolved, o_RibbonButton.CaptionResolved)
+                                                            o_App.Caption, o_RibbonTab.CaptionResolved, o_RibbonGroup.CaptionResolved, o_MenuButton.CaptionResolved)
                         a_Ret.Add(a_New)
                      End If
                   Next
