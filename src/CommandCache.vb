@@ -81,7 +81,9 @@ Friend Class CommandCache
         Dim s_list() As String = {}
         Dim s_commandList As New List(Of String)
         Try
-            s_list = Registry.CurrentUser.OpenSubKey($"SOFTWARE\Mindjet\MindManager\{Utilities.MindManagerVersionMajor()}\User Interface\Custom\{"AppStudio.26.Connect"}\Commands").GetSubKeyNames()
+            Using o_Key As RegistryKey = Registry.CurrentUser.OpenSubKey($"SOFTWARE\Mindjet\MindManager\{Utilities.MindManagerVersionMajor()}\User Interface\Custom\{"AppStudio.26.Connect"}\Commands")
+                s_list = o_Key.GetSubKeyNames()
+            End Using
             For Each s_commandItem As String In s_list
                 If HasCommand(s_commandItem) Then
                     s_commandList.Add($"  {Utilities.MMCommandWithCaption(s_commandItem)}")
