@@ -1706,7 +1706,7 @@ Friend Module Commons
     Friend Function StringToIETF(s_Local As String) As String
 
         Select Case s_Local
-            Case "English (US)"
+            Case "English (US)", "US English"
                 Return T_IETF_Default
             Case "Deutsch"
                 Return "de-DE"
@@ -1744,7 +1744,9 @@ Friend Module Commons
 
             ' If the commands key does not exist, OpenSubKey returns Nothing and the member call
             ' throws. The Catch below then shows the error and returns False.
-            s_Keys = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(s_BaseRegKey).GetSubKeyNames
+            Using o_CommandsKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(s_BaseRegKey)
+                s_Keys = o_CommandsKey.GetSubKeyNames
+            End Using
             ' This count assumes every active session command still has a subkey. It goes negative
             ' when there are more active commands than keys. For example, 620 subkeys with 480
             ' active commands gives 140 orphans, which exceeds 100 and raises the warning.
@@ -1773,7 +1775,7 @@ Friend Module Commons
     ''' </summary>
     Public Sub H7861Workaround3(s_CommandKey As String)
 
-        Dim o_BaseKey As Microsoft.Win32.RegistryKey
+        Dim o_BaseKey As Microsoft.Win32.RegistryKey = Nothing
 
         Try
 
@@ -1784,6 +1786,7 @@ Friend Module Commons
                 ' throws when the subkey is missing.
                 Dim s_CmdKey As Microsoft.Win32.RegistryKey = o_BaseKey.OpenSubKey(s_CommandKey, True)
                 If s_CmdKey IsNot Nothing Then
+                    s_CmdKey.Close()
                     ' DeleteSubKey also throws when the command key has child subkeys. That case
                     ' ends in the Catch and leaves the key in place.
                     o_BaseKey.DeleteSubKey(s_CommandKey, True)
@@ -1793,6 +1796,9 @@ Friend Module Commons
         Catch ex As Exception
             Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod().Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
         Finally
+            If o_BaseKey IsNot Nothing Then
+                o_BaseKey.Close()
+            End If
             o_BaseKey = Nothing
         End Try
 
