@@ -18,6 +18,7 @@ Friend Class DisabledApps
     Private o__MyAppInfos As AppInfos = Nothing
     Private o__AppList As Collections.Specialized.StringCollection = Nothing
     Private b__IsDirty As Boolean = False
+    Private b__LoadFailed As Boolean = False
 
 
     Friend Sub New(ByVal o_MyAppInfos As AppInfos, ByVal s_AppsFolder As String)
@@ -82,6 +83,7 @@ Friend Class DisabledApps
 
                 Catch exError As Exception
                     Me.o__AppList = New Collections.Specialized.StringCollection
+                    Me.b__LoadFailed = True
                 End Try
 
                 ' A freshly loaded list counts as unchanged, so Save writes nothing until
@@ -158,8 +160,8 @@ Friend Class DisabledApps
 
         ' A list that was never loaded has nothing to save.
         If Me.o__AppList IsNot Nothing Then
-            If Me.b__IsDirty Then
-                ' Save only if the collection has changed.
+            If Me.b__IsDirty AndAlso Not Me.b__LoadFailed Then
+                ' Save only if the collection has changed and the existing file could be read.
 
                 s__FileName = System.IO.Path.Combine(Commons.o__CommonAppInfos.AppsFolder, T_DisabledAppsFile)
 
