@@ -92,6 +92,8 @@ Friend MustInherit Class DisplayBase
 		If String.IsNullOrEmpty(s_Condition) Then
 			ReDim s_ConditionArgs(0)
 			s_ConditionArgs(0) = ""
+			ReDim s_ConditionArgsResolved(0)
+			s_ConditionArgsResolved(0) = ""
 			e_ConditionMode = Commons.EnumConditionMode.con_None
 
 			Exit Sub
