@@ -21,7 +21,7 @@ Friend MustInherit Class ElementBase
 			Return i__ID
 		End Get
 		Set(ByVal l_Index As Long)
-			i__ID = 0
+			i__ID = l_Index
 		End Set
 	End Property
 
