@@ -374,8 +374,8 @@ Module Events
 		If b__EventsEnabled Then
 			Try
 				If Not b_Cancel Then
-					If m_Document IsNot Nothing AndAlso m_Topic IsNot Nothing AndAlso EventHandlerIsFree(EnumActiveEventHandlers.aeh_BeforeHyperlink) Then
-						EventHandlerTake(EnumActiveEventHandlers.aeh_BeforeHyperlink)
+					If m_Document IsNot Nothing AndAlso m_Topic IsNot Nothing AndAlso EventHandlerIsFree(EnumActiveEventHandlers.aeh_BeforeAttachment) Then
+						EventHandlerTake(EnumActiveEventHandlers.aeh_BeforeAttachment)
 						If o__BaseApp IsNot Nothing Then
 							b_EventHandled = o__BaseApp.EventHandle(EnumEventType.evt_BeforeAttachment, m_Document, m_Topic, True, enumEventHandling.evh_Now, m_Attachment.FileName)
 						End If
@@ -386,7 +386,7 @@ Module Events
 					End If
 				End If
 			Catch ex As Exception
-				EventHandlerRelease(EnumActiveEventHandlers.aeh_BeforeHyperlink)
+				EventHandlerRelease(EnumActiveEventHandlers.aeh_BeforeAttachment)
 			End Try
 		End If
 
@@ -572,7 +572,7 @@ Module Events
 
 		Try
 			If o__DocumentCache.Contains(m_Document) Then
-				o__DocumentPaths.Remove(o__DocumentPaths(o__DocumentCache.IndexOf(m_Document)))
+				o__DocumentPaths.RemoveAt(o__DocumentCache.IndexOf(m_Document))
 				o__DocumentCache.Remove(m_Document)
 			End If
 		Catch ex As Exception
@@ -606,6 +606,7 @@ Module Events
 				b__TransactionResult = BooleanToTristate(p_TransactionFunction(m_Document))
 			Else
 				p__TransactionFunction = p_TransactionFunction
+				b__TransactionResult = TriState.False
 				m__Transaction = m_Document.NewTransaction(s_TransactionName)
 				m__Transaction.Start()
 				SleepFor(10)
