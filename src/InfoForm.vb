@@ -250,7 +250,7 @@ Friend Class InfoForm
         Catch ex As Exception
             ' The error text reads "LoadRTFFile(path)", then the message, a blank line, and
             ' whatever RTF was read before the failure.
-            Me.e__InfoFormType = EnumInfoFormType.ift_Error
+            Me.InfoFormType = EnumInfoFormType.ift_Error
             Me.InfoText = String.Format("{1}({2}){0}{3}{0}{0}{4}", vbCrLf _
                                         , Reflection.MethodBase.GetCurrentMethod.Name _
                                         , s_Filename _
