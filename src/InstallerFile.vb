@@ -143,7 +143,7 @@ Friend Class InstallerFile : Implements IDisposable
     '========================================================================================================================
     Friend Function FileExists() As Boolean
         '------------------------------------------------------------------------------------------------------------------------
-        Return System.IO.File.Exists(s__FullName)
+        Return System.IO.File.Exists(Me.FullName(True))
     End Function
 
     '========================================================================================================================
@@ -152,7 +152,7 @@ Friend Class InstallerFile : Implements IDisposable
         Get
             If o__FileInfo Is Nothing Then
                 If Me.FileExists Then
-                    o__FileInfo = New FileInfo(s__FullName)
+                    o__FileInfo = New FileInfo(Me.FullName(True))
                 End If
             End If
 
