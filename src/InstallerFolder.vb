@@ -277,7 +277,7 @@ Friend Class InstallerFolder
                 End If
             Next
         Catch ex As Exception
-
+            DiskImport = False
         End Try
 
     End Function
