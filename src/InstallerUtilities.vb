@@ -388,7 +388,7 @@ Module InstallerUtilities
         ' AttachmentTimestampRead reads back.
         TopicAssertCustomProperty(m_Topic, s_Attachment, d_Date, True, False, True)
 
-        Return String.Format("Timestamp {1}", s_Attachment, d_Date.ToString())
+        Return String.Format("Timestamp {0} {1}", s_Attachment, d_Date.ToString())
 
     End Function
 
