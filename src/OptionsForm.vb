@@ -298,11 +298,14 @@ Friend Class OptionsForm
             b__EnableFormEvents = False
 
             For i As Integer = 0 To lstApps.Items.Count - 1
-                If Not CType(lstApps.Items(i), AppInfo).IsBaseApp Then
+                If Not CType(lstApps.Items(i), AppInfo).IsBaseApp AndAlso
+                Not CType(lstApps.Items(i), AppInfo).IsDisabledIsReadOnly(True) AndAlso
+                (b_Value Or CType(lstApps.Items(i), AppInfo).HasConfigFile) Then
                     CType(lstApps.Items(i), AppInfo).IsDisabled(True) = b_Value
                     lstApps.SetItemChecked(i, Not b_Value)
                 End If
             Next
+            chkEnableAllRefresh()
 
             b__EnableFormEvents = True
         End If
@@ -328,7 +331,7 @@ Friend Class OptionsForm
             End If
         Next
         If b_HasUserApp Then
-            chkEnableAll.Enabled = True
+            chkEnableAll.Enabled = AppsMenuFunctions.GetAppsMenuTokenBool("AppsMenu_CanEnableDisable", True)
             If b_HasFalse And b_HasTrue Then
                 chkEnableAll.CheckState = CheckState.Indeterminate
             ElseIf b_HasFalse Then

@@ -62,6 +62,19 @@ Public Class OptionsTests
     End Sub
 
     <Fact>
+    Public Sub J18_EnableAllLeavesAnAppWithoutConfigurationDisabled()
+        Using h As New Host(prepare:=Sub(f) Directory.CreateDirectory(Path.Combine(f, "Empty")))
+            OnOptions(Sub(o)
+                          o.chkEnableAll.Checked = False
+                          o.chkEnableAll.Checked = True
+                          o.BtnOK.PerformClick()
+                      End Sub)
+            h.Click("AppStudio/AppStudio/Options")
+            Assert.Contains("Empty", File.ReadAllLines(Path.Combine(h.AppsFolder, "Disabled Apps.txt")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Options_CancelAsksOnceBeforeDiscardingUnderMono()
         Dim prompts As Integer = 0
         Using h As New Host()
