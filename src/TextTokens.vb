@@ -190,6 +190,8 @@ Friend Class TextTokens
         Dim b_NonVolatile As Boolean = False
         Dim b_NonBrowsable As Boolean = False
         Dim s_Guid As String = String.Empty
+        Dim n_DisplayLevel As Integer = 0
+        Dim n_EnableLevel As Integer = 0
 
         'Must have a name value
         If o_XMLReader.MoveToAttribute("name") Then
@@ -225,11 +227,11 @@ Friend Class TextTokens
                     End If
 
                     If o_XMLReader.MoveToAttribute("displayLevel") Then
-                        Utilities.IntegerToFeatureLevel(o_XMLReader.ReadContentAsInt())
+                        n_DisplayLevel = Utilities.IntegerToFeatureLevel(o_XMLReader.ReadContentAsInt())
                     End If
 
                     If o_XMLReader.MoveToAttribute("enableLevel") Then
-                        Utilities.IntegerToFeatureLevel(o_XMLReader.ReadContentAsInt())
+                        n_EnableLevel = Utilities.IntegerToFeatureLevel(o_XMLReader.ReadContentAsInt())
                     End If
 
                     ' Runs before TokenAdd, so any change this call makes to s_TokenValue is what
@@ -239,7 +241,7 @@ Friend Class TextTokens
                     End If
 
                     'Add it
-                    Me.TokenAdd(s_TokenName, s_TokenCaption, s_TokenTip, s_TokenValue, b_NonVolatile, e_TokenEditFormat, False, s_Guid).NonBrowsable = b_NonBrowsable
+                    Me.TokenAdd(s_TokenName, s_TokenCaption, s_TokenTip, s_TokenValue, b_NonVolatile, e_TokenEditFormat, False, s_Guid, n_DisplayLevel, n_EnableLevel).NonBrowsable = b_NonBrowsable
                 End If
             End If
         End If
@@ -838,9 +840,9 @@ Friend Class TextTokens
                 End Select
             End If
 
-            ' The parent call applies b_DefaultToEmpty and b_ToRTF in its own pass.
+            ' The parent call applies b_DefaultToEmpty in its own pass; b_ToRTF is applied once, below.
             If Not TokenResolve AndAlso Me.ThisApp IsNot Nothing AndAlso Me.ThisApp.HasParentApp Then
-                TokenResolve = ThisApp.ParentApp.TextTokens.TokenResolve(s_Value, b_DefaultToEmpty, b_ToRTF)
+                TokenResolve = ThisApp.ParentApp.TextTokens.TokenResolve(s_Value, b_DefaultToEmpty, False)
             End If
 
             If Not TokenResolve Then

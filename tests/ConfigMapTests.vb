@@ -64,6 +64,16 @@ Public Class ConfigMapTests
     End Sub
 
     <Fact>
+    Public Sub J21_ImportXMLKeepsATokensLevels()
+        Using h As New Host(home:=HomeWith("Lvl", Host.OneButton("Lvl", "About", "<textToken name=""lvl"" value=""v"" displayLevel=""2"" enableLevel=""3""/>")))
+            Host.Answer = AddressOf ChooseApp
+            Assert.True(h.Click("AppStudio/Configuration/Import XML"))
+            Dim t As Topic = FindTopic(h, "lvl")
+            Assert.Equal("2 3", Host.Run(Function() $"{Utilities.TopicGetPropertyValueAsInteger(t, "displayLevel")} {Utilities.TopicGetPropertyValueAsInteger(t, "enableLevel")}"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub J22_InsertedButtonEditedAndExportedRunsItsActionAfterReload()
         Using h As New Host(home:=HomeWith("Hello", Body))
             Host.Answer = Function(f)
