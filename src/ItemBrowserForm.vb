@@ -159,7 +159,7 @@ Friend Class ItemBrowserForm
         ' Tokens marked NonBrowsable are skipped. The rest get their value resolved through the
         ' active app.
         For Each o_Token As TextToken In col_TextTokens
-            If Not o_Token.NonBrowsable Then ListItemAdd(lstItems, o_Token, True)
+            If Not o_Token.NonBrowsable Then ListItemAdd(lstItems, o_Token, True, ActiveApp)
 
         Next
 
@@ -325,8 +325,9 @@ Friend Class ItemBrowserForm
     Private Sub btnCopy_Click(sender As System.Object, e As System.EventArgs) Handles btnCopy.Click
         If lstItems.SelectedItem IsNot Nothing Then
             ' The clipboard receives the token wrapped by StringWrapToken, or the bare file name.
-            ' This path closes without setting DialogResult and without calling DisposeLocal.
+            ' This path closes without setting DialogResult.
             Clipboard.SetText(DirectCast(lstItems.SelectedItem, BrowseItem).ToString.Trim)
+            DisposeLocal()
             Me.Close()
         End If
     End Sub
