@@ -312,8 +312,8 @@ Friend Class App
         For Each o_Tab As RibbonTab In Me.RibbonTabs
             o_Tab.GetMacros(s_Macros)
         Next
-        For Each o_Macro As MenuButton In Me.MenuButtons
-            o_Macro.GetMacros(s_Macros)
+        For Each o_MenuButton As MenuButton In Me.MenuButtons
+            o_MenuButton.GetMacros(s_Macros)
         Next
     End Sub
 
@@ -939,8 +939,8 @@ Friend Class App
         End If
         If Me.HasMenuButtons Then
             '*** Set App to be default context until changed by the configuration being applied
-            For Each o_Macro As MenuButton In Me.MenuButtons
-                If Not o_Macro.Export() Then b_Return = False
+            For Each o_MenuButton As MenuButton In Me.MenuButtons
+                If Not o_MenuButton.Export() Then b_Return = False
             Next
         End If
 
@@ -977,8 +977,8 @@ Friend Class App
             Next
         End If
         If Me.HasMenuButtons Then
-            For Each o_Macro As MenuButton In Me.MenuButtons
-                o_Macro.Unexport()
+            For Each o_MenuButton As MenuButton In Me.MenuButtons
+                o_MenuButton.Unexport()
             Next
         End If
 
@@ -1031,8 +1031,8 @@ Friend Class App
         '*** Export finally any macros Append output
         '*** Set App to be default context until changed by the configuration being applied
         If Me.HasMenuButtons Then
-            For Each o_Macro As MenuButton In Me.MenuButtons
-                If Not o_Macro.Export(s_StringBuilder) Then b_Return = False
+            For Each o_MenuButton As MenuButton In Me.MenuButtons
+                If Not o_MenuButton.Export(s_StringBuilder) Then b_Return = False
             Next
         End If
 
@@ -1125,8 +1125,8 @@ Friend Class App
             '*** Export all children macros
             If Me.HasMenuButtons Then
                 '*** Set App to be default context until changed by the configuration being applied
-                For Each o_Macro As MenuButton In Me.MenuButtons
-                    If Not o_Macro.Export(m_TargetTopic, m_SubTopic, False, False, False) Then b_Return = False
+                For Each o_MenuButton As MenuButton In Me.MenuButtons
+                    If Not o_MenuButton.Export(m_TargetTopic, m_SubTopic, False, False, False) Then b_Return = False
                 Next
             End If
             '*** Admin Post-processing
@@ -1152,7 +1152,7 @@ Friend Class App
     ''' <remarks></remarks>
     Friend Function Export(ByVal o_XMLTextWriter As System.Xml.XmlTextWriter) As String
 
-        Dim s_StringWriter As System.IO.StringWriter = Nothing
+        Dim o_StringWriter As System.IO.StringWriter = Nothing
         Dim b_WriterCreated As Boolean = False
         Dim s_Return As String = String.Empty
 
@@ -1160,8 +1160,8 @@ Friend Class App
             If o_XMLTextWriter Is Nothing Then
                 '***********************
                 '*** Open XML for write (as the XmlTextWriter was not open/not appendable)
-                s_StringWriter = New System.IO.StringWriter()
-                o_XMLTextWriter = New System.Xml.XmlTextWriter(s_StringWriter)
+                o_StringWriter = New System.IO.StringWriter()
+                o_XMLTextWriter = New System.Xml.XmlTextWriter(o_StringWriter)
                 b_WriterCreated = True
 
             End If
@@ -1214,8 +1214,8 @@ Friend Class App
                 '*** Export finally any macros. Append output
                 '*** Set App to be default context until changed by the configuration being applied
                 If Me.HasMenuButtons Then
-                    For Each o_Macro As MenuButton In Me.MenuButtons
-                        o_Macro.Export(o_XMLTextWriter)
+                    For Each o_MenuButton As MenuButton In Me.MenuButtons
+                        o_MenuButton.Export(o_XMLTextWriter)
                     Next
                 End If
 
@@ -1227,13 +1227,13 @@ Friend Class App
 
             End With
 
-            If s_StringWriter IsNot Nothing Then s_Return = s_StringWriter.ToString
+            If o_StringWriter IsNot Nothing Then s_Return = o_StringWriter.ToString
 
         Catch ex As System.Exception
             '*** Can only handle "Application-Defined or Object-Defined Errors" here
             Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
         Finally
-            If s_StringWriter IsNot Nothing Then s_StringWriter = Nothing
+            If o_StringWriter IsNot Nothing Then o_StringWriter = Nothing
             '*** Close the Writer as appropriate
             If b_WriterCreated Then o_XMLTextWriter.Dispose() : o_XMLTextWriter = Nothing
         End Try
@@ -1458,8 +1458,8 @@ Friend Class App
 
         Return o_Return
     End Function
-    Friend Function HasRibbonButtonByCaption(ByVal s_URI As String, ByVal m_TargetTab As Mindjet.MindManager.Interop.ribbonTab, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As Boolean
-        Return Me.GetRibbonButtonByCaption(s_URI, m_TargetTab, m_TargetGroup, o_IgnoreButton) IsNot Nothing
+    Friend Function HasRibbonButtonByCaption(ByVal s_Caption As String, ByVal m_TargetTab As Mindjet.MindManager.Interop.ribbonTab, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As Boolean
+        Return Me.GetRibbonButtonByCaption(s_Caption, m_TargetTab, m_TargetGroup, o_IgnoreButton) IsNot Nothing
     End Function
 
     Friend Sub ResetCachedArgs()
@@ -1470,8 +1470,8 @@ Friend Class App
             Next
         End If
         If Me.HasMenuButtons Then
-            For Each o_Macro As MenuButton In Me.MenuButtons
-                o_Macro.ResetCachedArgs()
+            For Each o_MenuButton As MenuButton In Me.MenuButtons
+                o_MenuButton.ResetCachedArgs()
             Next
         End If
         If Me.HasAppEvents Then
@@ -1504,8 +1504,8 @@ Friend Class App
 
                 End If
                 If Me.o__MenuButtons IsNot Nothing Then
-                    For Each o_Macro As MenuButton In Me.o__MenuButtons
-                        o_Macro.Dispose()
+                    For Each o_MenuButton As MenuButton In Me.o__MenuButtons
+                        o_MenuButton.Dispose()
                     Next
                     Me.o__MenuButtons.Clear()
                     Me.o__MenuButtons = Nothing

@@ -1784,9 +1784,9 @@ Friend Module Commons
             If o_BaseKey IsNot Nothing Then
                 ' The existence check matters because DeleteSubKey with its second argument True
                 ' throws when the subkey is missing.
-                Dim s_CmdKey As Microsoft.Win32.RegistryKey = o_BaseKey.OpenSubKey(s_CommandKey, True)
-                If s_CmdKey IsNot Nothing Then
-                    s_CmdKey.Close()
+                Dim o_CmdKey As Microsoft.Win32.RegistryKey = o_BaseKey.OpenSubKey(s_CommandKey, True)
+                If o_CmdKey IsNot Nothing Then
+                    o_CmdKey.Close()
                     ' DeleteSubKey also throws when the command key has child subkeys. That case
                     ' ends in the Catch and leaves the key in place.
                     o_BaseKey.DeleteSubKey(s_CommandKey, True)

@@ -116,8 +116,8 @@ Friend Module InstallerModule
     Dim m_AttachmentTopicList As New Collections.Generic.List(Of Mindjet.MindManager.Interop.Topic)
     Dim i_AttachmentList As New Collections.Generic.List(Of Integer)
     Dim m_AttachmentList As New Collections.Generic.List(Of Mindjet.MindManager.Interop.Attachment)
-    Dim m_AppTopic As Mindjet.MindManager.Interop.Topic
-    Dim m_AppFileTopic As Mindjet.MindManager.Interop.Topic
+    Dim m_AppsFolderTopic As Mindjet.MindManager.Interop.Topic
+    Dim m_AppFolderTopic As Mindjet.MindManager.Interop.Topic
     Dim s_Location As String = String.Empty
     Dim d_AttachmentModified As Date = #1/1/2000#
     Dim b_AttachmentUpdatable As Boolean
@@ -131,43 +131,43 @@ Friend Module InstallerModule
       If Not DocumentFindAttachment(m_Document, True, o_FileInfo.Name, m_AttachmentTopicList, i_AttachmentList, m_AttachmentList) Then
 
         ' Find or create the Apps folder in this Document
-        m_AppTopic = Nothing
+        m_AppsFolderTopic = Nothing
         For Each m_AppTopicTemp As Mindjet.MindManager.Interop.Topic In m_Document.CentralTopic.AllSubTopics
           If TopicGetLocation(m_AppTopicTemp, s_Location) Then
             If s_Location = StringWrapToken("my.apps", False) Then
-              m_AppTopic = m_AppTopicTemp
+              m_AppsFolderTopic = m_AppTopicTemp
               Exit For
             End If
           End If
 
         Next
 
-        If m_AppTopic Is Nothing Then
-          m_AppTopic = TopicInsertInstallerNode(m_Document.CentralTopic, EnumConfigElementType.cet_FolderInstallNode, My.Resources.T_AppsFolder)
-          TopicSetConfigPropertyAsString(m_AppTopic, "location", StringWrapToken("my.apps", False), False, False)
-          TopicAssertCustomProperty(m_AppTopic, "canUninstall", False, False, True, True)
+        If m_AppsFolderTopic Is Nothing Then
+          m_AppsFolderTopic = TopicInsertInstallerNode(m_Document.CentralTopic, EnumConfigElementType.cet_FolderInstallNode, My.Resources.T_AppsFolder)
+          TopicSetConfigPropertyAsString(m_AppsFolderTopic, "location", StringWrapToken("my.apps", False), False, False)
+          TopicAssertCustomProperty(m_AppsFolderTopic, "canUninstall", False, False, True, True)
         End If
 
         ' Find or create the App app folder in this Document
-        m_AppFileTopic = Nothing
-        For Each m_AppTopicTemp As Mindjet.MindManager.Interop.Topic In m_AppTopic.AllSubTopics
+        m_AppFolderTopic = Nothing
+        For Each m_AppTopicTemp As Mindjet.MindManager.Interop.Topic In m_AppsFolderTopic.AllSubTopics
           If TopicGetLocation(m_AppTopicTemp, s_Location) Then
             If String.Compare(s_Location, s_AppName, True) = 0 Then
-              m_AppFileTopic = m_AppTopicTemp
+              m_AppFolderTopic = m_AppTopicTemp
               Exit For
             End If
           End If
 
         Next
 
-        If m_AppFileTopic Is Nothing Then
-          m_AppFileTopic = TopicInsertInstallerNode(m_AppTopic, EnumConfigElementType.cet_FolderInstallNode, s_AppName)
-          TopicSetConfigPropertyAsString(m_AppFileTopic, "location", s_AppName, False, False)
-          TopicAssertCustomProperty(m_AppFileTopic, "canUninstall", True, False, False, True)
+        If m_AppFolderTopic Is Nothing Then
+          m_AppFolderTopic = TopicInsertInstallerNode(m_AppsFolderTopic, EnumConfigElementType.cet_FolderInstallNode, s_AppName)
+          TopicSetConfigPropertyAsString(m_AppFolderTopic, "location", s_AppName, False, False)
+          TopicAssertCustomProperty(m_AppFolderTopic, "canUninstall", True, False, False, True)
         End If
 
         ' Create a new Topic with an unattached file and add it
-        m_AttachmentTopicList.Add(TopicInsertInstallerNode(m_AppFileTopic, EnumConfigElementType.cet_FileInstallNode, o_FileInfo.Name))
+        m_AttachmentTopicList.Add(TopicInsertInstallerNode(m_AppFolderTopic, EnumConfigElementType.cet_FileInstallNode, o_FileInfo.Name))
         m_AttachmentList.Add(Nothing)
         i_AttachmentList.Add(-1)
       End If
@@ -220,8 +220,8 @@ Friend Module InstallerModule
       m_AttachmentList = Nothing
       i_AttachmentList.Clear()
       i_AttachmentList = Nothing
-      m_AppTopic = Nothing
-      m_AppFileTopic = Nothing
+      m_AppsFolderTopic = Nothing
+      m_AppFolderTopic = Nothing
     End Try
 
   End Function 'AppFileExport
@@ -580,7 +580,7 @@ SkipMatch:
 
     Dim s_SharingMapPath As String
     Dim b_DisabledOnInstall As Boolean = False
-    Dim b_Update As Boolean
+    Dim b_Cancelled As Boolean
     Dim b_Permission As TriState = TriState.UseDefault
     Dim i_FoundFiles As Integer = 0
     Dim i_InstalledFiles As Integer = 0
@@ -616,19 +616,19 @@ SkipMatch:
 
       SessionLogPost(1, "DocumentInstall()", String.Format("s_AppName:""{0}"" d_LastInstall:{1} d_NewestFile1:{2}", s_AppName, d_LastInstall.ToString("s"), d_NewestFile1.ToString("s")))
 
-      b_Update = False
+      b_Cancelled = False
       CommonFormAppendLine(My.Resources.AppStudio.T_Installer_Preinstalling, InfoForm.EnumInfoFormType.ift_Info)
       If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".txt", "", m_App) Then
-        b_Update = True
+        b_Cancelled = True
       End If
 
       If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".rtf", "", m_App) Then
-        b_Update = True
+        b_Cancelled = True
       End If
       ' A temporary app read from the map ends here: its registered events would hold back the installed app's
       If m_App IsNot Nothing AndAlso Not o__CommonAppInfos.HasItemByCaption(s_AppName) Then m_App.Dispose()
 
-      If b_Update Then
+      If b_Cancelled Then
         CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Installer_Cancelled, vbCrLf, StringQuote(s_AppName)), InfoForm.EnumInfoFormType.ift_Info)
 
       Else
@@ -1127,7 +1127,7 @@ SkipMatch:
     Dim m_Document As Mindjet.MindManager.Interop.Document = Nothing
     Dim s_InstallFolder As String = String.Empty
     Dim b_FolderAllowed As Boolean = False
-    Dim b_WriteFile As Boolean = False
+    Dim b_Cancelled As Boolean = False
     Dim b_Permission As TriState = TriState.UseDefault
     Dim i_FoundFiles As Integer = 0
     Dim i_UninstalledFiles As Integer = 0
@@ -1240,17 +1240,17 @@ SkipMatch:
           Call GetTemporaryApp(m_Document, m_App)
         End If
 
-        b_WriteFile = False
+        b_Cancelled = False
 
         If Not HandlePrePostInstall(m_Document.CentralTopic, False, False, True, ".txt", "", m_App) Then
-          b_WriteFile = True
+          b_Cancelled = True
         End If
 
         If Not HandlePrePostInstall(m_Document.CentralTopic, False, False, True, ".rtf", "", m_App) Then
-          b_WriteFile = True
+          b_Cancelled = True
         End If
 
-        If b_WriteFile Then
+        If b_Cancelled Then
           CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Uninstaller_Cancelled, vbCrLf, StringQuote(s_AppName)), InfoForm.EnumInfoFormType.ift_Info)
 
         Else

@@ -1194,7 +1194,7 @@ Friend Class RibbonButton
     Friend Overrides Function CaptionWithShortcut() As String
 
         Dim i_Index As Integer
-        Dim s_Link As String
+        Dim s_ShortcutChar As String
 
         CaptionWithShortcut = Me.CaptionResolved
 
@@ -1206,11 +1206,11 @@ Friend Class RibbonButton
                 CaptionWithShortcut = String.Format("{0}{1}{2}", Me.CaptionResolved, vbLf, Me.Shortcut)
             Else
                 ' child button
-                s_Link = Me.Shortcut.Substring(0, 1)
+                s_ShortcutChar = Me.Shortcut.Substring(0, 1)
                 If (Not CaptionWithShortcut.Contains("&") AndAlso _
-                    CaptionWithShortcut.Contains(s_Link)) Then
+                    CaptionWithShortcut.Contains(s_ShortcutChar)) Then
                     ' no ampersand in caption and shortcut intended explicitly so give it to user
-                    i_Index = CaptionWithShortcut.IndexOf(s_Link)
+                    i_Index = CaptionWithShortcut.IndexOf(s_ShortcutChar)
                     CaptionWithShortcut = CaptionWithShortcut.Substring(0, i_Index) & _
                         "&" & CaptionWithShortcut.Substring(i_Index, CaptionWithShortcut.Length - i_Index)
 

@@ -376,8 +376,8 @@ Friend Class RibbonTab
                 ' remaining groups, but the end element is still written so the XML stays
                 ' balanced.
                 If Me.HasRibbonGroups Then
-                    For Each s_Element In Me.RibbonGroups
-                        If Not s_Element.Export(o_XMLTextWriter) Then
+                    For Each o_RibbonGroup In Me.RibbonGroups
+                        If Not o_RibbonGroup.Export(o_XMLTextWriter) Then
                             Exit For
                         End If
                     Next
@@ -704,12 +704,12 @@ Friend Class RibbonTab
 
         o_Result = Nothing
         If Me.HasRibbonGroups Then
-            For Each m_RibbonGroup In Me.RibbonGroups
+            For Each o_RibbonGroup In Me.RibbonGroups
                 ' Only groups that currently have a host group are searched. A Nothing
                 ' m_TargetGroup searches all of them, and the first match across groups is
                 ' returned.
-                If m_RibbonGroup.HasMMGroup AndAlso ((m_TargetGroup Is Nothing) Or (m_TargetGroup Is m_RibbonGroup.MMGroup(False))) Then
-                    o_Result = m_RibbonGroup.GetRibbonButtonByURI(s_URI, o_IgnoreButton)
+                If o_RibbonGroup.HasMMGroup AndAlso ((m_TargetGroup Is Nothing) Or (m_TargetGroup Is o_RibbonGroup.MMGroup(False))) Then
+                    o_Result = o_RibbonGroup.GetRibbonButtonByURI(s_URI, o_IgnoreButton)
                     If Not o_Result Is Nothing Then
                         Exit For
                     End If
@@ -721,18 +721,18 @@ Friend Class RibbonTab
     End Function
 
     '        Finds the first ribbon button throughout all groups matching the caption, or optionally explicitely excluding a passed button
-    '        <param name="s_URI">String containing the caption</param>
+    '        <param name="s_Caption">String containing the caption</param>
     '        <param name="m_TargetGroup">Optional MM ribbon group to restrict the search to</param>
     '        <param name="o_IgnoreButton">Optional ribbon button to exclude from the search (used during group moves)</param>
     '        <returns>Matching ribbon button or nothing if not found</returns>
-    Public Function GetRibbonButtonByCaption(ByVal s_URI As String, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As RibbonButton
+    Public Function GetRibbonButtonByCaption(ByVal s_Caption As String, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As RibbonButton
         Dim o_Result As RibbonButton
 
         o_Result = Nothing
         If Me.HasRibbonGroups Then
-            For Each m_RibbonGroup In Me.RibbonGroups
-                If m_RibbonGroup.HasMMGroup AndAlso ((m_TargetGroup Is Nothing) Or (m_TargetGroup Is m_RibbonGroup.MMGroup(False))) Then
-                    o_Result = m_RibbonGroup.GetRibbonButtonByCaption(s_URI, o_IgnoreButton)
+            For Each o_RibbonGroup In Me.RibbonGroups
+                If o_RibbonGroup.HasMMGroup AndAlso ((m_TargetGroup Is Nothing) Or (m_TargetGroup Is o_RibbonGroup.MMGroup(False))) Then
+                    o_Result = o_RibbonGroup.GetRibbonButtonByCaption(s_Caption, o_IgnoreButton)
                     If Not o_Result Is Nothing Then
                         Exit For
                     End If
@@ -744,14 +744,14 @@ Friend Class RibbonTab
     End Function
 
     '        Finds out if a button with the Caption argument already exists in the ribbon
-    '        <param name="s_URI">String containing the caption</param>
+    '        <param name="s_Caption">String containing the caption</param>
     '        <param name="m_TargetGroup">Optional MM ribbon group to restrict the search to</param>
     '        <param name="o_IgnoreButton">Optional ribbon button to exclude from the search</param>
     '        <returns>True if exists</returns>
-    Public Function HasRibbonButtonByCaption(ByVal s_URI As String, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As Boolean
+    Public Function HasRibbonButtonByCaption(ByVal s_Caption As String, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As Boolean
         Dim b_Result As Boolean
 
-        b_Result = Not Me.GetRibbonButtonByCaption(s_URI, m_TargetGroup, o_IgnoreButton) Is Nothing
+        b_Result = Not Me.GetRibbonButtonByCaption(s_Caption, m_TargetGroup, o_IgnoreButton) Is Nothing
         Return b_Result
     End Function
 

@@ -645,8 +645,8 @@ Friend Class TextTokens
         Dim n_Index As Integer = 0
         Dim s_Char As String
         Dim s_Token As String
-        Dim n_TokenStart As Integer = 0
-        Dim n_TokenEnd As Integer
+        Dim n_ScanState As Integer = 0
+        Dim n_TokenStart As Integer
         Dim s_TokenName As String = String.Empty
 
         Dim n_RedirectCount As Integer = 0
@@ -656,13 +656,13 @@ Friend Class TextTokens
 
         While n_Index < s_Text.Length
             s_Char = s_Text.Substring(n_Index, 1)
-            Select Case n_TokenStart
+            Select Case n_ScanState
                 Case 0
                     'No token start, looking for an open brace
                     If s_Char = "{" Then
                         'Found the start of a token
-                        n_TokenEnd = n_Index
-                        n_TokenStart = 1
+                        n_TokenStart = n_Index
+                        n_ScanState = 1
 
                         s_TokenName = String.Empty
                     End If
@@ -682,11 +682,11 @@ Friend Class TextTokens
                             ' therefore never scanned again.
                             If n_Index = s_Text.Length - 1 Then
                                 'This is the last character of the string
-                                s_Text = s_Text.Substring(0, n_TokenEnd) & s_Token
+                                s_Text = s_Text.Substring(0, n_TokenStart) & s_Token
                                 n_Index = s_Text.Length
                             Else
-                                s_Text = s_Text.Substring(0, n_TokenEnd) & s_Token & s_Text.Substring(n_Index + 1, s_Text.Length - (n_Index + 1))
-                                n_Index = n_TokenEnd + s_Token.Length
+                                s_Text = s_Text.Substring(0, n_TokenStart) & s_Token & s_Text.Substring(n_Index + 1, s_Text.Length - (n_Index + 1))
+                                n_Index = n_TokenStart + s_Token.Length
                             End If
 
                             If s_Token.Contains("{") Then
@@ -702,7 +702,7 @@ Friend Class TextTokens
                                     '{mytoken} = {{mytoken}} produces an endless loop
                                     '{url1}="{url2}" and {url2}="{http://www.{url1}.com}"
                                     'produces a loop after N_TokenRedirects iterations
-                                    n_Index = n_TokenEnd
+                                    n_Index = n_TokenStart
                                 Else
                                     n_RedirectCount = 0
                                 End If
@@ -711,7 +711,7 @@ Friend Class TextTokens
                         End If
                         ' This is reset whether or not the token resolved. On a failure n_Index
                         ' still points at the "}", which is read again in state 0 and skipped.
-                        n_TokenStart = 0
+                        n_ScanState = 0
                     Else
                         s_TokenName &= s_Char
                         n_Index += 1

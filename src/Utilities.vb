@@ -373,7 +373,7 @@ Module Utilities
         Dim s_SourceFolder As String
         Dim o_AppSettingsFolder As DirectoryInfo
         Dim a_Users As DirectoryInfo()
-        Dim and_AppVersions As DirectoryInfo()
+        Dim a_AppVersions As DirectoryInfo()
         Dim o_User As DirectoryInfo
         Dim o_AppVersion As DirectoryInfo
 
@@ -387,8 +387,8 @@ Module Utilities
                     o_AppSettingsFolder = New DirectoryInfo(s_SourceFolder)
                     a_Users = o_AppSettingsFolder.GetDirectories()
                     For Each o_User In a_Users
-                        and_AppVersions = o_User.GetDirectories()
-                        For Each o_AppVersion In and_AppVersions
+                        a_AppVersions = o_User.GetDirectories()
+                        For Each o_AppVersion In a_AppVersions
                             If o_AppVersion.Name = ConnectFunctions.m__MindManager.Version Then
                                 s__MMSettingsFolder = o_AppVersion.FullName
                                 Exit For
@@ -1062,11 +1062,11 @@ Module Utilities
     ''' </summary>
     Public Function StringContainsToken(ByRef s_String As String) As Boolean
 
-        Dim l_Int As Long
+        Dim l_OpenBrace As Long
 
         StringContainsToken = False
-        l_Int = s_String.IndexOf("{")
-        If (l_Int >= 0) AndAlso (s_String.IndexOf("}") > l_Int) Then StringContainsToken = True
+        l_OpenBrace = s_String.IndexOf("{")
+        If (l_OpenBrace >= 0) AndAlso (s_String.IndexOf("}") > l_OpenBrace) Then StringContainsToken = True
 
     End Function
 
@@ -2251,13 +2251,13 @@ Module Utilities
 
     Friend Function DocumentIsVisible(m_Document As Document) As Boolean
 
-        Dim s_G As String
+        Dim s_Guid As String
 
         DocumentIsVisible = False
         If Not m_Document Is Nothing Then
-            s_G = m_Document.Guid
+            s_Guid = m_Document.Guid
             For Each m_Doc As Document In ConnectFunctions.m__MindManager.Documents
-                If m_Doc.Guid = s_G Then
+                If m_Doc.Guid = s_Guid Then
                     DocumentIsVisible = True
                     Exit For
                 End If
@@ -2508,8 +2508,8 @@ Module Utilities
             'Only chase the floating topics from the Central topic. All other floaters will be siblings
             'of the root node, so no need to look at them a second time.
             If m_Topic.IsCentralTopic = True Then
-                For Each m_CalloutTopic As Topic In m_Topic.Document.AllFloatingTopics
-                    TopicFindMarker = TopicFindMarker(m_CalloutTopic, m_Group, m_Marker)
+                For Each m_FloatingTopic As Topic In m_Topic.Document.AllFloatingTopics
+                    TopicFindMarker = TopicFindMarker(m_FloatingTopic, m_Group, m_Marker)
                     If Not TopicFindMarker Is Nothing Then Exit For
                 Next
             Else
@@ -4193,8 +4193,8 @@ Module Utilities
     End Sub
 
     ''' <summary>
-    ''' Parses schema-2 argument text one character at a time. i_CharIdx holds the parser state, and
-    ''' setting b_Compound replays the current character in the new state. Example: macro a, "b c",
+    ''' Parses schema-2 argument text one character at a time. i_State holds the parser state, and
+    ''' setting b_Replay replays the current character in the new state. Example: macro a, "b c",
     ''' d gives {"macro", "a", "b c", "d"}.
     ''' </summary>
     Public Sub ArgsDeserialiseSchema2(s_Args$, ByRef s_ArgArray As String())
@@ -4202,11 +4202,11 @@ Module Utilities
         Dim s_Char$
         Dim b_LastChar As Boolean
         Dim i_ArgIdx As Integer = Nothing
-        Dim i_CharIdx As Integer = Nothing
-        Dim b_Compound As Boolean
+        Dim i_State As Integer = Nothing
+        Dim b_Replay As Boolean
 
         i_ArgIdx = 0
-        i_CharIdx = 0
+        i_State = 0
         Try
 
             ' Starts from an empty array, so empty input yields no elements at all, whereas schema
@@ -4216,11 +4216,11 @@ Module Utilities
             For i_C = 0 To s_Args.Length - 1
                 s_Char = s_Args.Substring(i_C, 1)
                 b_LastChar = (i_C = s_Args.Length - 1)
-                b_Compound = True
-                Do While b_Compound = True
-                    b_Compound = False
+                b_Replay = True
+                Do While b_Replay = True
+                    b_Replay = False
                     ' 0=Seek argument start, 1=Extend argument, 2=Argument end, 3=Extend compound, 4=Compound end, 5=Seek comma after compound, 6=Extend unquoted argument
-                    Select Case i_CharIdx
+                    Select Case i_State
 
                         Case 0
                             ' Seeking argument start. Skip any leading spaces.
@@ -4232,7 +4232,7 @@ Module Utilities
 
                                 s_ArgArray(i_ArgIdx) = s_Char
 
-                                i_CharIdx = 1
+                                i_State = 1
                             End If
 
                         Case 1
@@ -4242,7 +4242,7 @@ Module Utilities
                                 ' The first space ends the leading word. From then on spaces no
                                 ' longer separate arguments and only commas do.
                                 i_ArgIdx += 1
-                                i_CharIdx = 2
+                                i_State = 2
                             Else
                                 s_ArgArray(i_ArgIdx) &= s_Char
                             End If
@@ -4258,7 +4258,7 @@ Module Utilities
 
                                 s_ArgArray(i_ArgIdx) = String.Empty
 
-                                i_CharIdx = 3
+                                i_State = 3
 
                             ElseIf s_Char = "," Then
 
@@ -4276,11 +4276,11 @@ Module Utilities
 
                                 s_ArgArray(i_ArgIdx) = String.Empty
 
-                                i_CharIdx = 6
+                                i_State = 6
 
                                 ' Replays the same character in state 6 so that the first
                                 ' character of an unquoted argument is not lost.
-                                b_Compound = True
+                                b_Replay = True
                             End If
 
                         Case 3
@@ -4291,7 +4291,7 @@ Module Utilities
                                 ' A quote inside a quoted argument either closes it or, when
                                 ' another quote follows at once, stands for one literal quote.
                                 ' State 4 decides which.
-                                i_CharIdx = 4
+                                i_State = 4
 
                             Else
 
@@ -4307,11 +4307,11 @@ Module Utilities
 
                                 i_ArgIdx += 1
 
-                                i_CharIdx = 5
+                                i_State = 5
 
                                 ' Replays the character after the closing quote in state 5, so a
                                 ' comma directly after the quote is still taken as a separator.
-                                b_Compound = True
+                                b_Replay = True
 
                             Else
 
@@ -4319,7 +4319,7 @@ Module Utilities
                                 ' the value, so "x""y" gives x"y.
                                 s_ArgArray(i_ArgIdx) &= s_Char
 
-                                i_CharIdx = 3
+                                i_State = 3
 
                             End If
 
@@ -4329,7 +4329,7 @@ Module Utilities
                             If s_Char = "," Then
 
                                 ' Anything between a closing quote and the next comma is dropped.
-                                i_CharIdx = 2
+                                i_State = 2
 
                             End If
 
@@ -4342,7 +4342,7 @@ Module Utilities
 
                                 i_ArgIdx += 1
 
-                                i_CharIdx = 2
+                                i_State = 2
 
                             Else
 
