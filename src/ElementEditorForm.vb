@@ -69,7 +69,7 @@ Friend Class ElementEditorForm
 
         ' Initialise all the combo boxes
         Dim e_Type As EnumConfigElementType
-        Dim o__cboItem As CboItem
+        Dim o_CboItem As CboItem
         ' Which element types are offered depends on the map type. A map whose central topic is
         ' neither root type (cet_None) is offered both the configuration set and the installer
         ' set.
@@ -139,21 +139,21 @@ Friend Class ElementEditorForm
 
         ' Select the present Element type in the combo box
         e_Type = Me.TopicElementType
-        o__cboItem = Nothing
+        o_CboItem = Nothing
         ' Finds the offered element item whose type equals the type stored on the topic. The first
         ' match wins.
         For Each kvp As KeyValuePair(Of String, CboItem) In Me.o__CboItems
             If kvp.Value.CboType = EnumCboType.cbo_Element AndAlso kvp.Value.ElementType = e_Type Then
-                o__cboItem = kvp.Value
+                o_CboItem = kvp.Value
                 Exit For
             End If
         Next
-        If o__cboItem IsNot Nothing Then
+        If o_CboItem IsNot Nothing Then
             ' Setting SelectedItem raises SelectedIndexChanged, which builds the property list.
             ' The object set here is the same instance that was added to the combo, since both
             ' come from the cache.
-            Me.cboElement.SelectedItem = o__cboItem
-            o__cboItem = Nothing
+            Me.cboElement.SelectedItem = o_CboItem
+            o_CboItem = Nothing
         Else
             ' No offered element matches the topic's type, so the handler is called directly to
             ' clear the tips and the property list.
@@ -735,8 +735,8 @@ Friend Class ElementEditorForm
                 ' The schema properties are listed only at the corporate developer feature level
                 ' for code M126.
                 If Commons.o__Licences.FeatureLevelCheck("M126", Licence.enumFeatureLevel.flv_CorporateDeveloper) Then
-                    .Add(CboItemGet(EnumCboType.cbo_Property, "readSchema", True, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, String.Format("The Schema version for reading this {0} from XML.\\The native schema for this version of {1} is {2}", ConfigElementTypeToString(EnumConfigElementType.cet_Application), My.Resources.T_BaseAppNameShort, (2).ToString), "readSchema"))
-                    .Add(CboItemGet(EnumCboType.cbo_Property, "writeSchema", True, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, String.Format("The Schema version for exporting this {0} to XML.\\The native schema for this version of {1} is {2}", ConfigElementTypeToString(EnumConfigElementType.cet_Application), My.Resources.T_BaseAppNameShort, (2).ToString), "writeSchema"))
+                    .Add(CboItemGet(EnumCboType.cbo_Property, "readSchema", True, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, String.Format("The Schema version for reading this {0} from XML.\\The native schema for this version of {1} is {2}", ConfigElementTypeToString(EnumConfigElementType.cet_Application), My.Resources.T_BaseAppNameShort, N_NativeSchema.ToString), "readSchema"))
+                    .Add(CboItemGet(EnumCboType.cbo_Property, "writeSchema", True, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, String.Format("The Schema version for exporting this {0} to XML.\\The native schema for this version of {1} is {2}", ConfigElementTypeToString(EnumConfigElementType.cet_Application), My.Resources.T_BaseAppNameShort, N_NativeSchema.ToString), "writeSchema"))
                 End If
             End If
 
@@ -971,7 +971,7 @@ Friend Class ElementEditorForm
         Dim o_SelectedItem As CboItem = Nothing
         Dim s_ValueTip As String
         Dim b_ControlSet As Boolean = False
-        Dim o__cboItem As CboItem = Nothing
+        Dim o_CboItem As CboItem = Nothing
 
         Try
             ' Store selected data from the Element Class
@@ -1038,9 +1038,9 @@ Friend Class ElementEditorForm
                     ' Higher levels
                     For i_Level = 0 To 15
                         s_ValueTip = String.Format("Display at or above {0}", Commons.o__Licences.LicenceItems("M126")(True, CType(i_Level, Licence.enumFeatureLevel)))
-                        o__cboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Level.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Level)
-                        o__cboItem.FormatString = "00"
-                        .Add(o__cboItem)
+                        o_CboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Level.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Level)
+                        o_CboItem.FormatString = "00"
+                        .Add(o_CboItem)
                     Next
                     ' Value list may not be edited
                     b_ControlSet = True
@@ -1053,9 +1053,9 @@ Friend Class ElementEditorForm
                     ' Higher Levels
                     For i_Level = 0 To 15
                         s_ValueTip = String.Format("Enable at or above {0}", Commons.o__Licences.LicenceItems("M126")(True, CType(i_Level, Licence.enumFeatureLevel)))
-                        o__cboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Level.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Level)
-                        o__cboItem.FormatString = "00"
-                        .Add(o__cboItem)
+                        o_CboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Level.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Level)
+                        o_CboItem.FormatString = "00"
+                        .Add(o_CboItem)
                     Next
                     ' Value list may not be edited
                     b_ControlSet = True
@@ -1408,8 +1408,8 @@ Friend Class ElementEditorForm
                         Else
                             s_ValueTip = String.Format("Fixed Schema {0}", i_Schema.ToString)
                         End If
-                        o__cboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Schema.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Schema)
-                        .Add(o__cboItem)
+                        o_CboItem = Me.CboItemGet(EnumCboType.cbo_Value, s_Key & i_Schema.ToString, False, MmCustomPropertyFormatType.mmCustomPropertyFormatTypeInteger, s_ValueTip, , i_Schema)
+                        .Add(o_CboItem)
                     Next
                     ' Value list may not be edited
                     b_ControlSet = True
@@ -1467,7 +1467,7 @@ Friend Class ElementEditorForm
             Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod().Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
         Finally
             o_SelectedItem = Nothing
-            o__cboItem = Nothing
+            o_CboItem = Nothing
         End Try
     End Sub
 #End Region
