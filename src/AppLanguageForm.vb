@@ -80,7 +80,7 @@ Public Class AppLanguageForm
     End Sub
 
 
-    Private Sub UserLanguageForm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub AppLanguageForm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
 
         Me.o__App = Nothing
 

@@ -61,16 +61,16 @@ Partial Friend Class AttributesEditorForm
             ' read two at a time and an odd trailing item is ignored. For example,
             ' ",size,ns,color" gives four items, i runs 0 and 2, and the names "size" and "ns,
             ' color" are loaded.
-            Dim as__AttrItems() As String = Strings.Split(s_AttrManifest, T_AttrSep)
-            For i As Integer = 0 To CInt(as__AttrItems.Length - 2) Step 2
+            Dim as_AttrItems() As String = Strings.Split(s_AttrManifest, T_AttrSep)
+            For i As Integer = 0 To as_AttrItems.Length - 2 Step 2
                 Dim s_AttrName As String
                 ' An empty namespace field gives a bare name; otherwise the display form is "ns,
                 ' name", which AttributeNamespaceSplit and AttributeNameSplit trim back into their
                 ' two parts.
-                If as__AttrItems(i).Length = 0 Then
-                    s_AttrName = as__AttrItems(i + 1)
+                If as_AttrItems(i).Length = 0 Then
+                    s_AttrName = as_AttrItems(i + 1)
                 Else
-                    s_AttrName = String.Format("{0}{1} {2}", as__AttrItems(i), T_AttrSep, as__AttrItems(i + 1))
+                    s_AttrName = String.Format("{0}{1} {2}", as_AttrItems(i), T_AttrSep, as_AttrItems(i + 1))
                 End If
                 o__ManifestAttrNames.Add(s_AttrName)
                 o__WorkingAttrNames.Add(s_AttrName)
@@ -247,7 +247,7 @@ Partial Friend Class AttributesEditorForm
 
 #Region "Methods"
 
-    Private Sub cboAttr_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboAttrName.SelectedIndexChanged
+    Private Sub cboAttrName_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboAttrName.SelectedIndexChanged
         Dim s_Return As String = String.Empty
 
         If o__WorkingAttrNames.Count > 0 And Me.cboAttrName.SelectedIndex >= 0 Then
@@ -546,7 +546,7 @@ Partial Friend Class AttributesEditorForm
         ' under Mono, ask a declined "Discard your changes?" a second time.
     End Sub
 
-    Private Sub btnOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSave.Click
+    Private Sub btnSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSave.Click
         SaveAll()
         Me.DialogResult = DialogResult.OK
         MyBase.Close()
@@ -567,7 +567,7 @@ Partial Friend Class AttributesEditorForm
         o__WorkingAttrValues = Nothing
     End Sub
 
-    Private Sub OptionsFormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub AttributesEditorFormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' Save sets OK first, so only Cancel and the close box reach this check. Declining keeps
         ' the form open with its edits.
         If (Me.DialogResult = DialogResult.Cancel AndAlso IsModified()) AndAlso Utilities.MessageBox("Discard your changes?", MsgBoxStyle.OkCancel Or MsgBoxStyle.Question, "") <> MsgBoxResult.Ok Then

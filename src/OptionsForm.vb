@@ -292,7 +292,7 @@ Friend Class OptionsForm
     ''' by chkEnableAllRefresh arrive while events are off and are ignored.
     ''' </summary>
     Private Sub chkEnableAll_CheckedChanged(sender As Object, e As EventArgs) Handles chkEnableAll.CheckedChanged
-        Dim b_Value As Boolean = Not chkEnableAll.Checked
+        Dim b_Disable As Boolean = Not chkEnableAll.Checked
 
         If b__EnableFormEvents Then
             b__EnableFormEvents = False
@@ -300,9 +300,9 @@ Friend Class OptionsForm
             For i As Integer = 0 To lstApps.Items.Count - 1
                 If Not CType(lstApps.Items(i), AppInfo).IsBaseApp AndAlso
                 Not CType(lstApps.Items(i), AppInfo).IsDisabledIsReadOnly(True) AndAlso
-                (b_Value Or CType(lstApps.Items(i), AppInfo).HasConfigFile) Then
-                    CType(lstApps.Items(i), AppInfo).IsDisabled(True) = b_Value
-                    lstApps.SetItemChecked(i, Not b_Value)
+                (b_Disable Or CType(lstApps.Items(i), AppInfo).HasConfigFile) Then
+                    CType(lstApps.Items(i), AppInfo).IsDisabled(True) = b_Disable
+                    lstApps.SetItemChecked(i, Not b_Disable)
                 End If
             Next
             chkEnableAllRefresh()
@@ -316,25 +316,25 @@ Friend Class OptionsForm
     ''' means a mix. With no user apps the box is cleared and disabled.
     ''' </summary>
     Private Sub chkEnableAllRefresh()
-        Dim b_HasTrue As Boolean = False
-        Dim b_HasFalse As Boolean = False
+        Dim b_HasDisabled As Boolean = False
+        Dim b_HasEnabled As Boolean = False
         Dim b_HasUserApp As Boolean = False
 
         For i As Integer = 0 To lstApps.Items.Count - 1
             If Not CType(lstApps.Items(i), AppInfo).IsBaseApp Then
                 b_HasUserApp = True
                 If CType(lstApps.Items(i), AppInfo).IsDisabled(True) Then
-                    b_HasTrue = True
+                    b_HasDisabled = True
                 Else
-                    b_HasFalse = True
+                    b_HasEnabled = True
                 End If
             End If
         Next
         If b_HasUserApp Then
             chkEnableAll.Enabled = AppsMenuFunctions.GetAppsMenuTokenBool("AppsMenu_CanEnableDisable", True)
-            If b_HasFalse And b_HasTrue Then
+            If b_HasEnabled And b_HasDisabled Then
                 chkEnableAll.CheckState = CheckState.Indeterminate
-            ElseIf b_HasFalse Then
+            ElseIf b_HasEnabled Then
                 chkEnableAll.CheckState = CheckState.Checked
             Else
                 chkEnableAll.CheckState = CheckState.Unchecked
@@ -346,7 +346,7 @@ Friend Class OptionsForm
     End Sub
 
     Private Sub lstApps_ItemCheck(sender As Object, e As ItemCheckEventArgs) Handles lstApps.ItemCheck
-        Dim b_LstAppsRefresh As Boolean = False
+        Dim b_EnableAllRefresh As Boolean = False
 
         ' ItemCheck fires before the box changes, so a refusal is done by putting CurrentValue
         ' back into NewValue. Read-only items, a denied CanEnableDisable token, and enabling an
@@ -359,7 +359,7 @@ Friend Class OptionsForm
                 e.NewValue = e.CurrentValue
             Else
                 CType(lstApps.Items(e.Index), AppInfo).IsDisabled(True) = Not Utilities.CheckStateToBoolean(e.NewValue)
-                b_LstAppsRefresh = True
+                b_EnableAllRefresh = True
             End If
             FormEventsEnable(False)
             ' Every other item is reset from its pending state. The item at e.Index is skipped
@@ -369,7 +369,7 @@ Friend Class OptionsForm
                     lstApps.SetItemChecked(i, Not CType(lstApps.Items(i), AppInfo).IsDisabled(True))
                 End If
             Next
-            If b_LstAppsRefresh Then
+            If b_EnableAllRefresh Then
                 chkEnableAllRefresh()
             End If
             FormEventsEnable(True)
@@ -406,13 +406,13 @@ Friend Class OptionsForm
         lblAppTip.Text = s_Application
     End Sub
 
-    Private Sub linkUserAppsFolder_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles linkMyAppsFolder.LinkClicked
+    Private Sub linkMyAppsFolder_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles linkMyAppsFolder.LinkClicked
         If System.IO.Directory.Exists(linkMyAppsFolder.Text) Then
             Call BasicActions.FolderOpen(linkMyAppsFolder.Text)
         End If
     End Sub
 
-    Private Sub btnBrowseAppLocation_Click(sender As Object, e As EventArgs) Handles btnBrowseAppsFolder.Click
+    Private Sub btnBrowseAppsFolder_Click(sender As Object, e As EventArgs) Handles btnBrowseAppsFolder.Click
         Using fbd As New FolderBrowserDialog
             With fbd
                 ' The start path is only set if the folder exists.
