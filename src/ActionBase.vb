@@ -197,11 +197,11 @@ Friend MustInherit Class ActionBase
             ' Args are: 0 is the macro keyword, 1 is the macro name. The name is added only once,
             ' and only if FileIsMacro accepts it.
             If Me.ActionArgsResolved.Length > 1 Then
-                Dim s__MacroName As String
-                s__MacroName = Me.ActionArgsResolved(1)
-                If Utilities.FileIsMacro(s__MacroName, True) Then
-                    If Not Utilities.StringListContains(s_Macros, s__MacroName) Then
-                        s_Macros.Add(s__MacroName)
+                Dim s_MacroName As String
+                s_MacroName = Me.ActionArgsResolved(1)
+                If Utilities.FileIsMacro(s_MacroName, True) Then
+                    If Not Utilities.StringListContains(s_Macros, s_MacroName) Then
+                        s_Macros.Add(s_MacroName)
                     End If
                 End If
             End If

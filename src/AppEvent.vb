@@ -320,10 +320,10 @@ Partial Class AppEvent
     ''' </summary>
     Private Function GetCleanArg(s_Args() As String, i_Index As Integer) As String
         Dim s_Arg As String = s_Args(i_Index).Trim
-        Dim s__CleanArg As String
+        Dim s_CleanArg As String
 
         If i_Index = 0 Then
-            s__CleanArg = s_Arg
+            s_CleanArg = s_Arg
         Else
             ' A value containing a backslash is cut to its file name only when that file exists on
             ' disk; otherwise the full text is kept.
@@ -334,13 +334,13 @@ Partial Class AppEvent
             End If
 
             If i_Index = 1 Then
-                s__CleanArg = " " & s_Arg
+                s_CleanArg = " " & s_Arg
             Else
-                s__CleanArg = ", " & s_Arg
+                s_CleanArg = ", " & s_Arg
             End If
         End If
 
-        Return s__CleanArg
+        Return s_CleanArg
     End Function
 
 #End Region

@@ -198,16 +198,16 @@ Friend Class Apps : Implements IDisposable
                   End If
 
                   '--- ribbon menu buttons
-                  For Each o_MenuButton As RibbonButton In o_RibbonButton.RibbonButtons
-                     If o_MenuButton.URI.Length > 0 AndAlso o_MenuButton.RibbonButtonCount = 0 Then
+                  For Each o_SubButton As RibbonButton In o_RibbonButton.RibbonButtons
+                     If o_SubButton.URI.Length > 0 AndAlso o_SubButton.RibbonButtonCount = 0 Then
                         Dim a_New As New structButton
-                        a_New.s_URI = o_MenuButton.URI.Trim.ToLower
+                        a_New.s_URI = o_SubButton.URI.Trim.ToLower
                         ' The nested button goes in o_RibbonButton, so a duplicate marks that
                         ' nested button invalid and not its parent.
-                        a_New.o_RibbonButton = o_MenuButton
+                        a_New.o_RibbonButton = o_SubButton
                         a_New.o_MenuButton = Nothing
                         a_New.s_Descriptor = String.Format("App ""{0}"" / Tab ""{1}"" / Group ""{2}"" / RibbonButton ""{3}""",
-                                                            o_App.Caption, o_RibbonTab.CaptionResolved, o_RibbonGroup.CaptionResolved, o_MenuButton.CaptionResolved)
+                                                            o_App.Caption, o_RibbonTab.CaptionResolved, o_RibbonGroup.CaptionResolved, o_SubButton.CaptionResolved)
                         a_Ret.Add(a_New)
                      End If
                   Next

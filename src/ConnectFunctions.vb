@@ -182,16 +182,16 @@ Friend Module ConnectFunctions
     ''' <remarks></remarks>
     Friend Function AddInGetVersion(s_Template As String) As String
 
-        Dim i_Version As Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
+        Dim o_Version As Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
 
         ' Replace Version Number Placeholders with Version from Assembly
-        s_Template = s_Template.Replace("M", i_Version.Major.ToString)
-        s_Template = s_Template.Replace("N", i_Version.Minor.ToString)
-        s_Template = s_Template.Replace("B", i_Version.Build.ToString)
+        s_Template = s_Template.Replace("M", o_Version.Major.ToString)
+        s_Template = s_Template.Replace("N", o_Version.Minor.ToString)
+        s_Template = s_Template.Replace("B", o_Version.Build.ToString)
         ' MinorRevision is the low 16 bits of the revision number.
-        s_Template = s_Template.Replace("R", i_Version.MinorRevision.ToString)
+        s_Template = s_Template.Replace("R", o_Version.MinorRevision.ToString)
 
-        i_Version = Nothing
+        o_Version = Nothing
         Return s_Template
 
     End Function
@@ -202,11 +202,11 @@ Friend Module ConnectFunctions
         ' yet.
         Static s_AppAssemblyPath As String = String.Empty
         If s_AppAssemblyPath.Length = 0 Then
-            Dim i_CodeBase As New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
+            Dim o_CodeBase As New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
             ' CodeBase is a file URI whose path is escaped (a space appears as %20), so it is
             ' unescaped before use. The trailing separator lets callers append a file name
             ' directly.
-            s_AppAssemblyPath = IO.Path.GetDirectoryName(System.Uri.UnescapeDataString(i_CodeBase.AbsolutePath)) & IO.Path.DirectorySeparatorChar
+            s_AppAssemblyPath = IO.Path.GetDirectoryName(System.Uri.UnescapeDataString(o_CodeBase.AbsolutePath)) & IO.Path.DirectorySeparatorChar
         End If
         Return s_AppAssemblyPath
 
@@ -217,10 +217,10 @@ Friend Module ConnectFunctions
         Dim s_Copyright As String = String.Empty
         ' GetCustomAttribute returns Nothing when the assembly has no such attribute, and an
         ' empty string is returned then.
-        Dim i_CopyrightInAssembly As System.Reflection.AssemblyCopyrightAttribute = CType(Attribute.GetCustomAttribute([Reflection].Assembly.GetExecutingAssembly(), GetType(System.Reflection.AssemblyCopyrightAttribute)), System.Reflection.AssemblyCopyrightAttribute)
-        If i_CopyrightInAssembly IsNot Nothing Then
-            s_Copyright = i_CopyrightInAssembly.Copyright
-            i_CopyrightInAssembly = Nothing
+        Dim o_CopyrightAttribute As System.Reflection.AssemblyCopyrightAttribute = CType(Attribute.GetCustomAttribute([Reflection].Assembly.GetExecutingAssembly(), GetType(System.Reflection.AssemblyCopyrightAttribute)), System.Reflection.AssemblyCopyrightAttribute)
+        If o_CopyrightAttribute IsNot Nothing Then
+            s_Copyright = o_CopyrightAttribute.Copyright
+            o_CopyrightAttribute = Nothing
         End If
         Return s_Copyright
 
@@ -230,10 +230,10 @@ Friend Module ConnectFunctions
     Friend Function AppCompany() As String
 
         Dim s_Company As String = String.Empty
-        Dim i_CompanyInAssembly As System.Reflection.AssemblyCompanyAttribute = CType(Attribute.GetCustomAttribute([Reflection].Assembly.GetExecutingAssembly(), GetType(System.Reflection.AssemblyCompanyAttribute)), System.Reflection.AssemblyCompanyAttribute)
-        If i_CompanyInAssembly IsNot Nothing Then
-            s_Company = i_CompanyInAssembly.Company
-            i_CompanyInAssembly = Nothing
+        Dim o_CompanyAttribute As System.Reflection.AssemblyCompanyAttribute = CType(Attribute.GetCustomAttribute([Reflection].Assembly.GetExecutingAssembly(), GetType(System.Reflection.AssemblyCompanyAttribute)), System.Reflection.AssemblyCompanyAttribute)
+        If o_CompanyAttribute IsNot Nothing Then
+            s_Company = o_CompanyAttribute.Company
+            o_CompanyAttribute = Nothing
         End If
 
         Return s_Company
@@ -294,17 +294,17 @@ Friend Module ConnectFunctions
 
 
     ''' <summary>Returns AddIn LoadBehaviour for Display</summary>
-    Public Function GetLoadBehaviour(e_Hive As RegistryKey) As String
+    Public Function GetLoadBehaviour(o_Hive As RegistryKey) As String
 
         ' Relative path, looked up under whichever hive is passed in (HKLM or HKCU).
         Const s_Key As String = "Software\Mindjet\MindManager\26\AddIns\AppStudio.26.Connect"
-        Dim s_ValueName As String = String.Format("{0}\{1}\{2}", e_Hive.ToString, s_Key, "LoadBehavior")
+        Dim s_ValueName As String = String.Format("{0}\{1}\{2}", o_Hive.ToString, s_Key, "LoadBehavior")
         Dim s_Data As String = "Not found"
         Dim r_Key As RegistryKey = Nothing
 
         Try
             ' Open the registry key
-            r_Key = e_Hive.OpenSubKey(s_Key)
+            r_Key = o_Hive.OpenSubKey(s_Key)
 
             If r_Key IsNot Nothing Then
                 ' A missing value prints as blank after "=", while a missing key leaves "Not

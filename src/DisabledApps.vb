@@ -156,20 +156,20 @@ Friend Class DisabledApps
     Friend Sub Save()
         ' Saves the list of disabled app captions in "Disabled Apps.txt" in the AppsFolder.
 
-        Dim s__FileName As String = String.Empty
+        Dim s_FileName As String = String.Empty
 
         ' A list that was never loaded has nothing to save.
         If Me.o__AppList IsNot Nothing Then
             If Me.b__IsDirty AndAlso Not Me.b__LoadFailed Then
                 ' Save only if the collection has changed and the existing file could be read.
 
-                s__FileName = System.IO.Path.Combine(Commons.o__CommonAppInfos.AppsFolder, T_DisabledAppsFile)
+                s_FileName = System.IO.Path.Combine(Commons.o__CommonAppInfos.AppsFolder, T_DisabledAppsFile)
 
                 Try
                     ' The old file is deleted first. If deleting fails, the exception is
                     ' caught and nothing is written.
-                    If File.Exists(s__FileName) Then File.Delete(s__FileName)
-                    If Not File.Exists(s__FileName) Then
+                    If File.Exists(s_FileName) Then File.Delete(s_FileName)
+                    If Not File.Exists(s_FileName) Then
 
                         Dim aList() As String
                         ' An empty list leaves no file. WriteAllLines rejects Nothing, the
@@ -182,7 +182,7 @@ Friend Class DisabledApps
                         End If
 
                         ' Write the file.
-                        System.IO.File.WriteAllLines(s__FileName, aList)
+                        System.IO.File.WriteAllLines(s_FileName, aList)
                     End If
 
                 Catch exError As Exception
@@ -203,11 +203,11 @@ Friend Class DisabledApps
     ''' </summary>
     Friend Function DumpFile() As String
         Dim aLines() As String = {"File not found"}
-        Dim s__FilePath As String = String.Empty
+        Dim s_FilePath As String = String.Empty
 
         Try
-            s__FilePath = Path.Combine(Me.o__MyAppInfos.AppsFolder, T_DisabledAppsFile)
-            If File.Exists(s__FilePath) Then aLines = File.ReadAllLines(s__FilePath)
+            s_FilePath = Path.Combine(Me.o__MyAppInfos.AppsFolder, T_DisabledAppsFile)
+            If File.Exists(s_FilePath) Then aLines = File.ReadAllLines(s_FilePath)
 
         Catch exError As Exception
             Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod().Name, "Exception", exError, InfoForm.EnumInfoFormType.ift_Error, True)
@@ -215,7 +215,7 @@ Friend Class DisabledApps
         End Try
 
         ' Add a title line.
-        Return String.Format("{1}{0}{2}{0}{3}{0}{1}", vbCrLf, StrDup(32, "="), s__FilePath, String.Join(vbCrLf, aLines))
+        Return String.Format("{1}{0}{2}{0}{3}{0}{1}", vbCrLf, StrDup(32, "="), s_FilePath, String.Join(vbCrLf, aLines))
     End Function
 
 

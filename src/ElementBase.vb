@@ -20,8 +20,8 @@ Friend MustInherit Class ElementBase
 		Get
 			Return i__ID
 		End Get
-		Set(ByVal l_Index As Long)
-			i__ID = l_Index
+		Set(ByVal l_ID As Long)
+			i__ID = l_ID
 		End Set
 	End Property
 
@@ -221,8 +221,8 @@ Friend MustInherit Class ElementBase
 		Get
 			Return s__Shortcut.Trim
 		End Get
-		Set(ByVal s_Shrtct As String)
-			s__Shortcut = s_Shrtct
+		Set(ByVal s_Shortcut As String)
+			s__Shortcut = s_Shortcut
 		End Set
 	End Property
 
@@ -270,8 +270,8 @@ Friend MustInherit Class ElementBase
 			If String.IsNullOrEmpty(s_Image) Then s_Image = "_16_None.png"
 			Return s_Image
 		End Get
-		Set(ByVal s_Imge As String)
-			s__Image = s_Imge
+		Set(ByVal s_Image As String)
+			s__Image = s_Image
 		End Set
 	End Property
 

@@ -134,7 +134,7 @@ Friend Class InfoForm
     ''' progress text appear, and closing stays blocked until the mode returns to Ready.
     ''' </summary>
     Private Sub Execute()
-        Dim iTEMP As Integer
+        Dim i_Step As Integer
 
         If Not Me.ExecutionMode = enumInfoFormExecutionMode.ifem_Ready Then
             btnCancel.Enabled = False
@@ -165,9 +165,9 @@ Friend Class InfoForm
                 Case enumInfoFormExecutionMode.ifem_Test
                     ' Blocks for about 8 seconds (10 × 800 ms), then switches to Error, which from
                     ' then on is permanent.
-                    For iTEMP = 1 To 10
+                    For i_Step = 1 To 10
                         System.Threading.Thread.Sleep(800)
-                        InfoTextAppendLine("Step " & iTEMP.ToString)
+                        InfoTextAppendLine("Step " & i_Step.ToString)
                     Next
                     Me.InfoFormType = EnumInfoFormType.ift_Error
                     Me.b__ExecutionResult = True

@@ -480,9 +480,9 @@ Friend Class InstallerClass
                         b_Retry = True
                         While (b_Retry)
                             b_Retry = False
-                            For i__Index As Int32 = 1 To m_Topic.Attachments.Count
-                                If Not (System.IO.File.Exists(System.IO.Path.Combine(s_Location, m_Topic.Attachments.Item(i__Index).FileName))) Then
-                                    m_Topic.Attachments.Remove(i__Index)
+                            For i_Index As Int32 = 1 To m_Topic.Attachments.Count
+                                If Not (System.IO.File.Exists(System.IO.Path.Combine(s_Location, m_Topic.Attachments.Item(i_Index).FileName))) Then
+                                    m_Topic.Attachments.Remove(i_Index)
                                     b_Retry = True
                                     Exit For
                                 End If

@@ -198,8 +198,8 @@ Friend Class InstallerFile : Implements IDisposable
     '========================================================================================================================
     Friend Sub MapExport()
         '------------------------------------------------------------------------------------------------------------------------
-        Dim a__Attachment As Mindjet.MindManager.Interop.Attachment = Nothing
-        Dim i_I As Integer
+        Dim m_Attachment As Mindjet.MindManager.Interop.Attachment = Nothing
+        Dim i_Index As Integer
         Dim t_FileCreated As DateTime = New DateTime(2000, 1, 1)
         Dim b_Replace As Boolean
         Dim s_Prompt As String
@@ -208,15 +208,15 @@ Friend Class InstallerFile : Implements IDisposable
 
         Try
             'Find the attachment, if it exists
-            For i_I = 1 To Me.Topic.Attachments.Count
-                If Me.Topic.Attachments.Item(i_I).FileName = Me.Name Then
-                    a__Attachment = Me.Topic.Attachments.Item(i_I)
+            For i_Index = 1 To Me.Topic.Attachments.Count
+                If Me.Topic.Attachments.Item(i_Index).FileName = Me.Name Then
+                    m_Attachment = Me.Topic.Attachments.Item(i_Index)
                     Exit For
                 End If
             Next
 
-            If a__Attachment IsNot Nothing Then
-                Utilities.SessionLogLineAppend(s_LogMessage, Utilities.StringQuote(a__Attachment.FileName), True)
+            If m_Attachment IsNot Nothing Then
+                Utilities.SessionLogLineAppend(s_LogMessage, Utilities.StringQuote(m_Attachment.FileName), True)
                 t_FileCreated = InstallerUtilities.AttachmentTimestampRead(Me.Topic, Me.FileInfo.Name)
                 i_Difference = DateAndTime.DateDiff(DateInterval.Second, t_FileCreated, Me.FileInfo.LastWriteTime.ToUniversalTime)
 
@@ -225,23 +225,23 @@ Friend Class InstallerFile : Implements IDisposable
                     b_Replace = True
 
                     If Utilities.TopicIsBlocked(Me.Topic) Then
-                        s_Prompt = String.Format("Update blocked attached file {0}?", a__Attachment.FileName)
+                        s_Prompt = String.Format("Update blocked attached file {0}?", m_Attachment.FileName)
                         b_Replace = InstallerUtilities.GetOverwritePermission(s_Prompt, o__Installer.Permission)
                     End If
 
                     'back end strategy of delete and refresh is considered to be better design
                     If b_Replace Then
                         Utilities.SessionLogLineAppend(s_LogMessage, "Replaced", False)
-                        Me.Topic.Attachments.Remove(i_I)
-                        a__Attachment = Nothing
+                        Me.Topic.Attachments.Remove(i_Index)
+                        m_Attachment = Nothing
                     End If
                 Else
                     Utilities.SessionLogLineAppend(s_LogMessage, "DateDiff < 5s", False)
                 End If
             End If
 
-            If a__Attachment Is Nothing Then
-                a__Attachment = Me.Topic.Attachments.Add(Me.FileInfo.FullName)
+            If m_Attachment Is Nothing Then
+                m_Attachment = Me.Topic.Attachments.Add(Me.FileInfo.FullName)
                 Utilities.SessionLogLineAppend(s_LogMessage, InstallerUtilities.AttachmentTimestampWrite(Me.Topic, Me.FileInfo.Name, _
                                                                             Me.FileInfo.LastWriteTime.ToUniversalTime), False)
                 o__Installer.UpdateList.Add(String.Format("{0}  File: {1} ({2} UTC)", vbNewLine, Me.FileInfo.Name, CStr(Me.FileInfo.LastWriteTime.ToUniversalTime)))
@@ -253,7 +253,7 @@ Friend Class InstallerFile : Implements IDisposable
             ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
 
         Finally
-            a__Attachment = Nothing
+            m_Attachment = Nothing
 
         End Try
 

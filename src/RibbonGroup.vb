@@ -148,13 +148,13 @@ Friend Class RibbonGroup
     ''' fails.
     ''' </summary>
     Friend Overloads Function Export(ByRef s_StringBuilder As System.Text.StringBuilder) As Boolean
-        Dim s__Details As String
+        Dim s_Details As String
         Export = True
-        s__Details = String.Format("{0}{1} ""{2}""", Me.Indent, ConfigElementTypeToString(EnumConfigElementType.cet_RibbonGroup), Me.CaptionResolved)
+        s_Details = String.Format("{0}{1} ""{2}""", Me.Indent, ConfigElementTypeToString(EnumConfigElementType.cet_RibbonGroup), Me.CaptionResolved)
         If Me.HasRibbonButtons Then
-            s__Details = s__Details & String.Format(" has {0} {1}(s)", Me.RibbonButtonCount.ToString, ConfigElementTypeToString(EnumConfigElementType.cet_RibbonButton))
+            s_Details = s_Details & String.Format(" has {0} {1}(s)", Me.RibbonButtonCount.ToString, ConfigElementTypeToString(EnumConfigElementType.cet_RibbonButton))
         End If
-        s_StringBuilder.AppendLine(s__Details)
+        s_StringBuilder.AppendLine(s_Details)
         If Me.HasRibbonButtons Then
             For Each MyRibbonButton As RibbonButton In Me.RibbonButtons
                 If Not MyRibbonButton.Export(s_StringBuilder) Then
@@ -298,8 +298,8 @@ Friend Class RibbonGroup
 
         ' Each button topic found becomes a new button with the next 1-based index.
         If Utilities.TopicFindConfigElements(o_RibbonButtonTopics, m_Topic, EnumConfigElementType.cet_RibbonButton, "", True, False) Then
-            For Each RibbongButtonTopic As Mindjet.MindManager.Interop.Topic In o_RibbonButtonTopics
-                m_Topic = RibbongButtonTopic
+            For Each m_RibbonButtonTopic As Mindjet.MindManager.Interop.Topic In o_RibbonButtonTopics
+                m_Topic = m_RibbonButtonTopic
                 Me.RibbonButtons.Add(New RibbonButton(Me.ThisApp, Me, Nothing, Me.RibbonButtonCount + 1))
                 Me.RibbonButtons(Me.RibbonButtons.Count - 1).Import(m_Topic)
             Next
@@ -316,7 +316,7 @@ Friend Class RibbonGroup
     Friend Overloads Function Export(ByVal m_ParentTopic As Mindjet.MindManager.Interop.Topic, ByRef m_TargetTopic As Mindjet.MindManager.Interop.Topic, Optional ByVal b_Select As Boolean = False, Optional ByVal b_Expand As Boolean = False, Optional ByVal b_SelectNew As Boolean = False) As Boolean
         Dim b_Result As Boolean
 
-        Dim o_ToolbarButtonTopic As Mindjet.MindManager.Interop.Topic = Nothing
+        Dim m_RibbonButtonTopic As Mindjet.MindManager.Interop.Topic = Nothing
 
         b_Result = True
         ' Clears the cached ID so the "id" property written below is current.
@@ -336,7 +336,7 @@ Friend Class RibbonGroup
 
             If Me.HasRibbonButtons Then
                 For Each MyRibbonButton As RibbonButton In Me.RibbonButtons
-                    If Not MyRibbonButton.Export(m_TargetTopic, o_ToolbarButtonTopic, False, False, False) Then
+                    If Not MyRibbonButton.Export(m_TargetTopic, m_RibbonButtonTopic, False, False, False) Then
                         b_Result = False
                     End If
                 Next
@@ -349,7 +349,7 @@ Friend Class RibbonGroup
             Call ErrorFormShow(Reflection.MethodBase.GetCurrentMethod.Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
             b_Result = False
         Finally
-            o_ToolbarButtonTopic = Nothing
+            m_RibbonButtonTopic = Nothing
         End Try
         Return b_Result
     End Function
