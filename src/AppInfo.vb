@@ -87,8 +87,6 @@ Friend Class AppInfo
 
     Friend Property Caption As String
         Get
-            Dim s_Caption As String
-
             ' An empty Caption is taken from the last folder segment and cached, so it
             ' survives until Folder or Caption is set again.
             If String.IsNullOrEmpty(Me.s__Caption) AndAlso (Not String.IsNullOrEmpty(Me.s__Folder)) Then
@@ -98,9 +96,7 @@ Friend Class AppInfo
                 End With
             End If
 
-            s_Caption = Me.s__Caption
-
-            Return s_Caption
+            Return Me.s__Caption
         End Get
         Set(ByVal s_Caption As String)
             Me.s__Caption = s_Caption

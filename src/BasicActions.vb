@@ -1188,8 +1188,7 @@ Friend Module BasicActions
 
                 Case EnumActionTypes.act_AppInstall
                     ' CommandInstall (app menu)
-                    Dim e_Action As AppWizardForm.enumAppWizardAction = AppWizardForm.enumAppWizardAction.apw_Install
-                    b_Success = BasicActionAppWizard(e_Action)
+                    b_Success = BasicActionAppWizard(AppWizardForm.enumAppWizardAction.apw_Install)
 
                 Case EnumActionTypes.act_AppUninstall
                     ' CommandUninstall (app menu)
@@ -1226,8 +1225,7 @@ Friend Module BasicActions
 
                 Case EnumActionTypes.act_AppWizard
                     ' CommandAppWizard
-                    Dim e_Action As AppWizardForm.enumAppWizardAction = AppWizardForm.enumAppWizardAction.apw_Auto
-                    b_Success = BasicActionAppWizard(e_Action)
+                    b_Success = BasicActionAppWizard(AppWizardForm.enumAppWizardAction.apw_Auto)
 
                 Case EnumActionTypes.act_SetAppLang
                     'CommandLoadLanguage.Language or empty to reset to default
@@ -1486,8 +1484,7 @@ Friend Module BasicActions
                             ' overwritten from the template.
                             If b_Open AndAlso Not IO.File.Exists(s_Filespec) Then
                                 'Create it from the template file
-                                Dim s_Ext As String = IO.Path.GetExtension(s_Template).ToLower
-                                Select Case s_Ext
+                                Select Case IO.Path.GetExtension(s_Template).ToLower
                                     Case Is = (".mmat").ToLower, Is = (".mmap").ToLower
                                         ' Map templates are opened as new documents and saved
                                         ' to the chosen path. Other file types are copied byte
@@ -2178,7 +2175,6 @@ Friend Module BasicActions
     ''' </summary>
     Friend Function DocumentFind(ByRef s_Path As String, ByVal s_File As String) As Boolean
 
-        Dim s_FilePriority As String = s_File
         Dim s_Paths() As String = New String() {ConnectFunctions.AppAssemblyPath()}
         Dim s_Postfixes() As String = New String() {"", "Resources"}
 
@@ -2191,7 +2187,7 @@ Friend Module BasicActions
                 ' absolute s_File is therefore found wherever it lives, and relative names are
                 ' searched in the assembly folder first, then in its Resources subfolder.
                 s_Path = IO.Path.Combine(s_Path1, s_Postfix)
-                b_Exists = IO.File.Exists(IO.Path.Combine(s_Path, s_FilePriority))
+                b_Exists = IO.File.Exists(IO.Path.Combine(s_Path, s_File))
                 If b_Exists Then Exit For
             Next
             If b_Exists Then Exit For

@@ -32,9 +32,7 @@ Friend MustInherit Class DisplayBase
 #Region "Display Functions"
 
 	Friend Function DisplayedMode() As Commons.EnumConditionMode
-		Dim e_Mde As Commons.EnumConditionMode = e__DisplayedMode
-
-		Return e_Mde
+		Return e__DisplayedMode
 	End Function
 
 	''' <summary>

@@ -1482,7 +1482,7 @@ Friend Class ElementEditorForm
     Private Sub cboValue_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboValue.TextChanged
         ' Text has changed, update the active item
         If Me.HasActiveProperty Then
-            If Not CBool(Me.ActiveItem.TextValue = Me.cboValue.Text) Then Me.IsModified = True
+            If Me.ActiveItem.TextValue <> Me.cboValue.Text Then Me.IsModified = True
             Me.ActiveItem.TextValue = Me.cboValue.Text
 
         End If

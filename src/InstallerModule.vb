@@ -673,7 +673,7 @@ SkipMatch:
         '   reload the base app
         If b_ReloadOnCompletion Then
           ' Do the common load file routine
-          CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Installer_Reloading), InfoForm.EnumInfoFormType.ift_Info)
+          CommonFormAppendLine(My.Resources.AppStudio.T_Installer_Reloading, InfoForm.EnumInfoFormType.ift_Info)
           o__CommonAppInfos.Reload("", False)
 
           If Not AdminActionReloadBaseApp(False) Then
@@ -1310,7 +1310,7 @@ SkipMatch:
 
           If b_ReloadOnCompletion And b_ReloadImmediately Then
             ' Do the common load file routine
-            CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Uninstaller_Reloading), InfoForm.EnumInfoFormType.ift_Info)
+            CommonFormAppendLine(My.Resources.AppStudio.T_Uninstaller_Reloading, InfoForm.EnumInfoFormType.ift_Info)
 
             o__CommonAppInfos.DisabledApps.Update(s_AppName, Not b_FolderAllowed)
             o__CommonAppInfos.DisabledApps.Save()

@@ -237,9 +237,8 @@ Friend Class OptionsForm
     End Sub
 
     Private Function TestDeveloperOptions() As Boolean
-        Dim b As Boolean = updPreviousBuilds.Value <> My.Settings.PreviousBuilds Or
+        Return updPreviousBuilds.Value <> My.Settings.PreviousBuilds Or
             chkEditPropertiesOnInsert.Checked <> My.Settings.EditElementsOnInsert
-        Return b
     End Function
 
     Private Sub SaveDeveloperOptions()
@@ -477,7 +476,7 @@ Friend Class OptionsForm
             chkPeriodicEvents.Checked = True
             ' The defaults stay inside the designer ranges: load rate 1..10, level 0..5, history
             ' 1..9.
-            updLoadRate.Value = 9
+            updLoadRate.Value = N_DefaultLoadRate
             updLoggingLevel.Value = 0
             updLoggingHistory.Value = 3
         End If

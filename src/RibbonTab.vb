@@ -515,11 +515,8 @@ Friend Class RibbonTab
 
     Friend ReadOnly Property HasMMTab() As Boolean
         Get
-            Dim b_Result As Boolean
-
             ' This never creates a tab, because it passes False to MMTab.
-            b_Result = Not Me.MMTab(False) Is Nothing
-            Return b_Result
+            Return Me.MMTab(False) IsNot Nothing
         End Get
     End Property
 
@@ -670,10 +667,7 @@ Friend Class RibbonTab
 
     Friend ReadOnly Property HasRibbonGroups As Boolean
         Get
-            Dim b_Result As Boolean
-
-            b_Result = Me.RibbonGroupCount > 0
-            Return b_Result
+            Return Me.RibbonGroupCount > 0
         End Get
     End Property
 
@@ -749,10 +743,7 @@ Friend Class RibbonTab
     '        <param name="o_IgnoreButton">Optional ribbon button to exclude from the search</param>
     '        <returns>True if exists</returns>
     Public Function HasRibbonButtonByCaption(ByVal s_Caption As String, ByVal m_TargetGroup As Mindjet.MindManager.Interop.RibbonGroup, ByVal o_IgnoreButton As RibbonButton) As Boolean
-        Dim b_Result As Boolean
-
-        b_Result = Not Me.GetRibbonButtonByCaption(s_Caption, m_TargetGroup, o_IgnoreButton) Is Nothing
-        Return b_Result
+        Return Me.GetRibbonButtonByCaption(s_Caption, m_TargetGroup, o_IgnoreButton) IsNot Nothing
     End Function
 
 #End Region '               Methods

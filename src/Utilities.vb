@@ -1024,7 +1024,7 @@ Module Utilities
                 i_Start = i_Space + vbLf.Length
             Else
                 ' This line is short enough.
-                i_Start = CInt(i_End + vbLf.Length)
+                i_Start = i_End + vbLf.Length
             End If
         Loop
         ' Drop the last, inserted line break.
@@ -1178,11 +1178,8 @@ Module Utilities
     ''' </summary>
     Friend Function StringIsSystemToken(s_TokenName$) As Boolean
 
-        Dim s_RealTokenName$
-
         StringIsSystemToken = False
-        s_RealTokenName = StringCleanTokenName(s_TokenName)
-        Select Case s_RealTokenName
+        Select Case StringCleanTokenName(s_TokenName)
             Case "system.now", "crlf", "lf", "addin.name", "addin.progid", "addin.assets",
               "addin.resources", "addin.edition", "addin.version", "mm.version", "mm.major",
               "mm.minor", "host.major", "host.minor", "mm.lang", "mm.lang.tla", "mm.local", "mm.library",
@@ -2673,7 +2670,7 @@ Module Utilities
         i_Type = i_One
         ' With a GUID the search is focused. Only the topic with that exact, case-sensitive GUID
         ' is collected, and descent stops once the list is no longer empty.
-        b_Focused = CBool(Not String.IsNullOrEmpty(s_Guid))
+        b_Focused = Not String.IsNullOrEmpty(s_Guid)
         b_Recurse = True
         If b_IsRootTopic = True Then o_TopicList.Clear()
 
@@ -3086,7 +3083,7 @@ Module Utilities
 
         ' The no-entry stock icon marks a topic as blocked. TopicFindConfigElements skips such
         ' topics and their subtrees.
-        TopicIsBlocked = CBool(TopicHasStockIcon(m_Topic, MmStockIcon.mmStockIconNoEntry))
+        TopicIsBlocked = TopicHasStockIcon(m_Topic, MmStockIcon.mmStockIconNoEntry)
 
     End Function
 
@@ -3455,8 +3452,6 @@ Module Utilities
     ''' </summary>
     Friend Function TopicTestAttribute(m_Topic As Topic, s_Namespace$, s_AttrName$, s_AttrValue$) As Boolean
 
-        Dim s_CheckVal As String
-
         TopicTestAttribute = False
         If (m_Topic Is Nothing = False) AndAlso (String.IsNullOrEmpty(s_Namespace) = False) AndAlso (m_Topic.HasAttributesNamespace(s_Namespace)) Then
             'Namespace exists on topic
@@ -3468,8 +3463,7 @@ Module Utilities
                     If String.IsNullOrEmpty(s_AttrValue) Then
                         TopicTestAttribute = True
                     Else
-                        s_CheckVal = m_Topic(s_Namespace).GetAttributeValue(s_AttrName)
-                        If String.Compare(s_CheckVal, s_AttrValue, True) = 0 Then
+                        If String.Compare(m_Topic(s_Namespace).GetAttributeValue(s_AttrName), s_AttrValue, True) = 0 Then
                             TopicTestAttribute = True
                         End If
                     End If
@@ -4106,10 +4100,7 @@ Module Utilities
 
     Friend Function MMGetTabByURI(s_URI$) As Mindjet.MindManager.Interop.ribbonTab
 
-        Dim m_MMTab As Mindjet.MindManager.Interop.ribbonTab
-
-        m_MMTab = ConnectFunctions.m__MindManager.Ribbon.Tabs.FindRibbonTabByUri(s_URI)
-        Return m_MMTab
+        Return ConnectFunctions.m__MindManager.Ribbon.Tabs.FindRibbonTabByUri(s_URI)
 
     End Function
 
