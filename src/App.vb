@@ -563,7 +563,7 @@ Friend Class App
     Friend Function ImportXMLFile(ByVal o_AppInfo As AppInfo, ByRef s_Errors As String, ByRef s_Warnings As String) As Boolean
         Dim s_XML As String
         Dim s_Message As String
-        Dim o_CommonAppInfos As List(Of AppInfo) = Nothing
+        Dim o_ChildAppInfos As List(Of AppInfo) = Nothing
 
         '*** Init
         Dim b_Result As Boolean = True
@@ -635,9 +635,9 @@ Friend Class App
 
                     Else
                         '*** Import child Apps
-                        o_CommonAppInfos = Commons.o__CommonAppInfos.GetChildApps(o_AppInfo.Caption, True)
+                        o_ChildAppInfos = Commons.o__CommonAppInfos.GetChildApps(o_AppInfo.Caption, True)
 
-                        For Each o_AppInfoChild As AppInfo In o_CommonAppInfos
+                        For Each o_AppInfoChild As AppInfo In o_ChildAppInfos
                             If Not o_AppInfoChild.IsDisabled(False) Then
                                 Me.Apps.Add(o_AppInfoChild.Caption).ImportXMLFile(o_AppInfoChild, s_Errors, s_Warnings)
                             End If
@@ -658,7 +658,7 @@ Friend Class App
             Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
             Return False
         Finally
-            If o_CommonAppInfos IsNot Nothing Then o_CommonAppInfos.Clear() : o_CommonAppInfos = Nothing
+            If o_ChildAppInfos IsNot Nothing Then o_ChildAppInfos.Clear() : o_ChildAppInfos = Nothing
         End Try
     End Function
 

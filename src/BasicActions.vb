@@ -1381,7 +1381,7 @@ Friend Module BasicActions
 
         Dim b_Success As Boolean
         Dim b_Open As Boolean = False
-        Dim b_New As Boolean = False
+        Dim b_HasFilespec As Boolean = False
         Dim s_Filespec As String = String.Empty
         Dim s_Filter As String = String.Empty
 
@@ -1394,7 +1394,7 @@ Friend Module BasicActions
             s_Filespec = o_App.TextTokens.TokenResolveThis(s_LocationToken, False)
 
             'Location token has a value?
-            b_New = s_Filespec.Length > 0
+            b_HasFilespec = s_Filespec.Length > 0
 
             'Handle subcommands if present
             If s_Subcommand = "auto" Then
@@ -1410,7 +1410,7 @@ Friend Module BasicActions
 
                 Case Utilities.StringCleanKeyword("update")
                     'Force user to pick a file
-                    If b_New Then
+                    If b_HasFilespec Then
                         ' The filter follows the extension of the current token value. With an
                         ' empty token or another extension s_Filter stays empty, and
                         ' FileBrowseToOpen then offers only all files.
@@ -1502,7 +1502,7 @@ Friend Module BasicActions
                                     ControlChars.CrLf), _
                                     MsgBoxStyle.OkCancel Or MsgBoxStyle.Information, "") = _
                                     MsgBoxResult.Ok Then
-                                b_New = FileBrowseToOpen("Choose existing file", s_Filespec, "")
+                                b_HasFilespec = FileBrowseToOpen("Choose existing file", s_Filespec, "")
                             Else
                                 s_Filespec = String.Empty
                             End If
@@ -1708,8 +1708,8 @@ Friend Module BasicActions
 
         Dim s_Text As String
         Dim s_Value As String
-        Dim s_k As Integer
-        Dim s_p As Integer
+        Dim i_Start As Integer
+        Dim i_End As Integer
 
         Dim m_Attribute As KeyValuePair(Of String, Licence)
 
@@ -1784,8 +1784,8 @@ Friend Module BasicActions
                     ControlChars.CrLf, o__CommonEventInfos.Dump(""))
             End If
 
-            Dim as_mmgroup As New List(Of String)
-            Dim as_evgroup As New List(Of String)
+            Dim as_Macros As New List(Of String)
+            Dim as_Events As New List(Of String)
             ' Event and macro lists are cleared for each app, so every app block lists only
             ' its own entries.
             For Each o_App As App In o__BaseApp.Apps.AllItems()
@@ -1808,42 +1808,42 @@ Friend Module BasicActions
                         ControlChars.CrLf, o_App.MaxMMVersion)
                 End If
                 'Echo any events it uses
-                as_evgroup.Clear()
-                o_App.GetEvents(as_evgroup)
+                as_Events.Clear()
+                o_App.GetEvents(as_Events)
                 s_Text = s_Text & String.Format("{0}  Uses {1} Events(s)",
-                    ControlChars.CrLf, as_evgroup.Count.ToString)
-                For Each s_fullmacrofile As String In as_evgroup
+                    ControlChars.CrLf, as_Events.Count.ToString)
+                For Each s_Event As String In as_Events
                     s_Text = s_Text & String.Format("{0}    {1}",
-                        ControlChars.CrLf, s_fullmacrofile)
+                        ControlChars.CrLf, s_Event)
                 Next
                 'Echo any macros it uses
-                as_mmgroup.Clear()
-                o_App.GetMacros(as_mmgroup)
+                as_Macros.Clear()
+                o_App.GetMacros(as_Macros)
                 s_Text = s_Text & String.Format("{0}  Uses {1} Macro(s)",
-                    ControlChars.CrLf, as_mmgroup.Count.ToString)
-                For Each s_fullmacrofile As String In as_mmgroup
+                    ControlChars.CrLf, as_Macros.Count.ToString)
+                For Each s_MacroFile As String In as_Macros
                     s_Value = "not found"
                     ' Macros that do not resolve are listed as "not found".
-                    If FileResolve(s_fullmacrofile, o_App.AppInfo) Then
+                    If FileResolve(s_MacroFile, o_App.AppInfo) Then
                         s_Value = "T_MacroTip not found"
                         ' Every line is scanned without stopping, so the last line with a
                         ' complete quoted tip wins.
-                        For Each s_line As String In IO.File.ReadLines(s_fullmacrofile)
+                        For Each s_line As String In IO.File.ReadLines(s_MacroFile)
                             If s_line.Contains("T_MacroTip") Then
                                 ' Takes the text between the first pair of double quotes after
                                 ' the marker. For the line x T_MacroTip = "Abc", IndexOf gives
-                                ' 2 and adding 10 gives 12. The first quote is at 15, so s_k
+                                ' 2 and adding 10 gives 12. The first quote is at 15, so i_Start
                                 ' becomes 16. The closing quote is at 19, so Substring(16, 3)
                                 ' yields Abc.
-                                s_k = s_line.IndexOf("T_MacroTip", 0) + ("T_MacroTip").Length
-                                If s_k >= 1 Then
+                                i_Start = s_line.IndexOf("T_MacroTip", 0) + ("T_MacroTip").Length
+                                If i_Start >= 1 Then
                                     ' IndexOf returns -1 when no quote follows. Adding 1 gives
                                     ' 0, which fails the check and keeps the previous s_Value.
-                                    s_k = s_line.IndexOf("""", s_k) + 1
-                                    If s_k >= 1 Then
-                                        s_p = s_line.IndexOf("""", s_k)
-                                        If s_p >= 0 Then
-                                            s_Value = s_line.Substring(s_k, s_p - s_k)
+                                    i_Start = s_line.IndexOf("""", i_Start) + 1
+                                    If i_Start >= 1 Then
+                                        i_End = s_line.IndexOf("""", i_Start)
+                                        If i_End >= 0 Then
+                                            s_Value = s_line.Substring(i_Start, i_End - i_Start)
                                         End If
                                     End If
                                 End If
@@ -1851,11 +1851,11 @@ Friend Module BasicActions
                         Next
                     End If
                     s_Text = s_Text & String.Format("{0}    {1} : {2}",
-                        ControlChars.CrLf, IO.Path.GetFileName(s_fullmacrofile), s_Value)
+                        ControlChars.CrLf, IO.Path.GetFileName(s_MacroFile), s_Value)
                 Next
             Next
-            as_mmgroup.Clear()
-            as_mmgroup = Nothing
+            as_Macros.Clear()
+            as_Macros = Nothing
         Catch ex As Exception
             ErrorFormShow(MethodInfo.GetCurrentMethod.Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
         Finally
@@ -1943,7 +1943,7 @@ Friend Module BasicActions
                 If Not b_CanForm Then
                     Exit Do
                 End If
-                Dim fd As String = String.Empty
+                Dim s_Filter As String = String.Empty
                 Using m_OpenFileDialog = New System.Windows.Forms.OpenFileDialog
                     With m_OpenFileDialog
                         .CheckFileExists = True
@@ -1955,9 +1955,9 @@ Friend Module BasicActions
                             .InitialDirectory = My.Settings.MRUInstallerDirectory
                         End If
                         .Multiselect = False
-                        FileBuildFilter(fd, _
+                        FileBuildFilter(s_Filter, _
                             My.Resources.AppStudio.T_Common_MindManagerMaps, "mmap")
-                        .Filter = fd
+                        .Filter = s_Filter
                         .Title = String.Format(My.Resources.AppStudio.T_AppWizard_Select)
                         Select Case Utilities.FormShowDialog(m_OpenFileDialog)
                             Case DialogResult.OK

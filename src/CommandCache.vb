@@ -57,8 +57,8 @@ Friend Class CommandCache
     ''' Clears the session flags but keeps the commands, so later requests reuse them.
     ''' </summary>
     Friend Sub SessionReset()
-        For Each o_CommandItem In o__CommandItems
-            o_CommandItem.Value.ActiveInSession = False
+        For Each o_CommandItemKeyValue In o__CommandItems
+            o_CommandItemKeyValue.Value.ActiveInSession = False
         Next
     End Sub
 
@@ -78,17 +78,17 @@ Friend Class CommandCache
     ''' call throws inside the Try, so the error form shows and the list comes back empty.
     ''' </summary>
     Public Function GetRegistryNames() As List(Of String)
-        Dim s_list() As String = {}
-        Dim s_commandList As New List(Of String)
+        Dim s_SubKeyNames() As String = {}
+        Dim s_CommandList As New List(Of String)
         Try
             Using o_Key As RegistryKey = Registry.CurrentUser.OpenSubKey($"SOFTWARE\Mindjet\MindManager\{Utilities.MindManagerVersionMajor()}\User Interface\Custom\{"AppStudio.26.Connect"}\Commands")
-                s_list = o_Key.GetSubKeyNames()
+                s_SubKeyNames = o_Key.GetSubKeyNames()
             End Using
-            For Each s_commandItem As String In s_list
-                If HasCommand(s_commandItem) Then
-                    s_commandList.Add($"  {Utilities.MMCommandWithCaption(s_commandItem)}")
+            For Each s_CommandName As String In s_SubKeyNames
+                If HasCommand(s_CommandName) Then
+                    s_CommandList.Add($"  {Utilities.MMCommandWithCaption(s_CommandName)}")
                 Else
-                    s_commandList.Add($"  {s_commandItem}")
+                    s_CommandList.Add($"  {s_CommandName}")
                 End If
             Next
         Catch ex As Exception
@@ -96,15 +96,15 @@ Friend Class CommandCache
         Finally
 
         End Try
-        Return s_commandList
+        Return s_CommandList
     End Function
 
     Protected Overridable Sub Dispose(ByVal b_Disposing As Boolean)
         If Not b_DisposedValue Then
             If b_Disposing Then
                 If Not (o__CommandItems Is Nothing) Then
-                    For Each o_CommandItem In o__CommandItems
-                        o_CommandItem.Value.Dispose()
+                    For Each o_CommandItemKeyValue In o__CommandItems
+                        o_CommandItemKeyValue.Value.Dispose()
                     Next
                     o__CommandItems.Clear()
                     o__CommandItems = Nothing

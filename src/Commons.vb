@@ -1536,10 +1536,10 @@ Friend Module Commons
             If s__MenuNames.Contains(s_MenuName) Then
                 e_MenuCode = e__MenuCodes(s__MenuNames.IndexOf(s_MenuName))
             Else
-                Dim i As Integer
-                If Integer.TryParse(s_MenuName, i) Then
-                    If e__MenuCodes.Contains(CType(i, Mindjet.MindManager.Interop.MmDynamicMenu)) Then
-                        e_MenuCode = CType(i, Mindjet.MindManager.Interop.MmDynamicMenu)
+                Dim i_MenuCode As Integer
+                If Integer.TryParse(s_MenuName, i_MenuCode) Then
+                    If e__MenuCodes.Contains(CType(i_MenuCode, Mindjet.MindManager.Interop.MmDynamicMenu)) Then
+                        e_MenuCode = CType(i_MenuCode, Mindjet.MindManager.Interop.MmDynamicMenu)
                     End If
                 End If
             End If

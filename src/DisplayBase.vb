@@ -256,11 +256,11 @@ Friend MustInherit Class DisplayBase
 		End If
 
 		' Resolve tokens and localise
-		For i_Indx As Integer = 0 To UBound(s_ConditionArgsResolved)
+		For i_Index As Integer = 0 To UBound(s_ConditionArgsResolved)
 			' Every resolved argument is processed, including the keyword. Tokens are resolved
 			' before localisation, the same order used for captions.
-			ThisApp.TextTokens.StringResolve(s_ConditionArgsResolved(i_Indx))
-			ThisApp.Localiser.ResolveValue(s_ConditionArgsResolved(i_Indx))
+			ThisApp.TextTokens.StringResolve(s_ConditionArgsResolved(i_Index))
+			ThisApp.Localiser.ResolveValue(s_ConditionArgsResolved(i_Index))
 		Next
 	End Sub
 

@@ -247,10 +247,10 @@ Friend MustInherit Class ElementBase
 			' case-sensitive, so shortcut "m" does not mark "Map".
 			If Not s_Caption.Contains("&") AndAlso s_Caption.Contains(s_Key) Then
 				' Add Shortcut indicator with first match
-				Dim i_Indx As Integer = s_Caption.IndexOf(s_Key)
+				Dim i_Index As Integer = s_Caption.IndexOf(s_Key)
 				' Example: with caption "Open Map" and shortcut "M", IndexOf returns 5, so the
 				' result is "Open &Map". Only the first occurrence is marked.
-				s_Caption = s_Caption.Substring(0, i_Indx) & "&" & s_Caption.Substring(i_Indx, s_Caption.Length - i_Indx)
+				s_Caption = s_Caption.Substring(0, i_Index) & "&" & s_Caption.Substring(i_Index, s_Caption.Length - i_Index)
 			End If
 		End If
 

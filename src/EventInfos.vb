@@ -101,15 +101,15 @@ Friend Class EventInfos
                                    Optional b_IsActive As TriState = TriState.UseDefault) As Boolean
 
         o_EventInfo = Nothing
-        For Each o__EventInfo As EventInfo In o__EventInfos
+        For Each o_Item As EventInfo In o__EventInfos
             ' Nothing, an empty hash and UseDefault act as wildcards. The first match in
             ' registration order is returned.
-            If (o_App Is Nothing Or o__EventInfo.App Is o_App) _
-               AndAlso (o_AppEvent Is Nothing Or o__EventInfo.AppEvent Is o_AppEvent) _
-               AndAlso (String.IsNullOrEmpty(s_Hash) Or o__EventInfo.Hash = s_Hash) _
+            If (o_App Is Nothing Or o_Item.App Is o_App) _
+               AndAlso (o_AppEvent Is Nothing Or o_Item.AppEvent Is o_AppEvent) _
+               AndAlso (String.IsNullOrEmpty(s_Hash) Or o_Item.Hash = s_Hash) _
                AndAlso (b_IsActive = TriState.UseDefault _
-                        Or (Not b_IsActive = TriState.UseDefault And o__EventInfo.IsActive = Utilities.TriStateToBoolean(b_IsActive))) Then
-                o_EventInfo = o__EventInfo
+                        Or (Not b_IsActive = TriState.UseDefault And o_Item.IsActive = Utilities.TriStateToBoolean(b_IsActive))) Then
+                o_EventInfo = o_Item
                 Exit For
             End If
         Next

@@ -592,16 +592,16 @@ SkipMatch:
     Dim s_Document As String
     Dim i_Pass As Integer
 
-    Dim m_App As App = Nothing
+    Dim o_App As App = Nothing
 
     DocumentInstall = True
 
     Try
 
       If o__CommonAppInfos.HasItemByCaption(s_AppName) Then
-        m_App = o__CommonAppInfos.ItemByCaption(s_AppName).App
+        o_App = o__CommonAppInfos.ItemByCaption(s_AppName).App
       Else
-        Call GetTemporaryApp(m_Document, m_App)
+        Call GetTemporaryApp(m_Document, o_App)
       End If
 
       CommonFormAppendLine(String.Format(String.Format(My.Resources.AppStudio.T_Installer_Starting, vbCrLf, StringQuote(s_AppName))), InfoForm.EnumInfoFormType.ift_Info)
@@ -618,15 +618,15 @@ SkipMatch:
 
       b_Cancelled = False
       CommonFormAppendLine(My.Resources.AppStudio.T_Installer_Preinstalling, InfoForm.EnumInfoFormType.ift_Info)
-      If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".txt", "", m_App) Then
+      If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".txt", "", o_App) Then
         b_Cancelled = True
       End If
 
-      If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".rtf", "", m_App) Then
+      If Not HandlePrePostInstall(m_Document.CentralTopic, True, False, False, ".rtf", "", o_App) Then
         b_Cancelled = True
       End If
       ' A temporary app read from the map ends here: its registered events would hold back the installed app's
-      If m_App IsNot Nothing AndAlso Not o__CommonAppInfos.HasItemByCaption(s_AppName) Then m_App.Dispose()
+      If o_App IsNot Nothing AndAlso Not o__CommonAppInfos.HasItemByCaption(s_AppName) Then o_App.Dispose()
 
       If b_Cancelled Then
         CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Installer_Cancelled, vbCrLf, StringQuote(s_AppName)), InfoForm.EnumInfoFormType.ift_Info)
@@ -687,23 +687,23 @@ SkipMatch:
 
         CommonFormAppendLine(My.Resources.AppStudio.T_Installer_Postinstalling, InfoForm.EnumInfoFormType.ift_Info)
         If o__CommonAppInfos.HasItemByCaption(s_AppName) Then
-          m_App = o__CommonAppInfos.ItemByCaption(s_AppName).App
+          o_App = o__CommonAppInfos.ItemByCaption(s_AppName).App
           ' Run .html files first
-          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".html", s_AppName, m_App)
+          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".html", s_AppName, o_App)
 
           ' Show Map files in appropriate reading order but don't activate the first one - this returns control to the shell
-          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".mmap", s_AppName, m_App)
+          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".mmap", s_AppName, o_App)
 
           ' Run Macro files
           If MindManagerHasMacros() Then
-            Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".mmbas", s_AppName, m_App)
+            Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".mmbas", s_AppName, o_App)
           End If
 
           ' Show text and RTF files
-          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".txt", s_AppName, m_App)
-          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".rtf", s_AppName, m_App)
+          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".txt", s_AppName, o_App)
+          Call HandlePrePostInstall(m_Document.CentralTopic, False, True, False, ".rtf", s_AppName, o_App)
 
-          Call m_App.EventHandle(EnumEventType.evt_AppInstalled, Nothing, Nothing, False, enumEventHandling.evh_Now, "")
+          Call o_App.EventHandle(EnumEventType.evt_AppInstalled, Nothing, Nothing, False, enumEventHandling.evh_Now, "")
         End If
 
         CommonFormAppendLine(String.Format(My.Resources.AppStudio.T_Installer_Finishing, vbCrLf, StringQuote(s_AppName)), InfoForm.EnumInfoFormType.ift_Info)
@@ -718,7 +718,7 @@ SkipMatch:
       DocumentInstall = False
 
     Finally
-      m_App = Nothing
+      o_App = Nothing
 
     End Try
 
@@ -747,7 +747,7 @@ SkipMatch:
     Dim s_Filename As String
     Dim s_ExtractPath As String
     Dim b_ReadOnly As Boolean = False
-    Dim e_ExistingUpdateElementType As enumUpdateExisting = enumUpdateExisting.rep_Ask
+    Dim e_UpdateExisting As enumUpdateExisting = enumUpdateExisting.rep_Ask
     Dim d_AttachmentModified As Date
     Dim b_AttachmentModified As Boolean
     Dim d_DiskFileModified As Date
@@ -776,7 +776,7 @@ SkipMatch:
                     AndAlso System.IO.Directory.Exists(s_Path) Then
 
           b_ReadOnly = TopicGetPropertyValueAsBoolean(m_Topic, "readOnly", False)
-          e_ExistingUpdateElementType = StringToUpdateExisting(TopicGetPropertyValueAsString(m_Topic, "updateExisting", ""))
+          e_UpdateExisting = StringToUpdateExisting(TopicGetPropertyValueAsString(m_Topic, "updateExisting", ""))
 
           For Each m_Attachment In m_Topic.Attachments
             i_FoundFiles += 1
@@ -792,7 +792,7 @@ SkipMatch:
               b_WriteFileExists = IO.File.Exists(s_ExtractPath)
 
               If b_WriteFileExists Then
-                SessionLogLineAppend(s_Log, String.Format("{0}: {1}", "updateExisting", UpdateExistingToString(e_ExistingUpdateElementType)), False)
+                SessionLogLineAppend(s_Log, String.Format("{0}: {1}", "updateExisting", UpdateExistingToString(e_UpdateExisting)), False)
 
                 d_AttachmentModified = AttachmentTimestampRead(m_Topic, m_Attachment.FileName)
                 b_AttachmentModified = d_AttachmentModified > d_NewestFile1
@@ -804,7 +804,7 @@ SkipMatch:
                 b_DiskFileModified = DateDiff(DateInterval.Second, d_DiskFileCreated, d_DiskFileModified) >= 5
                 SessionLogLineAppend(s_Log, String.Format("d_DiskFileModified:{0} b_DiskFileModified:{1}", d_DiskFileModified.ToString("s"), b_DiskFileModified.ToString), False)
 
-                Select Case e_ExistingUpdateElementType
+                Select Case e_UpdateExisting
                   Case enumUpdateExisting.rep_Never
                     b_Write = False
 
@@ -1136,7 +1136,7 @@ SkipMatch:
     Dim d_NewestFile As Date = Now
     Dim s_Document As String
 
-    Dim m_App As App = Nothing
+    Dim o_App As App = Nothing
 
     AppUninstall = True
 
@@ -1235,18 +1235,18 @@ SkipMatch:
         Call TimestampFileRead(s_AppFolderPath, d_LastInstall, d_NewestFile)
 
         If o__CommonAppInfos.HasItemByCaption(s_AppName) Then
-          m_App = o__CommonAppInfos.ItemByCaption(s_AppName).App
+          o_App = o__CommonAppInfos.ItemByCaption(s_AppName).App
         Else
-          Call GetTemporaryApp(m_Document, m_App)
+          Call GetTemporaryApp(m_Document, o_App)
         End If
 
         b_Cancelled = False
 
-        If Not HandlePrePostInstall(m_Document.CentralTopic, False, False, True, ".txt", "", m_App) Then
+        If Not HandlePrePostInstall(m_Document.CentralTopic, False, False, True, ".txt", "", o_App) Then
           b_Cancelled = True
         End If
 
-        If Not HandlePrePostInstall(m_Document.CentralTopic, False, False, True, ".rtf", "", m_App) Then
+        If Not HandlePrePostInstall(m_Document.CentralTopic, False, False, True, ".rtf", "", o_App) Then
           b_Cancelled = True
         End If
 
@@ -1338,7 +1338,7 @@ SkipMatch:
         m_Document.Close()
         m_Document = Nothing
       End If
-      m_App = Nothing
+      o_App = Nothing
       b__SuppressInstallerEvents = False
 
     End Try

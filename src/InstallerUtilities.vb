@@ -413,24 +413,24 @@ Module InstallerUtilities
     ''' <remarks></remarks>
     Friend Sub TimestampFileWrite(ByVal s_AppFolder As String, ByVal d_LastInstall As System.DateTime, ByVal d_NewestFile As System.DateTime)
 
-        Dim m_XmlWriter As XmlTextWriter = Nothing
+        Dim o_XmlWriter As XmlTextWriter = Nothing
 
         Try
 
             ' Any existing file of this name in the app folder is overwritten.
-            m_XmlWriter = New XmlTextWriter(System.IO.Path.Combine(s_AppFolder, T_TimestampFile), System.Text.Encoding.UTF8)
-            m_XmlWriter.WriteStartDocument(True)
-            m_XmlWriter.Formatting = Formatting.Indented
-            m_XmlWriter.Indentation = 2
+            o_XmlWriter = New XmlTextWriter(System.IO.Path.Combine(s_AppFolder, T_TimestampFile), System.Text.Encoding.UTF8)
+            o_XmlWriter.WriteStartDocument(True)
+            o_XmlWriter.Formatting = Formatting.Indented
+            o_XmlWriter.Indentation = 2
 
             ' Write the usual header information
-            m_XmlWriter.WriteStartElement("updated")
+            o_XmlWriter.WriteStartElement("updated")
             ' The "s" format (yyyy-MM-ddTHH:mm:ss) keeps no time zone or fractional seconds, so
             ' values read back by TimestampFileRead are truncated to whole seconds.
-            m_XmlWriter.WriteAttributeString("newestFile", d_NewestFile.ToString("s"))
-            m_XmlWriter.WriteAttributeString("lastInstall", d_LastInstall.ToString("s"))
+            o_XmlWriter.WriteAttributeString("newestFile", d_NewestFile.ToString("s"))
+            o_XmlWriter.WriteAttributeString("lastInstall", d_LastInstall.ToString("s"))
 
-            With m_XmlWriter
+            With o_XmlWriter
                 .WriteEndElement()
                 .WriteEndDocument()
                 .Close()
@@ -441,9 +441,9 @@ Module InstallerUtilities
                           "Exception", ex, InfoForm.EnumInfoFormType.ift_Error, True)
         Finally
             ' Covers the case where an exception skipped the Close above.
-            If Not m_XmlWriter Is Nothing Then
-                m_XmlWriter.Dispose()
-                m_XmlWriter = Nothing
+            If Not o_XmlWriter Is Nothing Then
+                o_XmlWriter.Dispose()
+                o_XmlWriter = Nothing
             End If
         End Try
 
@@ -468,26 +468,26 @@ Module InstallerUtilities
                 ' Read fully into a string first, so the file is not held open while parsing.
                 Dim s_TimestampText As String = System.IO.File.ReadAllText(s_TimestampFilename)
                 If Not String.IsNullOrEmpty(s_TimestampText) Then
-                    Using m_XmlReader As XmlReader = XmlReader.Create(New IO.StringReader(s_TimestampText))
-                        Do While m_XmlReader.Read()
-                            Select Case m_XmlReader.NodeType
+                    Using o_XmlReader As XmlReader = XmlReader.Create(New IO.StringReader(s_TimestampText))
+                        Do While o_XmlReader.Read()
+                            Select Case o_XmlReader.NodeType
                                 Case XmlNodeType.Element
-                                    Select Case m_XmlReader.Name
+                                    Select Case o_XmlReader.Name
                                         Case "updated"
-                                            If m_XmlReader.MoveToAttribute("lastInstall") Then
+                                            If o_XmlReader.MoveToAttribute("lastInstall") Then
                                                 ' Must match the writer's "s" format with invariant
                                                 ' culture. A malformed value throws and is reported.
                                                 ' If lastInstall fails, newestFile keeps its
                                                 ' incoming value.
-                                                d_LastInstall = System.DateTime.ParseExact(m_XmlReader.ReadContentAsString, "s", System.Globalization.CultureInfo.InvariantCulture)
+                                                d_LastInstall = System.DateTime.ParseExact(o_XmlReader.ReadContentAsString, "s", System.Globalization.CultureInfo.InvariantCulture)
                                             End If
-                                            If m_XmlReader.MoveToAttribute("newestFile") Then
-                                                d_Newestfile = System.DateTime.ParseExact(m_XmlReader.ReadContentAsString, "s", System.Globalization.CultureInfo.InvariantCulture)
+                                            If o_XmlReader.MoveToAttribute("newestFile") Then
+                                                d_Newestfile = System.DateTime.ParseExact(o_XmlReader.ReadContentAsString, "s", System.Globalization.CultureInfo.InvariantCulture)
                                             End If
                                     End Select
                             End Select
                         Loop
-                        m_XmlReader.Close()
+                        o_XmlReader.Close()
                     End Using
                 End If
             End If
@@ -603,13 +603,13 @@ Module InstallerUtilities
                     s_RawData = System.IO.File.ReadAllText(s_TempFilename)
                     If Not String.IsNullOrEmpty(s_RawData) Then
                         ' Create the XmlReader
-                        Using m_XmlReader As XmlReader = XmlReader.Create(New IO.StringReader(s_RawData))
+                        Using o_XmlReader As XmlReader = XmlReader.Create(New IO.StringReader(s_RawData))
 
                             ' Import from the XML
-                            If o_App.Import(m_XmlReader, o_AppInfo, s_Name, s_Data) Then TopicExtractApp = True
+                            If o_App.Import(o_XmlReader, o_AppInfo, s_Name, s_Data) Then TopicExtractApp = True
 
                             ' And clean-up
-                            m_XmlReader.Close()
+                            o_XmlReader.Close()
                         End Using
                     End If
 

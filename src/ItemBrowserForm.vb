@@ -140,9 +140,9 @@ Friend Class ItemBrowserForm
         LoadAppTokens()
 
         'restore selection
-        For Each x As Object In lstItems.Items
-            If DirectCast(x, BrowseItem).Name = s_Name Then
-                lstItems.SelectedItem = x
+        For Each o_Item As Object In lstItems.Items
+            If DirectCast(o_Item, BrowseItem).Name = s_Name Then
+                lstItems.SelectedItem = o_Item
                 Exit For
             End If
         Next
@@ -358,8 +358,8 @@ Friend Class ItemBrowserForm
         Dim b_Found As Boolean = False
         ' Items are compared by their ToString text, ignoring case, so the first item added under
         ' a name is kept and later ones are dropped. The scan is linear for every add.
-        For Each x As BrowseItem In o_ListBox.Items
-            If String.Compare(x.ToString(), o_ListItem.ToString(), True) = 0 Then
+        For Each o_Item As BrowseItem In o_ListBox.Items
+            If String.Compare(o_Item.ToString(), o_ListItem.ToString(), True) = 0 Then
                 b_Found = True
                 Exit For
             End If
@@ -370,7 +370,7 @@ Friend Class ItemBrowserForm
 
     Private Sub ListItemAdd(o_ListBox As ListBox, o_Token As TextToken, b_ResolveValue As Boolean, Optional o_App As App = Nothing)
         If o_App Is Nothing Then o_App = Commons.o__BaseApp
-        Dim s_Tip As String = ""
+        Dim s_TipFormat As String = ""
         Dim s_Value As String
 
         ' Resolved values come from the given app, or from the base app when none is passed.
@@ -386,12 +386,12 @@ Friend Class ItemBrowserForm
             ' Tip layout is the token tip, a line break, then the value in brackets. Example: tip
             ' "Count" and value "3" give "Count" and "(3 on this system)" on two lines for a
             ' system token.
-            s_Tip = "{1}{0}({2} on this system)"
+            s_TipFormat = "{1}{0}({2} on this system)"
         Else
-            s_Tip = "{1}{0}({2})"
+            s_TipFormat = "{1}{0}({2})"
         End If
 
-        ListItemAdd(o_ListBox, o_Token.Name, String.Format(s_Tip, vbNewLine, o_Token.Tip, s_Value), EnumBrowseItemType.bit_Token, o_Token.IsSystemToken)
+        ListItemAdd(o_ListBox, o_Token.Name, String.Format(s_TipFormat, vbNewLine, o_Token.Tip, s_Value), EnumBrowseItemType.bit_Token, o_Token.IsSystemToken)
     End Sub
 #End Region
 

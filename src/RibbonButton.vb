@@ -793,7 +793,7 @@ Friend Class RibbonButton
 
     Default Friend Overloads Property MMControl(ByVal b_CreateOnDemand As Boolean) As Control
         Get
-            Dim m_RibbonTab As RibbonTab = Nothing
+            Dim o_RibbonTab As RibbonTab = Nothing
             Dim o_RibbonButton As RibbonButton = Nothing
 
             MMControl = Nothing
@@ -827,16 +827,16 @@ Friend Class RibbonButton
                     If (MMControl Is Nothing) Then
 
                         ' maybe someone else owns a button with the same Me.CaptionResolved
-                        m_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab(False), Me.ParentGroup.ParentTab)
-                        If (m_RibbonTab IsNot Nothing) Then
+                        o_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab(False), Me.ParentGroup.ParentTab)
+                        If (o_RibbonTab IsNot Nothing) Then
                             ' someone else owns the control - there must be only one
-                            If (m_RibbonTab.HasRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me)) Then
+                            If (o_RibbonTab.HasRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me)) Then
                                 ' someone else owns the control
                                 Me.m__MMControlRemote = _
-                                    m_RibbonTab.GetRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me).MMControl(b_CreateOnDemand)
+                                    o_RibbonTab.GetRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me).MMControl(b_CreateOnDemand)
                                 MMControl = Me.m__MMControlRemote
                             End If
-                            m_RibbonTab = Nothing
+                            o_RibbonTab = Nothing
                         End If
 
                     End If
@@ -890,7 +890,7 @@ Friend Class RibbonButton
                                                 Me.CaptionResolved), ex, _
                                  InfoForm.EnumInfoFormType.ift_Error, True)
                 Finally
-                    m_RibbonTab = Nothing
+                    o_RibbonTab = Nothing
                     o_RibbonButton = Nothing
                 End Try
 
@@ -933,7 +933,7 @@ Friend Class RibbonButton
 
     Private Property MMCommand(ByVal b_CreateOnDemand As Boolean) As Command
         Get
-            Dim m_RibbonTab As RibbonTab = Nothing
+            Dim o_RibbonTab As RibbonTab = Nothing
 
             MMCommand = Nothing
 
@@ -964,15 +964,15 @@ Friend Class RibbonButton
                 If (MMCommand Is Nothing) Then
 
                     ' or maybe some one else owns a button with the same Me.CaptionResolved
-                    m_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab(False), Me.ParentGroup.ParentTab)
-                    If (m_RibbonTab IsNot Nothing) Then
-                        If (m_RibbonTab.HasRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me)) Then
+                    o_RibbonTab = Commons.o__BaseApp.GetRibbonTabByMMTab(Me.ParentGroup.ParentTab.MMTab(False), Me.ParentGroup.ParentTab)
+                    If (o_RibbonTab IsNot Nothing) Then
+                        If (o_RibbonTab.HasRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me)) Then
                             ' yes, we should pick up a reference and return it
                             Me.m__MMCommandRemote = _
-                                m_RibbonTab.GetRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me).MMCommand(b_CreateOnDemand)
+                                o_RibbonTab.GetRibbonButtonByCaption(Me.CaptionResolved, Nothing, Me).MMCommand(b_CreateOnDemand)
                             MMCommand = Me.m__MMCommandRemote
                         End If
-                        m_RibbonTab = Nothing
+                        o_RibbonTab = Nothing
                     End If
                 End If
 
@@ -1015,11 +1015,11 @@ Friend Class RibbonButton
             End If
 
         End Get
-        Set(ByVal m_Nothing As Command)
+        Set(ByVal m_Value As Command)
 
             ' if set to Nothing then kill the connection
 
-            If (m_Nothing Is Nothing) Then
+            If (m_Value Is Nothing) Then
 
                 ' break Me.MMControl link
                 Me.MMControl(False) = Nothing

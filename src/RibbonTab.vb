@@ -241,10 +241,10 @@ Friend Class RibbonTab
     '        <param name="m_Topic">The source topic</param>
     '        <returns>True if successful</returns>
     Friend Function Import(ByVal m_Topic As Mindjet.MindManager.Interop.Topic) As Boolean
-        Dim l_Topics As List(Of Mindjet.MindManager.Interop.Topic)
+        Dim o_Topics As List(Of Mindjet.MindManager.Interop.Topic)
         Dim b_Result As Boolean
 
-        l_Topics = New List(Of Mindjet.MindManager.Interop.Topic)
+        o_Topics = New List(Of Mindjet.MindManager.Interop.Topic)
         b_Result = True
 
         Me.Guid = m_Topic.Guid
@@ -267,17 +267,17 @@ Friend Class RibbonTab
             Me.Shortcut = Utilities.TopicGetPropertyValueAsString(m_Topic, "shortcut", "")
         End If
 
-        If Utilities.TopicFindConfigElements(l_Topics, m_Topic, Commons.EnumConfigElementType.cet_RibbonGroup, "", True, False) Then
+        If Utilities.TopicFindConfigElements(o_Topics, m_Topic, Commons.EnumConfigElementType.cet_RibbonGroup, "", True, False) Then
             ' The loop reuses the ByVal parameter m_Topic, which does not affect the caller's
             ' reference.
-            For Each m_Topic In l_Topics
+            For Each m_Topic In o_Topics
                 Me.RibbonGroups.Add(New RibbonGroup(Me.ThisApp, Me, Me.RibbonGroupCount + 1))
                 Me.RibbonGroups.Item(Me.RibbonGroups.Count - 1).Import(m_Topic)
             Next
         End If
 
-        l_Topics.Clear()
-        l_Topics = Nothing
+        o_Topics.Clear()
+        o_Topics = Nothing
 
         Return b_Result
     End Function
@@ -571,30 +571,30 @@ Friend Class RibbonTab
 
     Private Function TabsDump() As String
         Dim s_Result As String
-        Dim o_Tabs As RibbonTabs
+        Dim m_Tabs As RibbonTabs
         Dim i_Idx As Integer
         Dim i_Pos As Integer
         Dim s_Pos As String
 
         s_Result = ""
-        o_Tabs = ConnectFunctions.m__MindManager.Ribbon.Tabs
+        m_Tabs = ConnectFunctions.m__MindManager.Ribbon.Tabs
 
         i_Pos = 0
         ' Each entry shows the collection index, the position among visible tabs or "-" for hidden
         ' ones, and the display name. For example, visible A, hidden B and visible C give
         ' "#1(1):A, #2(-):B, #3(2):C, ", including the trailing separator.
-        For i_Idx = 1 To o_Tabs.Count
-            If o_Tabs.Item(i_Idx).Visible Then
+        For i_Idx = 1 To m_Tabs.Count
+            If m_Tabs.Item(i_Idx).Visible Then
                 i_Pos += 1
                 s_Pos = i_Pos.ToString
             Else
                 s_Pos = "-"
             End If
 
-            s_Result = s_Result & String.Format("#{0}({1}):{2}, ", i_Idx.ToString, s_Pos, o_Tabs.Item(i_Idx).DisplayName)
+            s_Result = s_Result & String.Format("#{0}({1}):{2}, ", i_Idx.ToString, s_Pos, m_Tabs.Item(i_Idx).DisplayName)
         Next
 
-        o_Tabs = Nothing
+        m_Tabs = Nothing
 
         Return s_Result
     End Function

@@ -416,19 +416,19 @@ Friend Class TextTokens
     ''' flags and s_Guid passed here are ignored. Needs ThisApp to be set.
     ''' </summary>
     Friend Function TokenAdd(ByVal s_Name As String, ByVal s_Caption As String, ByVal s_Tip As String, ByVal s_Value As String, ByVal b_NonVolatile As Boolean, ByVal e_Format As Commons.enumTokenEditFormat, Optional ByVal b_IsSystemToken As Boolean = False, Optional ByVal s_Guid As String = "", Optional ByVal i_DisplayLevel As Integer = 0, Optional ByVal i_EnableLevel As Integer = 0) As TextToken
-        Dim s_UCName As String
+        Dim s_CleanName As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
 
         TokenAdd = Nothing
 
-        If Me.Dictionary.ContainsKey(s_UCName) Then
-            TokenAdd = Me.Dictionary(s_UCName)
+        If Me.Dictionary.ContainsKey(s_CleanName) Then
+            TokenAdd = Me.Dictionary(s_CleanName)
         Else
             TokenAdd = New TextToken(o__ThisApp.Caption, s_Name, s_Caption, s_Tip, s_Value, b_NonVolatile, e_Format, b_IsSystemToken, i_DisplayLevel, i_EnableLevel)
-            Me.Dictionary.Add(s_UCName, TokenAdd)
+            Me.Dictionary.Add(s_CleanName, TokenAdd)
             If Not String.IsNullOrEmpty(s_Guid) Then
-                Me.Dictionary(s_UCName).Guid = s_Guid
+                Me.Dictionary(s_CleanName).Guid = s_Guid
             End If
         End If
 
@@ -444,16 +444,16 @@ Friend Class TextTokens
     ''' it is.
     ''' </summary>
     Friend Sub TokenSet(ByVal s_Name As String, ByVal s_Value As String)
-        Dim s_UCName As String
+        Dim s_CleanName As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
 
-        If Me.Dictionary.ContainsKey(s_UCName) Then
-            If Me.Dictionary(s_UCName).IsWritable Then
-                If Me.Dictionary(s_UCName).IsNonVolatile Then
-                    Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_NonVolatile) = s_Value
+        If Me.Dictionary.ContainsKey(s_CleanName) Then
+            If Me.Dictionary(s_CleanName).IsWritable Then
+                If Me.Dictionary(s_CleanName).IsNonVolatile Then
+                    Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_NonVolatile) = s_Value
                 Else
-                    Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
+                    Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
                 End If
                 Call Me.ResetCachedArgs()
             End If
@@ -462,14 +462,14 @@ Friend Class TextTokens
     End Sub
 
     Friend Function GetTokenDetails(ByVal s_Name As String, ByRef s_Caption As String, ByRef s_Tip As String, ByRef b_IsNonvolatile As Boolean, ByRef s_DefaultValue As String, ByRef s_EditFormat As String) As Boolean
-        Dim s_UCName As String
+        Dim s_CleanName As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
 
         GetTokenDetails = False
 
-        If Me.Dictionary.ContainsKey(s_UCName) Then
-            With Me.Dictionary(s_UCName)
+        If Me.Dictionary.ContainsKey(s_CleanName) Then
+            With Me.Dictionary(s_CleanName)
                 s_Caption = .Caption
                 s_Tip = .Tip
                 b_IsNonvolatile = .IsNonVolatile
@@ -485,15 +485,15 @@ Friend Class TextTokens
     ''' Only non-volatile tokens can be reset. For any other or unknown name this returns False.
     ''' </summary>
     Friend Function TokenReset(ByVal s_Name As String) As Boolean
-        Dim s_UCName As String
+        Dim s_CleanName As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
 
         TokenReset = False
 
-        If Me.Dictionary.ContainsKey(s_UCName) Then
-            If Me.Dictionary(s_UCName).IsNonVolatile Then
-                Me.Dictionary(s_UCName).Reset()
+        If Me.Dictionary.ContainsKey(s_CleanName) Then
+            If Me.Dictionary(s_CleanName).IsNonVolatile Then
+                Me.Dictionary(s_CleanName).Reset()
                 Call Me.ResetCachedArgs()
                 TokenReset = True
             End If
@@ -568,15 +568,15 @@ Friend Class TextTokens
     ''' False for unknown or read-only tokens.
     ''' </summary>
     Friend Function ToggleToken(ByVal s_Name As String) As Boolean
-        Dim s_UCName As String
+        Dim s_CleanName As String
         Dim s_Value As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
         ToggleToken = False
 
-        If Me.Dictionary.ContainsKey(s_UCName) Then
-            If Me.Dictionary(s_UCName).IsWritable Then
-                s_Value = Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Both)
+        If Me.Dictionary.ContainsKey(s_CleanName) Then
+            If Me.Dictionary(s_CleanName).IsWritable Then
+                s_Value = Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_Both)
 
                 If Utilities.StringValueToBool(s_Value) Then
                     s_Value = Utilities.BoolToStringValue(False)
@@ -584,10 +584,10 @@ Friend Class TextTokens
                     s_Value = Utilities.BoolToStringValue(True)
                 End If
 
-                If Me.Dictionary(s_UCName).IsNonVolatile Then
-                    Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_NonVolatile) = s_Value
+                If Me.Dictionary(s_CleanName).IsNonVolatile Then
+                    Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_NonVolatile) = s_Value
                 Else
-                    Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
+                    Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
                 End If
                 Call Me.ResetCachedArgs()
 
@@ -601,18 +601,18 @@ Friend Class TextTokens
     ''' Same rules as TokenSet, but reports whether the value was written.
     ''' </summary>
     Friend Function SetToken(ByVal s_Name As String, ByVal s_Value As String) As Boolean
-        Dim s_UCName As String
+        Dim s_CleanName As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
 
         SetToken = False
 
-        If Me.Dictionary.ContainsKey(s_UCName) Then
-            If Me.Dictionary(s_UCName).IsWritable Then
-                If Me.Dictionary(s_UCName).IsNonVolatile Then
-                    Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_NonVolatile) = s_Value
+        If Me.Dictionary.ContainsKey(s_CleanName) Then
+            If Me.Dictionary(s_CleanName).IsWritable Then
+                If Me.Dictionary(s_CleanName).IsNonVolatile Then
+                    Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_NonVolatile) = s_Value
                 Else
-                    Me.Dictionary(s_UCName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
+                    Me.Dictionary(s_CleanName).Value(Commons.enumTokenDataSource.tds_Default) = s_Value
                 End If
                 Call Me.ResetCachedArgs()
 
@@ -936,11 +936,11 @@ Friend Class TextTokens
     ''' Cleans the name the same way as TokenAdd, so lookups match the stored keys.
     ''' </summary>
     Friend Function HasToken(ByVal s_Name As String) As Boolean
-        Dim s_UCName As String
+        Dim s_CleanName As String
 
-        s_UCName = Utilities.StringCleanTokenName(s_Name)
+        s_CleanName = Utilities.StringCleanTokenName(s_Name)
 
-        HasToken = Me.Dictionary.ContainsKey(s_UCName)
+        HasToken = Me.Dictionary.ContainsKey(s_CleanName)
     End Function
 
 #End Region 'Properties

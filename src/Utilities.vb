@@ -1772,20 +1772,20 @@ Module Utilities
 
     Friend Function MindManagerVersionAsDouble() As Double
 
-        Static l__Version As Double = 0
+        Static d__Version As Double = 0
 
         ' 0 means not read yet. A failed read caches 1.
-        If l__Version = 0 Then
+        If d__Version = 0 Then
             Try
-                l__Version = VersionAsDouble(ConnectFunctions.m__MindManager.Version)
+                d__Version = VersionAsDouble(ConnectFunctions.m__MindManager.Version)
 
             Catch ex As Exception
                 Utilities.ErrorFormShow(System.Reflection.MethodBase.GetCurrentMethod.Name, "Exception", ex, InfoForm.EnumInfoFormType.ift_Error)
-                l__Version = 1
+                d__Version = 1
 
             End Try
         End If
-        Return l__Version
+        Return d__Version
 
     End Function
 
@@ -2119,7 +2119,7 @@ Module Utilities
     ''' </summary>
     Friend Sub FileShell(s_Folder$, s_File$, Optional s_Arguments$ = "", Optional s_Verb$ = "")
 
-        Dim s_Command As String
+        Dim s_VerbName As String
         Dim o_Process As Process
         Dim s_Verbs As String
         Dim b_VerbExists As Boolean
@@ -2135,11 +2135,11 @@ Module Utilities
             o_Process.StartInfo.Arguments = s_Arguments
         End If
         If s_Verb.Length > 0 Then
-            For Each s_Command In o_Process.StartInfo.Verbs
-                s_Verbs &= s_Command & ", "
-                If s_Verb.ToUpper = s_Command.ToUpper Then
+            For Each s_VerbName In o_Process.StartInfo.Verbs
+                s_Verbs &= s_VerbName & ", "
+                If s_Verb.ToUpper = s_VerbName.ToUpper Then
                     b_VerbExists = True
-                    o_Process.StartInfo.Verb = s_Command
+                    o_Process.StartInfo.Verb = s_VerbName
                     Exit For
                 End If
             Next
@@ -2533,8 +2533,8 @@ Module Utilities
 
         If TopicFindMarker Is Nothing Then
             For Each m_Relationship As Relationship In m_Topic.Relationships
-                For Each m_SubTopic As Topic In m_Relationship.GetTopics(False)
-                    TopicFindMarker = TopicFindMarker(m_SubTopic, m_Group, m_Marker)
+                For Each m_RelatedTopic As Topic In m_Relationship.GetTopics(False)
+                    TopicFindMarker = TopicFindMarker(m_RelatedTopic, m_Group, m_Marker)
                     If Not TopicFindMarker Is Nothing Then Exit For
                 Next
                 If Not TopicFindMarker Is Nothing Then Exit For
