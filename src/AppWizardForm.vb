@@ -181,7 +181,7 @@ Friend Class AppWizardForm
             If b_CanUseAppSharing Then
                 If b__IsInstalled Then
                     ' When Update is not enabled (for example a blocked folder), Refresh is preselected instead.
-                    If b__FolderIsBlocked Or Not Me.radUpdate.Enabled Then
+                    If Not Me.radUpdate.Enabled Then
                         Me.radRefresh.Checked = True
                     Else
                         Me.radUpdate.Checked = True

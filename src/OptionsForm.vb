@@ -297,9 +297,7 @@ Friend Class OptionsForm
             b__EnableFormEvents = False
 
             For i As Integer = 0 To lstApps.Items.Count - 1
-                If Not CType(lstApps.Items(i), AppInfo).IsBaseApp AndAlso
-                Not CType(lstApps.Items(i), AppInfo).IsDisabledIsReadOnly(True) AndAlso
-                (b_Disable Or CType(lstApps.Items(i), AppInfo).HasConfigFile) Then
+                If Not CType(lstApps.Items(i), AppInfo).IsBaseApp AndAlso CanSetDisabled(CType(lstApps.Items(i), AppInfo), b_Disable) Then
                     CType(lstApps.Items(i), AppInfo).IsDisabled(True) = b_Disable
                     lstApps.SetItemChecked(i, Not b_Disable)
                 End If
@@ -309,6 +307,14 @@ Friend Class OptionsForm
             b__EnableFormEvents = True
         End If
     End Sub
+
+    ''' <summary>
+    ''' The refusals that a single item and Enable all share: a read-only item, and enabling an app
+    ''' with no config file.
+    ''' </summary>
+    Private Shared Function CanSetDisabled(o_AppInfo As AppInfo, b_Disable As Boolean) As Boolean
+        Return Not o_AppInfo.IsDisabledIsReadOnly(True) AndAlso (b_Disable OrElse o_AppInfo.HasConfigFile)
+    End Function
 
     ''' <summary>
     ''' Checked means every user app is enabled, Unchecked means all are disabled, and Indeterminate
@@ -351,10 +357,8 @@ Friend Class OptionsForm
         ' back into NewValue. Read-only items, a denied CanEnableDisable token, and enabling an
         ' app with no config file are all refused.
         If b__EnableFormEvents Then
-            If CType(lstApps.Items(e.Index), AppInfo).IsDisabledIsReadOnly(True) Or
-            Not AppsMenuFunctions.GetAppsMenuTokenBool("AppsMenu_CanEnableDisable", True) Then
-                e.NewValue = e.CurrentValue
-            ElseIf e.NewValue = CheckState.Checked And Not CType(lstApps.Items(e.Index), AppInfo).HasConfigFile Then
+            If Not AppsMenuFunctions.GetAppsMenuTokenBool("AppsMenu_CanEnableDisable", True) OrElse
+            Not CanSetDisabled(CType(lstApps.Items(e.Index), AppInfo), e.NewValue <> CheckState.Checked) Then
                 e.NewValue = e.CurrentValue
             Else
                 CType(lstApps.Items(e.Index), AppInfo).IsDisabled(True) = Not Utilities.CheckStateToBoolean(e.NewValue)
