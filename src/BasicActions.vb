@@ -624,7 +624,7 @@ Friend Module BasicActions
                                 m_MacroAtt = TopicGetAttachedMacro(m_Topic, s_Token)
                                 If m_MacroAtt IsNot Nothing Then
                                     'Save attached macro(s) to temp folder executing last ('File' attachment)
-                                    s_MacroFile = IO.Path.Combine(s__TempPath, m_MacroAtt.FileName)
+                                    s_MacroFile = IO.Path.Combine(s__TempPath, IO.Path.GetFileName(m_MacroAtt.FileName))
                                     TopicSaveAttachments(m_Topic, s__TempPath)
                                     ' Changes only how the macro is named in the status
                                     ' report.
@@ -636,7 +636,7 @@ Friend Module BasicActions
                                 m_MacroAtt = TopicGetAttachedMacro(m_Document.CentralTopic, s_Token)
                                 If m_MacroAtt IsNot Nothing Then
                                     'Save attached macro(s) to temp folder executing last ('File' attachment)
-                                    s_MacroFile = IO.Path.Combine(s__TempPath, m_MacroAtt.FileName)
+                                    s_MacroFile = IO.Path.Combine(s__TempPath, IO.Path.GetFileName(m_MacroAtt.FileName))
                                     TopicSaveAttachments(m_Document.CentralTopic, s__TempPath)
                                     b_AttExecuted = True
                                 End If
@@ -806,10 +806,10 @@ Friend Module BasicActions
                                         'Copy ok so open the copy
                                         If IO.File.Exists(s_Param2) Then
                                             m_Document = DocumentOpen(s_Param2, "", "", False, s_Param4, s_Param5)
-                                            ' Only a fresh copy gets its version property set to
-                                            ' 1. An existing newer copy is opened unchanged
-                                            ' below.
-                                            m_Document.Properties.Version = 1
+                                            ' Only a fresh copy that opened as a map gets its
+                                            ' version property set to 1. An existing newer copy
+                                            ' is opened unchanged below.
+                                            If m_Document IsNot Nothing Then m_Document.Properties.Version = 1
                                         End If
                                     Case TriState.False
                                         b_Success = False
@@ -1328,10 +1328,9 @@ Friend Module BasicActions
             MacroDeregister(s_MacroFile)
             '(Note that the called macro will have set the global b__CurrentSuccess)
             If b__CurrentSuccess <> TriState.UseDefault Then
-                ' A silent success, with no status text, shows nothing.
+                ' A macro without status text shows nothing and returns what it reported.
                 If String.IsNullOrEmpty(s__CurrentStatus) Then
-                    'Nothing more to do for silent success
-                    b_Success = True
+                    b_Success = Utilities.TriStateToBoolean(b__CurrentSuccess)
                 Else
                     If Utilities.TriStateToBoolean(b__CurrentSuccess) Then
                         'Runtime success

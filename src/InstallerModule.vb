@@ -785,7 +785,7 @@ SkipMatch:
               SessionLogLineAppend(s_Log, String.Format("{0} blocked for install", StringQuote(s_Path)), True)
 
             Else
-              s_ExtractPath = IO.Path.Combine(s_Path, m_Attachment.FileName)
+              s_ExtractPath = IO.Path.Combine(s_Path, IO.Path.GetFileName(m_Attachment.FileName))
               SessionLogLineAppend(s_Log, "File " & StringQuote(s_ExtractPath), False)
 
               b_Write = True
@@ -1088,7 +1088,7 @@ SkipMatch:
         s_AppFolderPath = o__CommonAppInfos.ItemByCaption(s_AppName).Folder
 
         If System.IO.Directory.Exists(s_AppFolderPath) Then
-          s_Filename = IO.Path.Combine(s_AppFolderPath, m_Attachment.FileName)
+          s_Filename = IO.Path.Combine(s_AppFolderPath, IO.Path.GetFileName(m_Attachment.FileName))
 
           If System.IO.File.Exists(s_Filename) Then
             GetAttachmentFullName = True
@@ -1099,7 +1099,7 @@ SkipMatch:
       End If
 
       If String.IsNullOrEmpty(s_Filename) Then
-        s_Filename = IO.Path.Combine(s__TempPath, m_Attachment.FileName)
+        s_Filename = IO.Path.Combine(s__TempPath, IO.Path.GetFileName(m_Attachment.FileName))
         m_Attachment.SaveAs(s_Filename)
         GetAttachmentFullName = System.IO.File.Exists(s_Filename)
       End If
@@ -1411,7 +1411,7 @@ SkipMatch:
                   SessionLogLineAppend(s_Log, "blocked from uninstall", False)
 
                 Else
-                  s_ExtractPath = IO.Path.Combine(s_Path, m_Attachment.FileName)
+                  s_ExtractPath = IO.Path.Combine(s_Path, IO.Path.GetFileName(m_Attachment.FileName))
                   SessionLogLineAppend(s_Log, "File " & StringQuote(s_ExtractPath), False)
 
                   ' The file and then its backup file are processed

@@ -584,7 +584,7 @@ Module InstallerUtilities
             ' removes the copy on every exit path.
             If TopicGetConfigAttachment(m_Topic, s_AppName, m_Attachment) Then
                 ' Get a local temporary Filename
-                s_TempFilename = IO.Path.Combine(IO.Path.GetTempPath(), m_Attachment.FileName)
+                s_TempFilename = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetFileName(m_Attachment.FileName))
                 ' Make sure it doesn't exist
                 If System.IO.File.Exists(s_TempFilename) Then System.IO.File.Delete(s_TempFilename)
                 ' Save the Attachment as the temp file

@@ -126,10 +126,11 @@ Class SessionLog
         ' Pass in the constants to make this easy to change if you forget a pop or accidentally add two (in different levels)
 
         If Me.Level > 0 Then
-            ' Entries above the current level push nothing and leave the indent unchanged.
+            ' Every entry is pushed, so that its Pop takes it and not the enclosing one. Entries
+            ' above the current level write nothing and leave the indent unchanged.
+            Me.o__LevelStack.Push(i_Level)
+            Me.o__MessageStack.Push(s_Text)
             If Me.Level >= i_Level Then
-                Me.o__LevelStack.Push(i_Level)
-                Me.o__MessageStack.Push(s_Text)
                 Try
                     Me.ApplicationLog.WriteEntry($"[{Now.ToString(T_TimestampFormat)}] {Indent()}Begin: {s_Text}")
                 Catch ex As Exception

@@ -1018,8 +1018,8 @@ Module Utilities
                 i_Space = s_Text.LastIndexOf(" ", i_Start + i_Columns, i_Columns)
                 ' If there is none, wrap at the margin.
                 If (i_Space < 0) Then i_Space = i_Start + i_Columns
-                ' Replace space with line break.
-                s_Text = s_Text.Substring(0, i_Space) & vbLf & s_Text.Substring(i_Space + 1)
+                ' Replace the space with the line break, or insert it before the character at the margin.
+                s_Text = s_Text.Substring(0, i_Space) & vbLf & s_Text.Substring(i_Space + If(s_Text(i_Space) = " "c, 1, 0))
                 ' The next line starts after the line break.
                 i_Start = i_Space + vbLf.Length
             Else
@@ -2467,11 +2467,14 @@ Module Utilities
     ''' <summary>
     ''' Depth-first search for the first topic carrying the marker. The order is: the topic itself,
     ''' its subtopics, floating topics or callouts, its boundary summary topic, then topics joined
-    ''' by relationships.
+    ''' by relationships. A topic already visited (o_Visited, by GUID) is not searched again, so
+    ''' related topics do not lead back and forth between each other.
     ''' </summary>
-    Friend Function TopicFindMarker(m_Topic As Topic, m_Group As MapMarkerGroup, m_Marker As MapMarker) As Topic
+    Friend Function TopicFindMarker(m_Topic As Topic, m_Group As MapMarkerGroup, m_Marker As MapMarker, Optional o_Visited As HashSet(Of String) = Nothing) As Topic
 
         TopicFindMarker = Nothing
+        If o_Visited Is Nothing Then o_Visited = New HashSet(Of String)
+        If Not o_Visited.Add(m_Topic.Guid) Then Exit Function
         ' Only icon and text-label groups can match here. Other group types fall through and the
         ' search simply continues below.
         Select Case m_Group.Type
@@ -2496,7 +2499,7 @@ Module Utilities
 
         If TopicFindMarker Is Nothing Then
             For Each m_SubTopic As Topic In m_Topic.AllSubTopics
-                TopicFindMarker = TopicFindMarker(m_SubTopic, m_Group, m_Marker)
+                TopicFindMarker = TopicFindMarker(m_SubTopic, m_Group, m_Marker, o_Visited)
                 If Not TopicFindMarker Is Nothing Then Exit For
             Next
         End If
@@ -2506,12 +2509,12 @@ Module Utilities
             'of the root node, so no need to look at them a second time.
             If m_Topic.IsCentralTopic = True Then
                 For Each m_FloatingTopic As Topic In m_Topic.Document.AllFloatingTopics
-                    TopicFindMarker = TopicFindMarker(m_FloatingTopic, m_Group, m_Marker)
+                    TopicFindMarker = TopicFindMarker(m_FloatingTopic, m_Group, m_Marker, o_Visited)
                     If Not TopicFindMarker Is Nothing Then Exit For
                 Next
             Else
                 For Each m_CalloutTopic As Topic In m_Topic.AllCalloutTopics
-                    TopicFindMarker = TopicFindMarker(m_CalloutTopic, m_Group, m_Marker)
+                    TopicFindMarker = TopicFindMarker(m_CalloutTopic, m_Group, m_Marker, o_Visited)
                     If Not TopicFindMarker Is Nothing Then Exit For
                 Next
             End If
@@ -2524,7 +2527,7 @@ Module Utilities
                     ' need their own visit.
                     If m_Topic.HasBoundary Then
                         If m_Topic.Boundary.HasSummaryTopic Then
-                            TopicFindMarker = TopicFindMarker(m_Topic.Boundary.SummaryTopic, m_Group, m_Marker)
+                            TopicFindMarker = TopicFindMarker(m_Topic.Boundary.SummaryTopic, m_Group, m_Marker, o_Visited)
                         End If
                     End If
                 End If
@@ -2534,7 +2537,7 @@ Module Utilities
         If TopicFindMarker Is Nothing Then
             For Each m_Relationship As Relationship In m_Topic.Relationships
                 For Each m_RelatedTopic As Topic In m_Relationship.GetTopics(False)
-                    TopicFindMarker = TopicFindMarker(m_RelatedTopic, m_Group, m_Marker)
+                    TopicFindMarker = TopicFindMarker(m_RelatedTopic, m_Group, m_Marker, o_Visited)
                     If Not TopicFindMarker Is Nothing Then Exit For
                 Next
                 If Not TopicFindMarker Is Nothing Then Exit For
@@ -2635,11 +2638,11 @@ Module Utilities
 
     Public Sub TopicSaveAttachments(m_Topic As Topic, s_Folder$)
 
-        ' Nothing is saved when the folder does not exist. Files are saved under their attachment
-        ' names.
+        ' Nothing is saved when the folder does not exist. Files are saved under the file names of
+        ' their attachment names, so none is written outside the folder.
         If Directory.Exists(s_Folder) Then
             For Each m_Attach As Attachment In m_Topic.Attachments
-                m_Attach.SaveAs(Path.Combine(s_Folder, m_Attach.FileName))
+                m_Attach.SaveAs(Path.Combine(s_Folder, Path.GetFileName(m_Attach.FileName)))
             Next
         End If
 

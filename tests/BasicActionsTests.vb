@@ -140,7 +140,7 @@ Public Class BasicActionsTests
     <Fact>
     Public Sub J11_PasswordMapAsksAndRefusesAWrongPassword()
         Dim password As String = "wrong"
-        Using h = Start({"OpenFile|secret.mmap", "OpenFile|missing.mmap", "OpenFolder|docs"},
+        Using h = Start({"OpenFile|secret.mmap", "OpenFile|missing.mmap", "OpenFolder|docs", "AssertFile|secret.mmap|copy.mmap"},
                         Sub(f)
                             File.WriteAllText(Path.Combine(f, "secret.mmap"), "<map password=""pw""><topic text=""Secret""/></map>")
                             Directory.CreateDirectory(Path.Combine(f, "docs"))
@@ -162,6 +162,11 @@ Public Class BasicActionsTests
             Assert.Contains("Cannot find or execute B1 Action:  OpenFile missing.mmap", Host.Dialogs.Single)
             Assert.True(h.Click("Try/G/B2"))
             Assert.Contains("Exception opening " & Path.Combine(h.AppsFolder, "Try", "docs") & Path.DirectorySeparatorChar, Host.Dialogs.Last)
+            ' a copy that does not open (wrong password) is left as it is, and the action succeeds
+            password = "wrong"
+            Host.Dialogs.Clear()
+            Assert.True(h.Click("Try/G/B3"))
+            Assert.Empty(Host.Dialogs)
         End Using
     End Sub
 
@@ -195,7 +200,7 @@ Public Class BasicActionsTests
                             File.WriteAllText(Path.Combine(f, "run.sh"), $"#!/bin/sh{vbLf}echo ""$#:$@"" > ""$(dirname ""$0"")/ran.txt""{vbLf}")
                             Diagnostics.Process.Start("chmod", "+x " & Path.Combine(f, "run.sh")).WaitForExit()
                             Dim att As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Sub Main" & vbLf & "End Sub"))
-                            File.WriteAllText(Path.Combine(f, "macros.mmap"), $"<map><topic text=""C""><attachment name=""j13central.mmbas"">{att}</attachment><topic text=""Child""><attachment name=""j13child.mmbas"">{att}</attachment></topic></topic></map>")
+                            File.WriteAllText(Path.Combine(f, "macros.mmap"), $"<map><topic text=""C""><attachment name=""j13central.mmbas"">{att}</attachment><topic text=""Child""><attachment name=""j13child.mmbas"">{att}</attachment><attachment name=""../j13up.mmbas"">{att}</attachment></topic></topic></map>")
                         End Sub)
             Dim macro As New Connect()
             AddHandler h.App.MacroRunning, Sub(file)
@@ -214,6 +219,11 @@ Public Class BasicActionsTests
             Assert.True(h.Click("Try/G/B2"))
             Assert.Equal({"j13child.mmbas", "j13central.mmbas"}, h.App.MacrosRun.Skip(1).Select(Function(m) Path.GetFileName(m)))
             Assert.True(h.App.MacrosRun.Skip(1).All(Function(m) File.Exists(m)))
+            ' an attachment named with a parent folder is saved in the temp folder too, not above it
+            Dim temp As String = Path.GetDirectoryName(h.App.MacrosRun(1))
+            Assert.False(File.Exists(Path.Combine(temp, "..", "j13up.mmbas")))
+            Assert.True(File.Exists(Path.Combine(temp, "j13up.mmbas")))
+            File.Delete(Path.Combine(temp, "j13up.mmbas"))
             Assert.Contains(Host.Dialogs, Function(d) d.Contains("Runtime error from Macro attachment ""j13child.mmbas"" in ") AndAlso d.Contains("Status 2"))
             h.App.MacrosRun.Skip(1).ToList().ForEach(AddressOf File.Delete)
             Assert.True(h.Click("Try/G/B3"))

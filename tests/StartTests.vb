@@ -49,4 +49,20 @@ Public Class StartTests
             Assert.True(Host.Dialogs.Count = 0, String.Join(" ", Host.Dialogs).Replace(vbLf, " ").Replace(vbCr, " "))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J2_GatewayEnableMacroThatReportsFailureIsFollowedByTheDisableMacro()
+        Using h As New Host(prepare:=Sub(f)
+                                         Host.WriteApp(f, "Gate", "")
+                                         File.WriteAllText(Path.Combine(f, "Gate", "AppsMenu_Enable.mmbas"), "Sub Main" & vbLf & "End Sub")
+                                         File.WriteAllText(Path.Combine(f, "Gate", "AppsMenu_Disable.mmbas"), "Sub Main" & vbLf & "End Sub")
+                                     End Sub)
+            Dim macro As New AppStudio.Connect()
+            AddHandler h.App.MacroRunning, Sub(file) macro.SetMacroResponse(macro.GetMacroParameters().Split("|"c)(0), False, "")
+            h.App.MacrosRun.Clear()
+            h.Click("AppStudio/Maintenance/Reload")
+            h.Idle()
+            Assert.Equal({"AppsMenu_Enable.mmbas", "AppsMenu_Disable.mmbas"}, h.App.MacrosRun.Select(Function(m) Path.GetFileName(m)))
+        End Using
+    End Sub
 End Class
